@@ -20,6 +20,7 @@ Public Class ManifestTests
         Assert.All(addins, Sub(a) Assert.Equal(root & "\EvtaZo.dll", a.Element("Assembly").Value))
         Dim classes = addins.Select(Function(a) a.Element("FullClassName").Value).ToList()
         Assert.Equal({"EvtaZo.RevitExportCommand", "EvtaZo.ExportModelCommand", "EvtaZo.clsZENLELIXNewModel", "EvtaZo.ImportModelCommand"}, classes)
+        Assert.All(classes, Sub(c) Assert.NotNull(GetType(EvtaZo.ClassTest).Assembly.GetType(c)))
     End Sub
 
     <Fact>

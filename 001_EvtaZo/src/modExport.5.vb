@@ -6,7 +6,6 @@ Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.DB.Structure
 Imports Autodesk.Revit.UI
 Imports Autodesk.Revit.UI.Selection
-Imports ZenleLixXRevit
 Imports System
 Imports System.Collections.Generic
 Imports System.Linq
@@ -66,7 +65,7 @@ Partial Module modExport
                     Dim matarray As ICollection(Of ElementId) = Wallx.GetMaterialIds(False)
                     If Not matarray Is Nothing Then
                         If I < matarray.Count Then
-                            Dim matidx As ElementId = matarray.ElementAt(Of ElementId)(I)
+                            Dim matidx As ElementId = matarray.ElementAt(I)
                             Dim mat As Material = TryCast(pApplication.ActiveUIDocument.Document.GetElement(matidx), Autodesk.Revit.DB.Material)
                             Dim materialType As StructuralAssetClass = 0
                             If Not mat Is Nothing Then
@@ -212,7 +211,7 @@ Partial Module modExport
                                 Dim matarray As ICollection(Of ElementId) = Floor.GetMaterialIds(False)
                                 If Not matarray Is Nothing Then
                                     If I < matarray.Count Then
-                                        Dim matidx As ElementId = matarray.ElementAt(Of ElementId)(I)
+                                        Dim matidx As ElementId = matarray.ElementAt(I)
                                         Dim mat As Material = TryCast(pApplication.ActiveUIDocument.Document.GetElement(matidx), Autodesk.Revit.DB.Material)
                                         Dim materialType As StructuralAssetClass = 0
                                         If Not mat Is Nothing Then

@@ -70,9 +70,9 @@ Partial Module modExport
         'end 04062013
         Try
             Dim eh_schema As Schema = RevitDBUtils.GetEvtaZoGuidSchema(False)
-            ' The EvtaZo schema is preferred, and the CydeRen 2018 schema is used only when the
+            ' The EvtaZo schema is preferred, and the ZenleLixXRevit 2018 schema is used only when the
             ' first one is not found.
-            If eh_schema Is Nothing Then eh_schema = RevitDBUtils.GetCydeRen2018GuidSchema(False)
+            If eh_schema Is Nothing Then eh_schema = RevitDBUtils.GetZenleLixXRevit2018GuidSchema(False)
 
             Dim eh_entity As Entity = If(eh_schema Is Nothing, Nothing, f.GetEntity(eh_schema))
             Dim etabsList As IList(Of String) = Nothing
@@ -91,7 +91,7 @@ Partial Module modExport
             Else
                 ' The older schema has no RevitUniqueId field, so entities found through it are
                 ' used without the copy check.
-                Dim eh13_schema As Schema = RevitDBUtils.GetCydeRen2013GuidSchema()
+                Dim eh13_schema As Schema = RevitDBUtils.GetZenleLixXRevit2013GuidSchema()
                 Dim eh13_entity As Entity = If(eh13_schema Is Nothing, Nothing, f.GetEntity(eh13_schema))
                 If eh13_entity IsNot Nothing AndAlso eh13_entity.Schema IsNot Nothing Then
                     etabsList = eh13_entity.Get(Of IList(Of String))(eh13_schema.GetField("ETABSGuids"))

@@ -412,7 +412,7 @@ Partial Module modImport
             p2 = temppt
             reversed = True
         End If
-        Return Arc.Create(p1, p2, p3)
+        Return Autodesk.Revit.DB.Arc.Create(p1, p2, p3)
     End Function
 
     ''' <summary>

@@ -1,7 +1,7 @@
 Imports Autodesk.Revit
 Imports Autodesk.Revit.DB
 
-Module modImport
+Partial Module modImport
     ''' <summary>
     ''' Absolute tolerance shared by every IsEqual comparison, whether the values are lengths or dot
     ''' products.

@@ -1,5 +1,5 @@
 Imports Autodesk.Revit.DB
-Module modImport
+Partial Module modImport
     ''' <summary>
     ''' Answers every duplicate-family prompt with "continue loading", so a load never waits on the
     ''' user.

@@ -369,7 +369,7 @@ Partial Module modImport
     ''' Exact comparison with no tolerance, so a very small nonzero value still counts as a
     ''' load.
     ''' </summary>
-    Private Function PointLoadIsZeroMagnitude(ByVal aZENLELIXPointLoad As rvtPointLoads) As Boolean
+    Friend Function PointLoadIsZeroMagnitude(ByVal aZENLELIXPointLoad As rvtPointLoads) As Boolean
 
         If (aZENLELIXPointLoad.Fx = 0 AndAlso _
             aZENLELIXPointLoad.Fy = 0 AndAlso _
@@ -390,7 +390,7 @@ Partial Module modImport
     ''' <summary>
     ''' All twelve end values must be exactly zero.
     ''' </summary>
-    Private Function LineLoadIsZeroMagnitude(ByVal aZENLELIXLineLoad As rvtLineLoads) As Boolean
+    Friend Function LineLoadIsZeroMagnitude(ByVal aZENLELIXLineLoad As rvtLineLoads) As Boolean
 
         If (aZENLELIXLineLoad.Fxi = 0 AndAlso _
             aZENLELIXLineLoad.Fyi = 0 AndAlso _
@@ -673,7 +673,7 @@ Partial Module modImport
     ''' <summary>
     ''' Exact zero test on the three components.
     ''' </summary>
-    Private Function AreaLoadIsZeroMagnitude(ByVal aZENLELIXAreaLoad As rvtAreaLoads) As Boolean
+    Friend Function AreaLoadIsZeroMagnitude(ByVal aZENLELIXAreaLoad As rvtAreaLoads) As Boolean
 
         If (aZENLELIXAreaLoad.LoadX = 0 AndAlso _
             aZENLELIXAreaLoad.LoadY = 0 AndAlso _

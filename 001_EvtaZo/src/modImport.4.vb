@@ -254,7 +254,7 @@ Partial Module modImport
 
             ' Only version 3 passes True when choosing the section name.
             Dim isETABS As Boolean = EXRFileVersionNumber = 3
-            Dim zenlelixSectionName As String = ZENLELIXFloor.Section(isETABS)
+            Dim zenlelixSectionName As String = ZENLELIXFloor.Section.Name(isETABS)
             If ZENLELIXFloorSectionXRefrence.ContainsKey(zenlelixSectionName) Then _
                             zenlelixSectionName = ZENLELIXFloorSectionXRefrence(zenlelixSectionName)
             Dim revitSectionName As String = revitfloor.FloorType.Name

@@ -237,7 +237,7 @@ Partial Module modImport
         End If
     End Sub
 
-    Private Function AddOneZENLELIXPointLoad(ByVal ZENLELIXPointLoad As modVer3.rvtPointLoads) As ElementId
+    Friend Function AddOneZENLELIXPointLoad(ByVal ZENLELIXPointLoad As modVer3.rvtPointLoads) As ElementId
         Try
             Dim adskLoadCaseId As ElementId = FindLoadCaseIdFromName(ZENLELIXPointLoad.LoadCaseName)
             Dim newPointLoad As PointLoad

@@ -20,7 +20,7 @@ Partial Module modImport
 
 #Region "Import ETABS Information"
 
-    Private Function AddOneZENLELIXLineLoad(ZENLELIXLineLoad As rvtLineLoads) As ElementId
+    Friend Function AddOneZENLELIXLineLoad(ZENLELIXLineLoad As rvtLineLoads) As ElementId
         Try
             Dim loadcaseid As ElementId = FindLoadCaseIdFromName(ZENLELIXLineLoad.LoadCaseName)
 
