@@ -26,6 +26,8 @@ Friend Class ETABsExportNewModelForm
         '
         'ETABsExportNewModelForm
         '
+        ' Text before ClientSize: Mono sizes a form without control box by its caption.
+        Me.Text = "Status"
         Me.ClientSize = New System.Drawing.Size(424, 80)
         Me.ControlBox = False
         Me.Controls.Add(Me.lbl)
@@ -33,7 +35,6 @@ Friend Class ETABsExportNewModelForm
         Me.Name = "ETABsExportNewModelForm"
         Me.ShowInTaskbar = False
         Me.StartPosition = FormStartPosition.CenterScreen
-        Me.Text = "Status"
         Me.ResumeLayout(False)
     End Sub
 

@@ -36,13 +36,13 @@ Friend Class FrmStatus
         Me.lstActivity.IntegralHeight = False
         Me.lstActivity.Location = New System.Drawing.Point(12, 12)
         Me.lstActivity.Name = "lstActivity"
-        Me.lstActivity.Size = New System.Drawing.Size(460, 300)
+        Me.lstActivity.Size = New System.Drawing.Size(460, 360)
         Me.lstActivity.TabIndex = 0
         '
         'btnCancel
         '
         Me.btnCancel.Anchor = CType(AnchorStyles.Bottom Or AnchorStyles.Right, AnchorStyles)
-        Me.btnCancel.Location = New System.Drawing.Point(397, 322)
+        Me.btnCancel.Location = New System.Drawing.Point(397, 382)
         Me.btnCancel.Name = "btnCancel"
         Me.btnCancel.Size = New System.Drawing.Size(75, 25)
         Me.btnCancel.TabIndex = 1
@@ -51,7 +51,9 @@ Friend Class FrmStatus
         'FrmStatus
         '
         Me.CancelButton = Me.btnCancel
-        Me.ClientSize = New System.Drawing.Size(484, 359)
+        ' Text before ClientSize: Mono sizes a form without control box by its caption.
+        Me.Text = "Status"
+        Me.ClientSize = New System.Drawing.Size(484, 419)
         Me.ControlBox = False
         Me.Controls.Add(Me.lstActivity)
         Me.Controls.Add(Me.btnCancel)
@@ -59,7 +61,6 @@ Friend Class FrmStatus
         Me.Name = "FrmStatus"
         Me.ShowInTaskbar = False
         Me.StartPosition = FormStartPosition.CenterScreen
-        Me.Text = "Status"
         Me.ResumeLayout(False)
     End Sub
 

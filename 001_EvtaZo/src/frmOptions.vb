@@ -39,11 +39,11 @@ Friend Class frmOptions
         Me.gbxObjects = New System.Windows.Forms.GroupBox()
         Me.chkWalls = NewCheck("Walls", 0)
         Me.chkWallReinforcements = NewCheck("Wall reinforcement", 1)
-        Me.chkGrids = NewCheck("Grids", 2)
-        Me.chkFrames = NewCheck("Frames", 3)
-        Me.chkFrameReinforcements = NewCheck("Frame reinforcement", 4)
-        Me.chkFloors = NewCheck("Floors", 5)
-        Me.chkFloorReinforcements = NewCheck("Floor reinforcement", 6)
+        Me.chkFrames = NewCheck("Frames", 2)
+        Me.chkFrameReinforcements = NewCheck("Frame reinforcement", 3)
+        Me.chkFloors = NewCheck("Floors", 4)
+        Me.chkFloorReinforcements = NewCheck("Floor reinforcement", 5)
+        Me.chkGrids = NewCheck("Grids", 6)
         Me.chkFootings = NewCheck("Footings", 7)
         Me.chkLoadCombos = NewCheck("Load combinations", 8)
         Me.chkPointLoads = NewCheck("Point loads", 9)
@@ -59,7 +59,7 @@ Friend Class frmOptions
         '
         'gbxObjects
         '
-        Me.gbxObjects.Controls.AddRange(New System.Windows.Forms.Control() {Me.chkWalls, Me.chkWallReinforcements, Me.chkGrids, Me.chkFrames, Me.chkFrameReinforcements, Me.chkFloors, Me.chkFloorReinforcements, Me.chkFootings, Me.chkLoadCombos, Me.chkPointLoads, Me.chkLineLoads, Me.chkAreaLoads})
+        Me.gbxObjects.Controls.AddRange(New System.Windows.Forms.Control() {Me.chkWalls, Me.chkWallReinforcements, Me.chkFrames, Me.chkFrameReinforcements, Me.chkFloors, Me.chkFloorReinforcements, Me.chkGrids, Me.chkFootings, Me.chkLoadCombos, Me.chkPointLoads, Me.chkLineLoads, Me.chkAreaLoads})
         Me.gbxObjects.Location = New System.Drawing.Point(12, 12)
         Me.gbxObjects.Name = "gbxObjects"
         Me.gbxObjects.Size = New System.Drawing.Size(360, 176)

@@ -54,8 +54,8 @@ Friend Class frmUpdate
         Me.chkLineLoads = NewCheck("Line loads", 7)
         Me.chkAreaLoads = NewCheck("Area loads", 8)
         Me.gbxUpdate = New System.Windows.Forms.GroupBox()
-        Me.chkGeometry = NewCheck("Geometry (locations, releases)", 0)
-        Me.chkDesigns = NewCheck("Designs (sections, magnitudes)", 1)
+        Me.chkGeometry = NewCheck("Locations and releases", 0)
+        Me.chkDesigns = NewCheck("Designs and magnitudes", 1)
         Me.chkSelection = New System.Windows.Forms.CheckBox()
         Me.lblTypes = New System.Windows.Forms.Label()
         Me.lvwTypes = New System.Windows.Forms.ListView()
@@ -95,26 +95,26 @@ Friend Class frmUpdate
         '
         Me.lblTypes.Location = New System.Drawing.Point(220, 12)
         Me.lblTypes.Name = "lblTypes"
-        Me.lblTypes.Size = New System.Drawing.Size(452, 18)
+        Me.lblTypes.Size = New System.Drawing.Size(528, 18)
         Me.lblTypes.Text = "Frame sections and the Revit family types they map to:"
         '
         'lvwTypes
         '
-        Me.lvwTypes.Columns.Add("Section", 110)
-        Me.lvwTypes.Columns.Add("Member", 60)
-        Me.lvwTypes.Columns.Add("Family", 150)
-        Me.lvwTypes.Columns.Add("Type", 70)
-        Me.lvwTypes.Columns.Add("Source", 58)
+        Me.lvwTypes.Columns.Add("Section", 100)
+        Me.lvwTypes.Columns.Add("Member", 56)
+        Me.lvwTypes.Columns.Add("Family", 200)
+        Me.lvwTypes.Columns.Add("Type", 96)
+        Me.lvwTypes.Columns.Add("Source", 64)
         Me.lvwTypes.FullRowSelect = True
         Me.lvwTypes.Location = New System.Drawing.Point(220, 32)
         Me.lvwTypes.Name = "lvwTypes"
-        Me.lvwTypes.Size = New System.Drawing.Size(452, 339)
+        Me.lvwTypes.Size = New System.Drawing.Size(528, 339)
         Me.lvwTypes.TabIndex = 3
         Me.lvwTypes.View = System.Windows.Forms.View.Details
         '
         'btnOK
         '
-        Me.btnOK.Location = New System.Drawing.Point(516, 383)
+        Me.btnOK.Location = New System.Drawing.Point(592, 383)
         Me.btnOK.Name = "btnOK"
         Me.btnOK.Size = New System.Drawing.Size(75, 25)
         Me.btnOK.TabIndex = 4
@@ -122,7 +122,7 @@ Friend Class frmUpdate
         '
         'btnCancel
         '
-        Me.btnCancel.Location = New System.Drawing.Point(597, 383)
+        Me.btnCancel.Location = New System.Drawing.Point(673, 383)
         Me.btnCancel.Name = "btnCancel"
         Me.btnCancel.Size = New System.Drawing.Size(75, 25)
         Me.btnCancel.TabIndex = 5
@@ -132,7 +132,7 @@ Friend Class frmUpdate
         '
         Me.AcceptButton = Me.btnOK
         Me.CancelButton = Me.btnCancel
-        Me.ClientSize = New System.Drawing.Size(684, 420)
+        Me.ClientSize = New System.Drawing.Size(760, 420)
         Me.Controls.AddRange(New System.Windows.Forms.Control() {Me.gbxObjects, Me.gbxUpdate, Me.chkSelection, Me.lblTypes, Me.lvwTypes, Me.btnOK, Me.btnCancel})
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
         Me.MaximizeBox = False

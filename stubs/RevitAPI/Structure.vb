@@ -431,6 +431,10 @@ Namespace Autodesk.Revit.DB.Structure
 
         Public Property BarDiameter As Double
 
+        Public Shared Function Create(document As Document) As RebarBarType
+            Return New RebarBarType(document) With {.Name = "Bar", .BarDiameter = 0.0625}
+        End Function
+
         Friend Overrides Function NewOfSameKind() As ElementType
             Return New RebarBarType(Document) With {.BarDiameter = BarDiameter}
         End Function

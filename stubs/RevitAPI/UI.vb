@@ -26,7 +26,7 @@ Namespace Autodesk.Revit.ApplicationServices
         ''' <summary>Folder "Library" next to RevitAPI.dll, else up the tree (stubs/RevitAPI/Library).</summary>
         Friend Shared ReadOnly Property LibraryFolder As String
             Get
-                Dim d = IO.Path.GetDirectoryName(GetType(Application).Assembly.Location)
+                Dim d = IO.Path.GetDirectoryName(New Uri(GetType(Application).Assembly.CodeBase).LocalPath)
                 While d IsNot Nothing
                     If IO.Directory.Exists(IO.Path.Combine(d, "Library")) Then Return IO.Path.Combine(d, "Library")
                     If IO.Directory.Exists(IO.Path.Combine(d, "stubs", "RevitAPI", "Library")) Then Return IO.Path.Combine(d, "stubs", "RevitAPI", "Library")
