@@ -12,9 +12,12 @@ Public Class ManifestTests
     <Fact>
     Public Sub WritesFourCommandsOfTheInstallFolder()
         Dim root = Path.Combine(Path.GetTempPath(), "Evta Install")
+        Dim manifest = Path.Combine(AddinFolder, "ZenleLixXRevit.addin")
+        Dim installed = If(File.Exists(manifest), File.ReadAllBytes(manifest), Nothing)
         XMLPlugInFile.modMain.Main(New String() {Path.Combine(Path.GetTempPath(), "Evta"), "Install\"})
 
-        Dim doc = XDocument.Parse(File.ReadAllText(Path.Combine(AddinFolder, "ZenleLixXRevit.addin")))
+        Dim doc = XDocument.Parse(File.ReadAllText(manifest))
+        If installed IsNot Nothing Then File.WriteAllBytes(manifest, installed)
         Dim addins = doc.Root.Elements("AddIn").ToList()
         Assert.Equal(4, addins.Count)
         Assert.All(addins, Sub(a) Assert.Equal(root & "\EvtaZo.dll", a.Element("Assembly").Value))
