@@ -75,6 +75,8 @@ Friend Class FrmStatus
             lstActivity.Items.Add("")
             Dim nOpenings, nColumns, nBeams, nBraces As Integer
             FindNumberOfEntities(mElements, MaxRevitLevels, MaxRevitGrids, MaxRevitWalls, MaxRevitWallReinforcements, MaxRevitFloors, MaxRevitFloorReinforcements, nOpenings, MaxRevitLines, MaxRevitFrameReinforcements, nColumns, nBeams, nBraces, MaxRevitFootings, MaxRevitLoadCases, MaxRevitLoadCombos, MaxRevitPointLoads, MaxRevitLineLoads, MaxRevitAreaLoads, MaxRevitMaterials)
+            ' Openings are stored among the floors (ExportOneOpening), so the floors get room for them.
+            MaxRevitFloors += nOpenings
             ' A selection without levels or load cases gets all of the project's (see the end of
             ' FillDataFromRevitApplication), so room is made for them.
             If DoRevitSelectedItemsOnly And Not mUpdateEtabsModel Then

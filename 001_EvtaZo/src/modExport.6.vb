@@ -357,6 +357,7 @@ Partial Module modExport
                         .GUIDS.SAFEGUID = safeGUID
                         .ID = Open.Id.IntegerValue
                         .Name = Open.Name
+                        .IsOpening = True
 
                         .Depth = 0.0
                         .Width = 0.0

@@ -275,12 +275,13 @@ Namespace Autodesk.Revit.DB
 
         Private ReadOnly m_FromProfile As Boolean
 
-        ''' <summary>Rectangle (or arc band) from the location curve up by the wall's height.</summary>
+        ''' <summary>Rectangle (or arc band) from the location curve up by the wall's height, its curves head to tail.</summary>
         Private Function RectOutline() As IList(Of Curve)
             Dim c = CType(Location, LocationCurve).Curve
             Dim up = Transform.CreateTranslation(New XYZ(0, 0, Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM).AsDouble()))
             Dim p0 = c.GetEndPoint(0), p1 = c.GetEndPoint(1)
-            Return {c, Line.CreateBound(p1, up.OfPoint(p1)), c.CreateTransformed(up), Line.CreateBound(up.OfPoint(p0), p0)}
+            Dim top As Curve = If(TypeOf c Is Arc, CType(Arc.Create(up.OfPoint(p1), up.OfPoint(p0), up.OfPoint(c.Evaluate(0.5, True))), Curve), Line.CreateBound(up.OfPoint(p1), up.OfPoint(p0)))
+            Return {c, Line.CreateBound(p1, up.OfPoint(p1)), top, Line.CreateBound(up.OfPoint(p0), p0)}
         End Function
 
         ''' <summary>The analytical outline of a wall made from a curve follows its line and height.</summary>

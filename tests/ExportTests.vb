@@ -1,0 +1,181 @@
+Option Explicit On
+
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.DB.Structure
+Imports Autodesk.Revit.UI
+Imports EvtaZo
+
+''' <summary>
+''' Issue 11: J2 (RevitExportCommand) and J3 (ExportModelCommand) from behind the licence check: options dialog (OK),
+''' status pass, the model's Set* and the .EXR file, read back with OpenAutoDeskModel.
+''' </summary>
+Public Class ExportTests
+
+    ''' <summary>One kip (per foot, per square foot) in the host's internal units.</summary>
+    Private Const Kip As Double = 4448.22162 * 3.28084
+
+    ''' <summary>Two levels, a grid, two concrete columns and a beam, a wall, a floor with an opening, a load case and a point, a line and an area load.</summary>
+    Private Shared Function BuildProject() As Document
+        Dim doc As New Document() With {.Title = "Frame", .PathName = Path.Combine(Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName, "Frame.rvt")}
+        Dim library = New Autodesk.Revit.ApplicationServices.Application().GetLibraryPaths().Values.First()
+        Dim l0 = Level.Create(doc, 0), l1 = Level.Create(doc, 12)
+        Grid.Create(doc, Line.CreateBound(New XYZ(0, -5, 0), New XYZ(0, 25, 0)))
+        Dim beamType As FamilySymbol = Nothing, columnType As FamilySymbol = Nothing
+        doc.LoadFamilySymbol(Path.Combine(library, "Structural Framing", "Concrete", "Concrete-Rectangular Beam.rfa"), "12 x 24", beamType)
+        doc.LoadFamilySymbol(Path.Combine(library, "Structural Columns", "Concrete", "Concrete-Rectangular-Column.rfa"), "18 x 24", columnType)
+        doc.Create.NewFamilyInstance(New XYZ(0, 0, 0), columnType, l0, StructuralType.Column)
+        doc.Create.NewFamilyInstance(New XYZ(20, 0, 0), columnType, l0, StructuralType.Column)
+        doc.Create.NewFamilyInstance(Line.CreateBound(New XYZ(0, 0, 12), New XYZ(20, 0, 12)), beamType, l1, StructuralType.Beam)
+        Wall.Create(doc, Line.CreateBound(New XYZ(0, 20, 0), New XYZ(20, 20, 0)), l0.Id, True)
+        Dim floorType = New FilteredElementCollector(doc).OfClass(GetType(FloorType)).Cast(Of FloorType)().First(Function(t) Not t.IsFoundationSlab)
+        Dim floor = doc.Create.NewFloor(Rectangle(0, 0, 20, 20, 12), floorType, l1, True)
+        doc.Create.NewOpening(floor, Rectangle(5, 5, 9, 8, 12), True)
+        LoadCase.Create(doc, "DL", LoadNature.Create(doc, "Dead").Id, LoadCaseCategory.Dead)
+        PointLoad.Create(doc, New XYZ(10, 0, 12), New XYZ(0, 0, -2 * Kip), XYZ.Zero, Nothing, Nothing)
+        LineLoad.Create(doc, New XYZ(0, 0, 12), New XYZ(20, 0, 12), New XYZ(0, 0, -0.5 * Kip), XYZ.Zero, Nothing, Nothing)
+        Dim outline As New CurveLoop()
+        For Each c In Rectangle(0, 0, 20, 20, 12)
+            outline.Append(c)
+        Next
+        AreaLoad.Create(doc, {outline}, New XYZ(0, 0, -0.1 * Kip), ElementId.InvalidElementId)
+        Return doc
+    End Function
+
+    Private Shared Function Rectangle(x0 As Double, y0 As Double, x1 As Double, y1 As Double, z As Double) As CurveArray
+        Dim pts = {New XYZ(x0, y0, z), New XYZ(x1, y0, z), New XYZ(x1, y1, z), New XYZ(x0, y1, z)}
+        Dim curves As New CurveArray()
+        For i = 0 To 3
+            curves.Append(Line.CreateBound(pts(i), pts((i + 1) Mod 4)))
+        Next
+        Return curves
+    End Function
+
+    Private Shared Function Ids(Of T As Element)(doc As Document) As List(Of ElementId)
+        Return New FilteredElementCollector(doc).OfClass(GetType(T)).ToElementIds().ToList()
+    End Function
+
+    ''' <summary>
+    ''' The command's steps after its licence check, in its order: RevitExportCommand, or ExportModelCommand when updating.
+    ''' The user presses OK in the options dialog and saves to the name the save dialog suggests; returns the file read back.
+    ''' </summary>
+    Private Shared Function Export(doc As Document, updating As Boolean, ParamArray selected() As ElementId) As S_AutoDeskModel
+        Dim commandData As New ExternalCommandData(New UIApplication(doc))
+        commandData.Application.ActiveUIDocument.Selection.SetElementIds(selected)
+        Dim exrFile = Path.ChangeExtension(doc.PathName, "exr")
+        Using driver As New DialogDriver(Sub(f) If TypeOf f Is frmOptions Then CType(f, frmOptions).btnOK.PerformClick())
+            RevitDBUtils.SharedFileDefined = False
+            FormCancelled = False
+            SetRevitApplication(commandData.Application)
+            Assert.True(CheckMatchingRevitVersion(commandData))
+            Assert.True(InitializeInternationalToEnglishFamilyAndParameterDictionary())
+            Dim model As New S_AutoDeskModel
+            model.Initialize()
+            Dim curModelPath = doc.PathName
+            Dim allElements = RevitDBUtils.GetAllElements(False)
+            Dim selectedElements = RevitDBUtils.GetAllElements(True)
+            DoRevitSelectedItemsOnly = updating AndAlso selectedElements.Count > 0
+            Using group As New TransactionGroup(doc)
+                Assert.Equal(TransactionStatus.Started, group.Start("Starting export to .EXR file"))
+                Dim t As New Transaction(doc, "Starting Autodesk REX API")
+                t.Start()
+                oForm = New frmOptions
+                oForm.mAllElements = allElements
+                oForm.mSelectedElements = selectedElements
+                oForm.chkSelection.Checked = DoRevitSelectedItemsOnly
+                oForm.chkSelection.Enabled = selectedElements.Count > 0
+                oForm.ShowDialog()
+                oForm.Dispose()
+                Assert.False(FormCancelled)
+                LogFileName = Path.ChangeExtension(curModelPath, "EXRlog")
+                OpenLogFile(Nothing, curModelPath, If(updating, "exported to update ETABS, SAFE, or SAP20000 model", "exported as new ETABS, SAFE, or SAP20000 model"))
+                OpenXMLFile()
+                sForm = New FrmStatus
+                sForm.mDoingImport = False
+                sForm.mUpdateEtabsModel = updating
+                sForm.mElements = If(DoRevitSelectedItemsOnly, selectedElements, allElements)
+                sForm.m_AutodeskModel = model
+                sForm.ShowDialog()
+                sForm.Dispose()
+                Assert.False(FormCancelled)
+                ConvertForceUnitsToKipAndFt()
+                t.Commit()
+            End Using
+            model.VersionNo = If(ExportLegacyEXR, 3, 8)
+            model.Version = "2020.0"
+            model.IsRevitModelAvailable = True
+            model.ModelAvailable = True
+            model.IsUpdatingETABSModel = updating
+            model.SelectedObjectsOnly = DoRevitSelectedItemsOnly
+            model.RevitProjectForceDut = doc.GetUnits().GetFormatOptions(UnitType.UT_Force).DisplayUnits
+            model.SetRevitLevels(NumberRevitProjectLevels, RevitProjectLevels, model.RevitProjectForceDut, doc.Title)
+            model.SetRevitLines(NumberRevitProjectLines, RevitProjectLines)
+            model.SetRevitWalls(NumberRevitProjectWalls, RevitProjectWalls)
+            model.SetRevitGrids(NumberRevitProjectGrids, RevitProjectGrids)
+            model.SetRevitFloors(NumberRevitProjectFloors, RevitProjectFloors)
+            model.SetRevitFootings(NumberRevitProjectFootings, RevitProjectFootings)
+            model.SetRevitArcs(NumberRevitProjectArcs, RevitProjectArcs)
+            model.SetRevitMaterials(NumberRevitProjectMaterials, RevitProjectMaterials)
+            model.SetRevitLoadCases(NumberRevitProjectLoadCases, RevitProjectLoadCases)
+            model.SetRevitLoadCombos(NumberRevitProjectLoadCombos, RevitProjectLoadCombos)
+            model.SetRevitPointLoads(NumberRevitProjectPointLoads, RevitProjectPointLoads)
+            model.SetRevitLineLoads(NumberRevitProjectLineLoads, RevitProjectLineLoads)
+            model.SetRevitAreaLoads(NumberRevitProjectAreaLoads, RevitProjectAreaLoads)
+            SaveAutoDeskModel(model, exrFile, ExportLegacyEXR)
+            CloseLogFile()
+            WriteXMLElements()
+            CloseXMLFile()
+            Assert.Empty(driver.Messages)
+        End Using
+        Assert.DoesNotContain("Warning", File.ReadAllText(Path.ChangeExtension(doc.PathName, "EXRlog")))
+        Dim back As New S_AutoDeskModel
+        Assert.True(OpenAutoDeskModel(back, exrFile))
+        Return back
+    End Function
+
+    <Fact>
+    Public Sub NewModelExportWritesTheProject()
+        Dim m = Export(BuildProject(), False)
+        Assert.False(m.IsUpdatingETABSModel)
+        Assert.Equal({0.0, 12.0}, m.RevitLevels.Skip(1).Select(Function(l) l.Elevation))
+        Assert.Equal(1, m.NumberRevitGrids)
+        Assert.Equal(25.0, m.RevitGrids(1).EndPointY)
+        Assert.Equal(3, m.NumberRevitLines)
+        Dim beam = m.RevitLines(3)
+        Assert.Equal({0.0, 0.0, 12.0, 20.0, 0.0, 12.0}, {beam.x1, beam.y1, beam.z1, beam.x2, beam.y2, beam.z2})
+        Assert.Equal("12 x 24", beam.Section.Name)
+        Assert.Equal({0.0, 0.0, 0.0, 0.0, 0.0, 12.0}, {m.RevitLines(1).x1, m.RevitLines(1).y1, m.RevitLines(1).z1, m.RevitLines(1).x2, m.RevitLines(1).y2, m.RevitLines(1).z2})
+        Assert.Equal("18 x 24", m.RevitLines(1).Section.Name)
+        Assert.Equal("Concrete", m.RevitMaterials(beam.Section.MatNo).MaterialName)
+        Assert.Equal(1, m.NumberRevitWalls)
+        Dim wall = m.RevitWalls(1).Areas(1)
+        Assert.Equal(8 / 12, m.RevitWalls(1).Thickness, 6)
+        Assert.Equal({0.0, 20.0, 20.0, 20.0, 20.0, 0.0, 0.0, 0.0}, wall.Ptx.Skip(1))
+        Assert.Equal({0.0, 0.0, 0.0, 10.0, 10.0, 10.0, 10.0, 0.0}, wall.Ptz.Skip(1))
+        Assert.Equal(2, m.NumberRevitFloors)
+        Dim floor = m.RevitFloors(1), opening = m.RevitFloors(2)
+        Assert.Equal(400.0, floor.Length, 6)
+        Assert.Equal({0.0, 20.0, 20.0, 0.0}, floor.X.Skip(1))
+        Assert.True(opening.IsOpening)
+        Assert.Equal({5.0, 9.0, 9.0, 5.0}, opening.X.Skip(1).Take(4))
+        Assert.Equal({5.0, 5.0, 8.0, 8.0}, opening.Y.Skip(1).Take(4))
+        Assert.Equal({"DL"}, m.RevitLoadCases.Skip(1).Select(Function(c) c.Name))
+        Assert.Equal(-2.0, m.RevitPointLoads(1).Fz, 6)
+        Assert.Equal(10.0, m.RevitPointLoads(1).X)
+        Assert.Equal(-0.5, m.RevitLineLoads(1).Fzj, 6)
+        Assert.Equal(1, m.NumberRevitAreaLoads)
+        Assert.Equal("DL", m.RevitAreaLoads(1).LoadCaseName)
+        Assert.Equal(-0.1, m.RevitAreaLoads(1).LoadZ, 6)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateExportWritesOnlyTheSelection()
+        Dim doc = BuildProject()
+        Dim m = Export(doc, True, Ids(Of Wall)(doc).Concat(Ids(Of PointLoad)(doc)).ToArray())
+        Assert.True(m.IsUpdatingETABSModel)
+        Assert.True(m.SelectedObjectsOnly)
+        Assert.Equal(0, m.NumberRevitLevels)
+        Assert.Equal(1, m.NumberRevitWalls)
+        Assert.Equal(1, m.NumberRevitPointLoads)
+        Assert.Equal(0, m.NumberRevitLines + m.NumberRevitFloors + m.NumberRevitGrids + m.NumberRevitLoadCases + m.NumberRevitLineLoads + m.NumberRevitAreaLoads)
+    End Sub
+End Class
