@@ -15,7 +15,7 @@ Public Class ExportTests
     Private Const Kip As Double = 4448.22162 * 3.28084
 
     ''' <summary>Two levels, a grid, two concrete columns and a beam, a wall, a floor with an opening, a load case and a point, a line and an area load.</summary>
-    Private Shared Function BuildProject() As Document
+    Friend Shared Function BuildProject() As Document
         Dim doc As New Document() With {.Title = "Frame", .PathName = Path.Combine(Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName, "Frame.rvt")}
         Dim library = New Autodesk.Revit.ApplicationServices.Application().GetLibraryPaths().Values.First()
         Dim l0 = Level.Create(doc, 0), l1 = Level.Create(doc, 12)
@@ -41,7 +41,7 @@ Public Class ExportTests
         Return doc
     End Function
 
-    Private Shared Function Rectangle(x0 As Double, y0 As Double, x1 As Double, y1 As Double, z As Double) As CurveArray
+    Friend Shared Function Rectangle(x0 As Double, y0 As Double, x1 As Double, y1 As Double, z As Double) As CurveArray
         Dim pts = {New XYZ(x0, y0, z), New XYZ(x1, y0, z), New XYZ(x1, y1, z), New XYZ(x0, y1, z)}
         Dim curves As New CurveArray()
         For i = 0 To 3
@@ -50,7 +50,7 @@ Public Class ExportTests
         Return curves
     End Function
 
-    Private Shared Function Ids(Of T As Element)(doc As Document) As List(Of ElementId)
+    Friend Shared Function Ids(Of T As Element)(doc As Document) As List(Of ElementId)
         Return New FilteredElementCollector(doc).OfClass(GetType(T)).ToElementIds().ToList()
     End Function
 
@@ -58,7 +58,7 @@ Public Class ExportTests
     ''' The command's steps after its licence check, in its order: RevitExportCommand, or ExportModelCommand when updating.
     ''' The user presses OK in the options dialog and saves to the name the save dialog suggests; returns the file read back.
     ''' </summary>
-    Private Shared Function Export(doc As Document, updating As Boolean, ParamArray selected() As ElementId) As S_AutoDeskModel
+    Friend Shared Function Export(doc As Document, updating As Boolean, ParamArray selected() As ElementId) As S_AutoDeskModel
         Dim commandData As New ExternalCommandData(New UIApplication(doc))
         commandData.Application.ActiveUIDocument.Selection.SetElementIds(selected)
         Dim exrFile = Path.ChangeExtension(doc.PathName, "exr")

@@ -476,6 +476,7 @@ Partial Module modExport
                     .GUIDS.RevitGUID = familyInstance.UniqueId
                     .ID = familyInstance.Id.IntegerValue
                     .Name = familyInstance.Symbol.Name
+                    .LineType = If(stuType = StructuralType.Column, 1, If(stuType = StructuralType.Beam, 2, If(stuType = StructuralType.Brace, 3, 0)))
                     .GUIDS.ETABSGUID = Guid
                     .GUIDS.SAP2000GUID = ETABSSAPGUID
                     .GUIDS.SAFEGUID = SAFEGUID

@@ -66,17 +66,9 @@ Partial Module modImportNew
                 If hookType IsNot Nothing Then ProjectRebarHookTypes(hookType.Name) = hookType
             Next
 
-            ' The type mappings are kept from one import to the next; they seed the mapping dialog.
-            If SelectedColumnTypes Is Nothing Then SelectedColumnTypes = New SortedDictionary(Of String, PairStrings)(StringComparer.OrdinalIgnoreCase)
-            If SelectedBeamTypes Is Nothing Then SelectedBeamTypes = New SortedDictionary(Of String, PairStrings)(StringComparer.OrdinalIgnoreCase)
-            If SelectedBraceTypes Is Nothing Then SelectedBraceTypes = New SortedDictionary(Of String, PairStrings)(StringComparer.OrdinalIgnoreCase)
-            If SelectedPrecastSlabBeamTypes Is Nothing Then SelectedPrecastSlabBeamTypes = New SortedDictionary(Of String, PairStrings)(StringComparer.OrdinalIgnoreCase)
-
             RevitDBUtils.GetProjectFloorTypes()
             RevitDBUtils.GetProjectWallTypes()
 
-            If ColumnFamilyFilenames Is Nothing Then ColumnFamilyFilenames = New SortedDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-            If FramingFamilyFilenames Is Nothing Then FramingFamilyFilenames = New SortedDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             RevitDBUtils.ImportSetLibraryPath(pApplication.Application)
             RevitDBUtils.GetColumnFamilyNamesInLibrary()
             RevitDBUtils.GetFramingFamilyNamesInLibrary()
@@ -204,49 +196,43 @@ Partial Module modImportNew
     End Sub
 
     ''' <summary>
-    ''' Writes the model values back through the parameters that the export reads
-    ''' (ExportOneMaterialFromRevitMaterialParameters), undoing its unit factors. Read-only or
-    ''' missing parameters are skipped.
+    ''' Gives the material a structural asset with the model values, undoing the unit factors of
+    ''' the export (ExportOneMaterialFromRevitMaterial); an asset it already has is replaced.
     ''' </summary>
     Private Sub SetOneMaterialProperties(ByVal mat As Material, ByVal zMat As modVer3.rvtMaterials)
-        Dim changed As Boolean
         Dim matClass As StructuralAssetClass = If(zMat.MaterialType = 2, StructuralAssetClass.Metal, If(zMat.MaterialType = 1, StructuralAssetClass.Concrete, StructuralAssetClass.Generic))
-        RevitDBUtils.SetIntegerParameter(mat, BuiltInParameter.PHY_MATERIAL_PARAM_CLASS, CInt(matClass), changed)
-        RevitDBUtils.SetIntegerParameter(mat, BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_BEHAVIOR, zMat.Behaviour, changed)
-        Dim values As New Dictionary(Of BuiltInParameter, Double)
-        If zMat.Behaviour = 0 Then
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MODULUS_OF_ELASTICITY) = zMat.YoungsModulus(1) / ToMetricStress
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_POISSONS_RATIO) = zMat.PoissonModulus(1)
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_MODULUS) = zMat.ShearModulus(1) / ToMetricStress
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_COEFFICIENT_OF_THERMAL_EXPANSION) = zMat.ThermalExpCoeff(1) * 9 / 5
-        Else
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MODULUS_OF_ELASTICITY_X) = zMat.YoungsModulus(1) / ToMetricStress
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MODULUS_OF_ELASTICITY_Y) = zMat.YoungsModulus(2) / ToMetricStress
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MODULUS_OF_ELASTICITY_Z) = zMat.YoungsModulus(3) / ToMetricStress
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_POISSONS_RATIO_X) = zMat.PoissonModulus(1)
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_POISSONS_RATIO_Y) = zMat.PoissonModulus(2)
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_POISSONS_RATIO_Z) = zMat.PoissonModulus(3)
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_MODULUS_X) = zMat.ShearModulus(1) / ToMetricStress
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_MODULUS_Y) = zMat.ShearModulus(2) / ToMetricStress
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_MODULUS_Z) = zMat.ShearModulus(3) / ToMetricStress
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_COEFFICIENT_OF_THERMAL_EXPANSION_X) = zMat.ThermalExpCoeff(1) * 9 / 5
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_COEFFICIENT_OF_THERMAL_EXPANSION_Y) = zMat.ThermalExpCoeff(2) * 9 / 5
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_COEFFICIENT_OF_THERMAL_EXPANSION_Z) = zMat.ThermalExpCoeff(3) * 9 / 5
-        End If
-        values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_DENSITY) = zMat.UnitWeight / ToMetricUnitWeight
+        Dim sa As New StructuralAsset(zMat.MaterialName, matClass)
+        sa.Behavior = CType(zMat.Behaviour, StructuralBehavior)
+        sa.YoungModulus = New XYZ(zMat.YoungsModulus(1), zMat.YoungsModulus(2), zMat.YoungsModulus(3)) * (1 / ToMetricStress)
+        sa.PoissonRatio = New XYZ(zMat.PoissonModulus(1), zMat.PoissonModulus(2), zMat.PoissonModulus(3))
+        sa.ShearModulus = New XYZ(zMat.ShearModulus(1), zMat.ShearModulus(2), zMat.ShearModulus(3)) * (1 / ToMetricStress)
+        sa.ThermalExpansionCoefficient = New XYZ(zMat.ThermalExpCoeff(1), zMat.ThermalExpCoeff(2), zMat.ThermalExpCoeff(3)) * (9 / 5)
+        sa.Density = zMat.UnitWeight / (ToMetricUnitWeight * GravityAcceleration)
         If matClass = StructuralAssetClass.Concrete Then
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_CONCRETE_COMPRESSION) = zMat.ConcreteCompression / ToMetricStress
+            sa.ConcreteBendingReinforcement = zMat.BendingReinforcement / ToMetricStress
+            sa.ConcreteShearReinforcement = zMat.ShearReinforcement / ToMetricStress
+            sa.ConcreteCompression = zMat.ConcreteCompression / ToMetricStress
+            sa.Lightweight = zMat.ConcreteLightWeight <> 0
+            sa.ConcreteShearStrengthReduction = zMat.ConcreteShearStrengthReduction
         Else
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_YIELD_STRESS_METAL) = zMat.SteelMinimumYieldStress / ToMetricStress
-            values(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_TENSILE_STRESS_METAL) = zMat.SteelMinimumTensileStrength / ToMetricStress
+            sa.MinimumYieldStress = zMat.SteelMinimumYieldStress / ToMetricStress
+            sa.MinimumTensileStrength = zMat.SteelMinimumTensileStrength / ToMetricStress
+            If matClass = StructuralAssetClass.Metal Then
+                sa.MetalReductionFactor = zMat.SteelReductionFactor
+                sa.MetalResistanceCalculationStrength = zMat.ResistanceCalcStrength
+            End If
         End If
-        For Each kvp As KeyValuePair(Of BuiltInParameter, Double) In values
-            RevitDBUtils.SetDoubleParameter(mat, kvp.Key, kvp.Value, 0.000001, changed)
-        Next
+        Dim psE As PropertySetElement = RetrieveMaterialPropertySetElement(mat)
+        If psE Is Nothing Then
+            mat.StructuralAssetId = PropertySetElement.Create(pApplication.ActiveUIDocument.Document, sa).Id
+        Else
+            psE.SetStructuralAsset(sa)
+        End If
     End Sub
 
     ''' <summary>
     ''' Floor types for the model's composite deck sections, made from the default deck type.
+    ''' Existing types are left as they are, as in an update.
     ''' </summary>
     Friend Sub ImportGetZENLELIXFloorCompositeDecks(ByVal AutoDeskModel As modVer3.S_AutoDeskModel)
         AddFloorSectionTypes(AutoDeskModel, True, True)
@@ -406,7 +392,7 @@ Partial Module modImportNew
     Private Sub AddFrameSectionTypes(ByVal sections As SortedDictionary(Of String, modVer3.rvtSection),
                                      ByVal selectedTypes As SortedDictionary(Of String, PairStrings),
                                      ByVal projectTypes As Dictionary(Of PairStrings, FamilySymbol), ByVal frameType As Integer)
-        If sections Is Nothing OrElse selectedTypes Is Nothing Then Return
+        If sections Is Nothing Then Return
         For Each sectionName As String In sections.Keys
             If Not selectedTypes.ContainsKey(sectionName) Then Continue For
             Dim pair As PairStrings = selectedTypes(sectionName)
@@ -501,8 +487,8 @@ Partial Module modImportNew
 
     ''' <summary>
     ''' Adds every line object as AddNewLines does: a column from the bottom line of its physical
-    ''' column with all the lines of it, beams and braces one line each. Lines lying inside another line object
-    ''' are left out. Returns the new element ids keyed by (first) line number.
+    ''' column with all its lines, beams and braces one line each. Lines lying inside another line
+    ''' object are left out. Returns the new element ids keyed by (first) line number.
     ''' </summary>
     Friend Function ImportAddZENLELIXLines(ByVal AutoDeskModel As modVer3.S_AutoDeskModel) As SortedDictionary(Of Integer, ElementId)
         ShowImportStep("Adding columns, beams and braces...")
