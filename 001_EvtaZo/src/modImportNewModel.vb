@@ -127,8 +127,8 @@ Partial Module modImportNew
     End Function
 
     ''' <summary>
-    ''' The import's single exit once the log and report are open. Each step has its own Try, as in
-    ''' OverAllGlobalError, because a caller may already have closed the files.
+    ''' The import's single exit once the log and report are open: closes the status window, the
+    ''' log and the report and releases the licence. A second call finds them closed already.
     ''' </summary>
     Friend Sub WrapUpEXRImport()
         If StatusForm IsNot Nothing AndAlso Not StatusForm.IsDisposed Then
@@ -136,22 +136,10 @@ Partial Module modImportNew
             StatusForm.Dispose()
         End If
         StatusForm = Nothing
-        Try
-            CloseLogFile()
-        Catch
-        End Try
-        Try
-            WriteXMLElements()
-        Catch
-        End Try
-        Try
-            CloseXMLFile()
-        Catch
-        End Try
-        Try
-            ReleaseLicense()
-        Catch
-        End Try
+        CloseLogFile()
+        WriteXMLElements()
+        CloseXMLFile()
+        ReleaseLicense()
     End Sub
 
     ''' <summary>
