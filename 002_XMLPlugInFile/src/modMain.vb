@@ -65,14 +65,14 @@ Module modMain
         Try
             ' The shared data folder is used so the manifest applies to every user on the machine.
             Dim RevitAddinFile As String = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-            Dim assemblycpath As String = intialpath
+            Dim assemblycpath As String = System.Security.SecurityElement.Escape(intialpath)
             ' This is checked on the base folder before the file name is appended, because
             ' DirectoryExists adds the add-in subfolder itself.
             If DirectoryExists(RevitAddinFile) Then
                 RevitAddinFile = RevitAddinFile + "\Autodesk\Revit\Addins\2020\ZenleLixXRevit.addin"
                 ' False overwrites any existing manifest, so rerunning setup replaces it instead
                 ' of appending duplicate entries.
-                Dim writer As New StreamWriter(Trim(RevitAddinFile), False, New UnicodeEncoding())
+                Dim writer As New StreamWriter(Trim(RevitAddinFile), False, New UTF8Encoding())
                 System.Console.WriteLine(" >>   " + RevitAddinFile)
 
 
