@@ -178,4 +178,41 @@ Public Class ExportTests
         Assert.Equal(1, m.NumberRevitPointLoads)
         Assert.Equal(0, m.NumberRevitLines + m.NumberRevitFloors + m.NumberRevitGrids + m.NumberRevitLoadCases + m.NumberRevitLineLoads + m.NumberRevitAreaLoads)
     End Sub
+
+    ''' <summary>A metal material without a structural asset (a wall's layer): its reduction factor has no unit.</summary>
+    <Fact>
+    Public Sub MetalWithoutAssetKeepsItsReductionFactor()
+        Dim doc = BuildProject()
+        Dim plate = CType(doc.GetElement(Material.Create(doc, "Plate")), Material)
+        plate.Parameter(BuiltInParameter.PHY_MATERIAL_PARAM_CLASS).Set(CInt(StructuralAssetClass.Metal))
+        plate.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_REDUCTION_FACTOR_METAL).Set(0.9)
+        Dim wallType = New FilteredElementCollector(doc).OfClass(GetType(WallType)).Cast(Of WallType)().First()
+        wallType.SetCompoundStructure(CompoundStructure.CreateSimpleCompoundStructure({New CompoundStructureLayer(8 / 12, MaterialFunctionAssignment.[Structure], plate.Id)}))
+        Dim m = Export(doc, False)
+        Dim plateNo = m.RevitMaterials.ToList().FindIndex(Function(x) x.MaterialName = "Plate")
+        Assert.Equal(2, m.RevitMaterials(plateNo).MaterialType)
+        Assert.Equal(0.9, m.RevitMaterials(plateNo).SteelReductionFactor, 6)
+    End Sub
+
+    ''' <summary>
+    ''' The thickest wall and floor layer has no material and the other layer's is Undefined: the layer takes the
+    ''' category's material, and that one is exported.
+    ''' </summary>
+    <Fact>
+    Public Sub LayerWithoutMaterialExportsTheCategoryMaterialItNames()
+        Dim doc = BuildProject()
+        Dim plain = Material.Create(doc, "Plain")
+        Dim wallType = New FilteredElementCollector(doc).OfClass(GetType(WallType)).Cast(Of HostObjAttributes)().First()
+        Dim floorType = New FilteredElementCollector(doc).OfClass(GetType(FloorType)).Cast(Of FloorType)().First(Function(t) Not t.IsFoundationSlab)
+        For Each t As HostObjAttributes In {wallType, floorType}
+            t.SetCompoundStructure(CompoundStructure.CreateSimpleCompoundStructure({New CompoundStructureLayer(0.5, MaterialFunctionAssignment.[Structure], ElementId.InvalidElementId),
+                                                                                    New CompoundStructureLayer(0.1, MaterialFunctionAssignment.Finish1, plain)}))
+            t.Category.Material = CType(doc.GetElement(Material.Create(doc, t.Category.Name)), Material)
+            t.Category.Material.StructuralAssetId = PropertySetElement.Create(doc, New StructuralAsset(t.Category.Name, StructuralAssetClass.Concrete)).Id
+        Next
+        Dim m = Export(doc, False)
+        Dim layers = {m.RevitWalls(1).Section.LayerMaterialID(1), m.RevitFloors(1).Section.LayerMaterialID(1)}
+        Assert.Equal({wallType.Category.Material.Id.IntegerValue, floorType.Category.Material.Id.IntegerValue}, layers)
+        Assert.Equal({"Walls", "Floors"}, layers.Select(Function(id) m.RevitMaterials.Take(m.NumberRevitMaterials + 1).FirstOrDefault(Function(x) x.ID = id).MaterialName))
+    End Sub
 End Class

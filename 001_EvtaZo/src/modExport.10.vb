@@ -409,7 +409,7 @@ Partial Module modExport
             outMaterial.BendingReinforcement = sa.ConcreteBendingReinforcement * 0.334554
             outMaterial.ShearReinforcement = sa.ConcreteShearReinforcement * 0.334554
             outMaterial.ConcreteCompression = sa.ConcreteCompression * 0.334554
-            outMaterial.ConcreteLightWeight = CInt(sa.Lightweight)
+            outMaterial.ConcreteLightWeight = If(sa.Lightweight, 1, 0)
             outMaterial.ConcreteShearStrengthReduction = sa.ConcreteShearStrengthReduction
         ElseIf materialType = StructuralAssetClass.Metal Or materialType = StructuralAssetClass.Generic Then
             outMaterial.SteelMinimumYieldStress = sa.MinimumYieldStress * 0.334554
@@ -502,7 +502,7 @@ Partial Module modExport
         SetDoubleFromParameter(outMaterial.SteelMinimumYieldStress, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_YIELD_STRESS_METAL), 0.334554)
         SetDoubleFromParameter(outMaterial.SteelMinimumTensileStrength, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_TENSILE_STRESS_METAL), 0.334554)
         SetDoubleFromParameter(outMaterial.SteelReductionFactor, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_REDUCTION_FACTOR_METAL),
-                               0.334554)
+                               1.0)
     End Sub
 
     ''' <summary>

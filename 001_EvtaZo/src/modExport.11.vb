@@ -41,6 +41,7 @@ Partial Module modExport
             End If
         Catch ex As Exception
             AddWarning(ex.Message, famInstance.Id.IntegerValue, " retrieve material properties")
+            Return Nothing
         End Try
         Return materialNo
     End Function

@@ -83,7 +83,7 @@ Partial Module modExport
                                 modLogFile.AddWarning("", Wallx.Id.IntegerValue, "Other material (by category) is assigned to wall")
                             End If
                             aRvtWall.Section.LayerMaterialID(I + 1) = mat.Id.IntegerValue
-                            ExportOneMaterialFromFloor(matidx)
+                            ExportOneMaterialFromFloor(mat.Id)
                             lyAreaOfInterest = True
                         End If
                     End If
@@ -225,7 +225,7 @@ Partial Module modExport
                                             modLogFile.AddWarning("", Floor.Id.IntegerValue, "Other material (by category) is assigned to floor")
                                         End If
                                         .Section.LayerMaterialID(I + 1) = mat.Id.IntegerValue
-                                        ExportOneMaterialFromFloor(matidx)
+                                        ExportOneMaterialFromFloor(mat.Id)
                                         lyAreaOfInterest = True
                                     End If
                                 End If
