@@ -178,4 +178,59 @@ Public Class ExportTests
         Assert.Equal(1, m.NumberRevitPointLoads)
         Assert.Equal(0, m.NumberRevitLines + m.NumberRevitFloors + m.NumberRevitGrids + m.NumberRevitLoadCases + m.NumberRevitLineLoads + m.NumberRevitAreaLoads)
     End Sub
+
+    ''' <summary>
+    ''' Reinforcement of a host met again goes to that host's own record, so the hosts after it keep theirs:
+    ''' rebar in column 1, column 2, column 1 (a stirrup, with its bar type) and the beam; area reinforcement in
+    ''' floors 1, 2, 1 and 3.
+    ''' </summary>
+    <Fact>
+    Public Sub ReinforcementOfAHostMetAgainKeepsEachHostsRecord()
+        Dim doc = BuildProject()
+        Dim frames = New FilteredElementCollector(doc).OfClass(GetType(FamilyInstance)).Cast(Of FamilyInstance)().ToList()
+        Dim bar = RebarBarType.Create(doc)
+        bar.Name = "#4"
+        Dim addRebar = Sub(host As Element, curves As IEnumerable(Of Curve)) Rebar.CreateFromCurves(doc, RebarStyle.Standard, bar, Nothing, Nothing, host, XYZ.BasisX,
+                                                                                                    curves.ToList(), RebarHookOrientation.Left, RebarHookOrientation.Left, True, True)
+        addRebar(frames(0), {Line.CreateBound(New XYZ(0.2, 0.2, 1), New XYZ(0.2, 0.2, 11))})
+        addRebar(frames(1), {Line.CreateBound(New XYZ(20.2, 0.2, 1), New XYZ(20.2, 0.2, 11))})
+        addRebar(frames(0), Rectangle(-0.5, -0.7, 0.5, 0.7, 1))
+        addRebar(frames(2), {Line.CreateBound(New XYZ(1, 0, 11.5), New XYZ(19, 0, 11.5))})
+        Dim floors = New FilteredElementCollector(doc).OfClass(GetType(Floor)).Cast(Of Floor)().ToList()
+        Dim floorType = New FilteredElementCollector(doc).OfClass(GetType(FloorType)).Cast(Of FloorType)().First(Function(t) Not t.IsFoundationSlab)
+        floors.Add(doc.Create.NewFloor(Rectangle(30, 0, 40, 10, 12), floorType, CType(doc.GetElement(floors(0).LevelId), Level), True))
+        floors.Add(doc.Create.NewFloor(Rectangle(50, 0, 60, 10, 12), floorType, CType(doc.GetElement(floors(0).LevelId), Level), True))
+        For Each f In {floors(0), floors(1), floors(0), floors(2)}
+            AreaReinforcement.Create(doc, f, Nothing, XYZ.BasisX, ElementId.InvalidElementId, bar.Id, ElementId.InvalidElementId)
+        Next
+        Dim m = Export(doc, False)
+        Assert.Equal(frames.Select(Function(f) f.UniqueId), m.RevitFrameRebarInfo.Skip(1).Select(Function(r) r.GUIDS.RevitGUID))
+        Assert.Equal({1, 0, 0}, m.RevitFrameRebarInfo.Skip(1).Select(Function(r) r.NumberOfTransverseRebarRegions))
+        Assert.Equal("#4", m.RevitFrameRebarInfo(1).TransverseRebars(1).TransverseRebarLayers(1).BarTypeFamilyName)
+        Assert.Equal(floors.Select(Function(f) f.UniqueId), m.RevitFloorRebarInfo.Skip(1).Select(Function(r) r.GUIDS.RevitGUID))
+    End Sub
+
+    ''' <summary>Precast families named as the library names them export their section dimensions (the lookup upper-cases the name).</summary>
+    <Fact>
+    Public Sub PrecastFamiliesExportTheirSectionDimensions()
+        Dim doc = BuildProject()
+        Dim level = New FilteredElementCollector(doc).OfClass(GetType(Level)).Cast(Of Level)().First()
+        Dim families = {("Precast-Rectangular Column with Corbels", "b|h|chamfer"), ("Precast-Rectangular Beam with Cut End", "width|depth"),
+                        ("Precast-Single Tee", "width|depth|stem width|slab depth"), ("Precast-Double Tee", "width|tee width|stem width|slab depth|depth"),
+                        ("Precast-Concrete Double Tees", "bur|bul|hu|depth|a|cl|cr|slope dim")}
+        For k = 0 To families.Length - 1
+            Dim names = families(k).Item2.Split("|"c), rfa = Path.Combine(Path.GetDirectoryName(doc.PathName), families(k).Item1 & ".rfa")
+            File.WriteAllLines(rfa, {"category: OST_Structural" & If(k = 0, "Columns", "Framing"), "material: Concrete", "type: T"}.Concat(names.Select(Function(n, i) n & ": " & (i + 1))))
+            Dim sym As FamilySymbol = Nothing
+            doc.LoadFamilySymbol(rfa, "T", sym)
+            If k = 0 Then doc.Create.NewFamilyInstance(New XYZ(40, 40, 0), sym, level, StructuralType.Column)
+            If k > 0 Then doc.Create.NewFamilyInstance(Line.CreateBound(New XYZ(40, 10 * k, 12), New XYZ(60, 10 * k, 12)), sym, level, StructuralType.Beam)
+        Next
+        Dim m = Export(doc, False)
+        For k = 0 To families.Length - 1
+            Dim names = families(k).Item2.ToUpperInvariant().Split("|"c), section = m.RevitLines(4 + k).Section
+            Assert.Equal(names, section.Parameters.Skip(1).Select(Function(p) p.Name))
+            Assert.Equal(Enumerable.Range(1, names.Length).Select(Function(v) CDbl(v)), section.Parameters.Skip(1).Select(Function(p) p.DValue))
+        Next
+    End Sub
 End Class

@@ -693,11 +693,10 @@ Partial Module modExport
                         Dim xxx As Integer = FindIfPreviouslyReinforcementAddedFrameElement(pHost.UniqueId)
                         If xxx = 0 Then
                             NumberRevitProjectFrameInfos = NumberRevitProjectFrameInfos + 1
-                        Else
-                            NumberRevitProjectFrameInfos = xxx
+                            xxx = NumberRevitProjectFrameInfos
                         End If
 
-                        With RevitProjectFrameRebarInfo(NumberRevitProjectFrameInfos)
+                        With RevitProjectFrameRebarInfo(xxx)
 
                             .GUIDS.RevitGUID = pHost.UniqueId
 
@@ -769,7 +768,7 @@ Partial Module modExport
                                         .StartOffsetDistance_FromStartFace = BarPosStart0
                                         .EndOffsetDistance_FromStartFace = BarPosEnd0
 
-                                        .BarTypeFamilyName = "xx"
+                                        .BarTypeFamilyName = barType
                                         .NumberOfBars = barNum
 
                                         .Spacing = barDia

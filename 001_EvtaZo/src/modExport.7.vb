@@ -93,11 +93,10 @@ Partial Module modExport
 
                 If nowIndex = 0 Then
                     NumberRevitProjectFloorInfos = NumberRevitProjectFloorInfos + 1
-                Else
-                    NumberRevitProjectFloorInfos = nowIndex
+                    nowIndex = NumberRevitProjectFloorInfos
                 End If
 
-                With RevitProjectFloorRebarInfo(NumberRevitProjectFloorInfos)
+                With RevitProjectFloorRebarInfo(nowIndex)
 
                     .GUIDS.RevitGUID = hostElement.UniqueId
 
@@ -308,7 +307,7 @@ Partial Module modExport
 
                 ' The first segment's index is kept so later segments of the same instance can
                 ' copy its section data.
-                If nF1 = 1 Then nFamily = NumberRevitProjectLines
+                If nFamily = 0 Then nFamily = NumberRevitProjectLines
                 If nF1 = coords.Count - 1 Then nLast = NumberRevitProjectLines
 
                 Try

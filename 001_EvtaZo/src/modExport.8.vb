@@ -181,7 +181,7 @@ Partial Module modExport
                 Return RectangularSectionParameters
             Case "CONCRETE-ROUND-COLUMN", "CONCRETE-SQUARE-COLUMN", "PRECAST-SQUARE COLUMN"
                 Return SquareOrRoundSectionParameters
-            Case "PRECAST-RECTANGULAR COLUMN", "PRECAST-RECTANGULAR COLUMN With BEARING", "PRECAST-RECTANGULAR COLUMN With CONE-SHAPED FORK BEARING", "PRECAST-RECTANGULAR COLUMN With CORBELS", "PRECAST-RECTANGULAR COLUMN With MULTI LAYER CORBELS", "PRECAST-RECTANGULAR COLUMN With RECTANGULAR FORK BEARING"
+            Case "PRECAST-RECTANGULAR COLUMN", "PRECAST-RECTANGULAR COLUMN WITH BEARING", "PRECAST-RECTANGULAR COLUMN WITH CONE-SHAPED FORK BEARING", "PRECAST-RECTANGULAR COLUMN WITH CORBELS", "PRECAST-RECTANGULAR COLUMN WITH MULTI LAYER CORBELS", "PRECAST-RECTANGULAR COLUMN WITH RECTANGULAR FORK BEARING"
                 Return PrecastRectangularSectionParameters
             Case "ROUND BAR"
                 Return RoundBarSectionParameters
@@ -193,15 +193,15 @@ Partial Module modExport
 
             Case "PRECAST-RECTANGULAR BEAM"
                 Return PrecastRectangularSectionParameters
-            Case "PRECAST-RECTANGULAR BEAM With CUT End"
+            Case "PRECAST-RECTANGULAR BEAM WITH CUT END"
                 Return PrecastRectangularCutEndSectionParameters
-            Case "PRECAST-Single TEE"
+            Case "PRECAST-SINGLE TEE"
                 Return PrecastSingleTeeParameters
             Case "PRECAST-INVERTED TEE", "PRECAST-L SHAPED BEAM"
                 Return PrecastLShapedTeeOrInvertedTeeParameters
-            Case "PRECAST-Double TEE"
+            Case "PRECAST-DOUBLE TEE"
                 Return PrecastDoubleTeeParameters
-            Case "PRECAST-CONCRETE Double TEES"
+            Case "PRECAST-CONCRETE DOUBLE TEES"
                 Return PrecastDoubleTeesParameters
             Case "PRECAST-SOLID FLAT SLAB"
                 Return PrecastSlabParameters
@@ -214,7 +214,7 @@ Partial Module modExport
             Case "OPEN WEB JOIST", "TJL WOOD OPEN WEB JOIST", "TJS WOOD OPEN WEB JOIST"
                 Return WoodOpenJoistSectionParameters
 
-            Case "BG JOIST GIRDER", "CASTELLATED BEAM", "C-CHANNEL", "CELLULAR BEAM", "Double C-CHANNEL", "G JOIST GIRDER", "HSS-HOLLOW STRUCTURAL SECTION", "HSS-ROUND STRUCTURAL TUBING", "K-SERIES BAR JOIST-ANGLE WEB", "K-SERIES BAR JOIST-ROD WEB", "L-ANGLE", "LH-SERIES BAR JOIST", "LL-Double ANGLE", "MC-MISCELLANEOUS CHANNEL", "M-MISCELLANEOUS WIDE FLANGE", "S-AMERICAN STANDARD", "MT-STRUCTURAL TEE", "ST-STRUCTURAL TEE", "VG JOIST GIRDER", "WT-STRUCTURAL TEE", "W-WIDE FLANGE"
+            Case "BG JOIST GIRDER", "CASTELLATED BEAM", "C-CHANNEL", "CELLULAR BEAM", "DOUBLE C-CHANNEL", "G JOIST GIRDER", "HSS-HOLLOW STRUCTURAL SECTION", "HSS-ROUND STRUCTURAL TUBING", "K-SERIES BAR JOIST-ANGLE WEB", "K-SERIES BAR JOIST-ROD WEB", "L-ANGLE", "LH-SERIES BAR JOIST", "LL-DOUBLE ANGLE", "MC-MISCELLANEOUS CHANNEL", "M-MISCELLANEOUS WIDE FLANGE", "S-AMERICAN STANDARD", "MT-STRUCTURAL TEE", "ST-STRUCTURAL TEE", "VG JOIST GIRDER", "WT-STRUCTURAL TEE", "W-WIDE FLANGE"
                 Return New List(Of String)     'steel cannot import beam and joist as sect
 
             Case Else

@@ -490,7 +490,7 @@ Namespace Autodesk.Revit.DB.Structure
             Me.BarType = barType : Me.StartHook = startHook : Me.EndHook = endHook
             StartHookOrientation = startHookOrient : EndHookOrientation = endHookOrient
             m_HostId = host.Id : m_Normal = norm.Normalize() : m_Curves = curves.ToList()
-            TypeId = barType.Id
+            TypeId = barType.Id : Name = barType.Name
             m_Accessor = New RebarShapeDrivenAccessor(Me)
             SetParameter(BuiltInParameter.REBAR_BAR_DIAMETER, barType.BarDiameter).IsReadOnly = True
             SetParameter(BuiltInParameter.REBAR_ELEM_QUANTITY_OF_BARS, 1).IsReadOnly = True
@@ -535,6 +535,12 @@ Namespace Autodesk.Revit.DB.Structure
             MyBase.New(document)
             m_HostId = hostId
         End Sub
+
+        ''' <summary>Area reinforcement in the host element; the outline, direction and types given are not kept.</summary>
+        Public Shared Function Create(document As Document, hostElement As Element, curveArray As IList(Of Curve), majorDirection As XYZ,
+                                      areaReinforcementTypeId As ElementId, rebarBarTypeId As ElementId, rebarHookTypeId As ElementId) As AreaReinforcement
+            Return New AreaReinforcement(document, hostElement.Id)
+        End Function
 
         Friend Overrides ReadOnly Property HostElementId As ElementId
             Get
