@@ -178,4 +178,21 @@ Public Class ExportTests
         Assert.Equal(1, m.NumberRevitPointLoads)
         Assert.Equal(0, m.NumberRevitLines + m.NumberRevitFloors + m.NumberRevitGrids + m.NumberRevitLoadCases + m.NumberRevitLineLoads + m.NumberRevitAreaLoads)
     End Sub
+
+    <Fact>
+    Public Sub CancelDuringTheStatusPassStopsTheExport()
+        Dim doc As New Document() With {.Title = "Tall"}
+        For i = 1 To 600
+            Level.Create(doc, i)
+        Next
+        SetRevitApplication(New UIApplication(doc))
+        FormCancelled = False
+        sForm = New FrmStatus With {.mElements = Ids(Of Level)(doc), .m_AutodeskModel = New S_AutoDeskModel}
+        Using New DialogDriver(Sub(f) CType(f, FrmStatus).btnCancel.PerformClick())
+            sForm.ShowDialog()
+        End Using
+        sForm.Dispose()
+        Assert.True(FormCancelled)
+        Assert.InRange(NumberRevitProjectLevels, 1, 599)
+    End Sub
 End Class

@@ -321,11 +321,12 @@ Partial Module modExport
 				ElseIf TypeOf ele Is PointLoad Then
 					If ExportPointLoads = True Then Call ExportOnePointLoad(TryCast(ele, PointLoad))
 				End If
+
+				If lSelectionCur Mod 25 = 0 Then
+					Application.DoEvents()
+				End If
 			Next eleID
 
-			If lSelectionCur Mod 25 = 0 Then
-				Application.DoEvents()
-			End If
 			sForm.lstActivity.Items.Add("Done...Press 'OK' to continue.")
 
 		Catch ex As Exception
