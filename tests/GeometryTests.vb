@@ -60,6 +60,15 @@ Public Class GeometryTests
     End Sub
 
     <Fact>
+    Public Sub GetPointsDirectionsMeasuresAPointAboveTheCentreAndRefusesOneOnIt()
+        Dim angle, direction As Double
+        Assert.True(GetPointsDirections(1, 0, 0, 0, 0, 0, 0, 0, 2, angle, direction))
+        Assert.Equal(90, angle, 9)
+        Assert.False(GetPointsDirections(0, 0, 0, 0, 0, 0, 0, 1, 0, angle, direction))
+        Assert.Equal(0, angle)
+    End Sub
+
+    <Fact>
     Public Sub ConvertToArchitectUnitsRoundsToSixteenthsAndReducesFractions()
         Assert.Equal("3/4""", ZenleLixXRevitStrings.ConvertToArchitectUnits(0.0625))
         Assert.Equal("1'-3 3/4""", ZenleLixXRevitStrings.ConvertToArchitectUnits(1.3125))

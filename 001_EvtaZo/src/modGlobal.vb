@@ -288,7 +288,8 @@ Module modGlobal
         v1(2) = y1 - y
         v1(3) = z1 - z
         ' Only X and Y go into this length, so v1 and v2 are scaled by their plan length, not made
-        ' unit vectors. The angle below divides by the full 3D lengths again.
+        ' unit vectors, and a point on or straight above or below the centre is left unscaled. The
+        ' angle below divides by the full 3D lengths again.
         LenFStMp = Sqrt(v1(1) ^ 2 + v1(2) ^ 2)
 
         v2(1) = x2 - x
@@ -297,8 +298,8 @@ Module modGlobal
         LenSecMP = Sqrt(v2(1) ^ 2 + v2(2) ^ 2)
 
         For s = 1 To 3
-            v1(s) = v1(s) / LenFStMp
-            v2(s) = v2(s) / LenSecMP
+            If LenFStMp <> 0 Then v1(s) = v1(s) / LenFStMp
+            If LenSecMP <> 0 Then v2(s) = v2(s) / LenSecMP
         Next
 
         ' Direction is the Z of the unit cross product, so it is positive when the second point
