@@ -160,6 +160,9 @@ Public Class ExportModelCommand
                 End Using 'End of transaction group
             Catch ex As Exception
                 MsgBox(ex.Message)
+                CloseLogFile()
+                WriteXMLElements()
+                CloseXMLFile()
                 ReleaseLicense()
                 Return Result.Failed
             End Try
@@ -234,7 +237,7 @@ Public Class ExportModelCommand
 
             ReleaseLicense()
 
-            Return Result.Succeeded
+            Return Result.Failed
 
         End Try
 

@@ -119,6 +119,7 @@ Public Class RevitExportCommand
                         WriteXMLElements()
                         CloseXMLFile()
                         ReleaseLicense()
+                        m_transaction.Dispose()
                         Return Result.Cancelled
                     End If
                     ConvertForceUnitsToKipAndFt()
@@ -128,9 +129,12 @@ Public Class RevitExportCommand
                     m_transaction.Commit()
                 End Using
             Catch ex As Exception
-                ' Errors inside the transaction block fail the command before any file is chosen
-                ' or written.
+                ' Errors inside the transaction block fail the command before the .EXR file is
+                ' chosen. The log and XML files may already be open, so they are closed.
                 MsgBox(ex.Message)
+                CloseLogFile()
+                WriteXMLElements()
+                CloseXMLFile()
                 ReleaseLicense()
                 Return Result.Failed
             End Try
@@ -202,7 +206,7 @@ Public Class RevitExportCommand
             CloseXMLFile()
             ReleaseLicense()
 
-            Return Result.Succeeded
+            Return Result.Failed
 
         End Try
 
