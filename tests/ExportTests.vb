@@ -270,4 +270,21 @@ Public Class ExportTests
             Assert.Equal(Enumerable.Range(1, names.Length).Select(Function(v) CDbl(v)), section.Parameters.Skip(1).Select(Function(p) p.DValue))
         Next
     End Sub
+
+    <Fact>
+    Public Sub CancelDuringTheStatusPassStopsTheExport()
+        Dim doc As New Document() With {.Title = "Tall"}
+        For i = 1 To 600
+            Level.Create(doc, i)
+        Next
+        SetRevitApplication(New UIApplication(doc))
+        FormCancelled = False
+        sForm = New FrmStatus With {.mElements = Ids(Of Level)(doc), .m_AutodeskModel = New S_AutoDeskModel}
+        Using New DialogDriver(Sub(f) CType(f, FrmStatus).btnCancel.PerformClick())
+            sForm.ShowDialog()
+        End Using
+        sForm.Dispose()
+        Assert.True(FormCancelled)
+        Assert.InRange(NumberRevitProjectLevels, 1, 599)
+    End Sub
 End Class
