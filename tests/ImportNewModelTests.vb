@@ -174,4 +174,33 @@ Public Class ImportNewModelTests
         Assert.Equal(-0.5, lineLoad.ForceVector1.Z / Kip, 6)
         Assert.Equal({"DL", "DL"}, {pointLoad.LoadCaseName, lineLoad.LoadCaseName})
     End Sub
+
+    ''' <summary>The members of the project BuildProject exports, after the analysis program changed the file, imported as new.</summary>
+    Private Shared Function ImportEdited(edit As Action(Of S_AutoDeskModel)) As List(Of FamilyInstance)
+        Dim source = ExportTests.BuildProject()
+        Dim m = ExportTests.Export(source, False)
+        Dim exrFile = Path.ChangeExtension(source.PathName, "exr")
+        edit(m)
+        SaveAutoDeskModel(m, exrFile, False)
+        Dim doc As New Document()
+        Import(doc, exrFile)
+        Return All(Of FamilyInstance)(doc)
+    End Function
+
+    ''' <summary>Issue 15, find 8: a column whose top the analysis program moved 4 ft in x is placed along its slanted line.</summary>
+    <Fact>
+    Public Sub NewModelImportPlacesASlantedColumnAlongItsLine()
+        Dim members = ImportEdited(Sub(m) m.RevitLines(1).x2 = 4)
+        Assert.Equal({0.0, 0.0, 0.0, 4.0, 0.0, 12.0}, Ends(CType(members(0).Location, LocationCurve).Curve))
+    End Sub
+
+    ''' <summary>Issue 15, find 20: a beam a rounding (0.004 ft) below its level is placed on that level.</summary>
+    <Fact>
+    Public Sub NewModelImportPlacesABeamWithinRoundingBelowALevel()
+        Dim members = ImportEdited(Sub(m)
+                                       m.RevitLines(3).z1 = 11.996 : m.RevitLines(3).z2 = 11.996
+                                   End Sub)
+        Dim beam = members.Single(Function(f) f.StructuralType = StructuralType.Beam)
+        Assert.Equal(12.0, CType(beam.Document.GetElement(beam.LevelId), Level).Elevation)
+    End Sub
 End Class

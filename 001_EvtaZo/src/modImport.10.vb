@@ -215,12 +215,11 @@ Partial Module modImport
             Return levelsDictionary.Last.Value
         End If
 
-        ' Only an exact key match is accepted here. A z within 0.01 below a level or below the top
-        ' level falls through to the loop. Example with levels 0, 10 and 20: z = 9.995 fits no
-        ' bracket, because it is not below 10 - 0.01 and not above 10, so the function returns
-        ' Nothing.
-        If levelsDictionary.ContainsKey(z) Then
-            Return levelsDictionary(z)
+        ' A z within 0.01 of a level takes that level, the band the checks above and the loop
+        ' below leave out. Example with levels 0, 10 and 20: z = 9.995 gives level 10.
+        Dim nearLevel As Level = levelsDictionary.Where(Function(kvp) Math.Abs(kvp.Key - z) <= 0.01).Select(Function(kvp) kvp.Value).FirstOrDefault()
+        If nearLevel IsNot Nothing Then
+            Return nearLevel
         End If
 
         Dim prevz As Double = levelsDictionary.First.Key
@@ -482,6 +481,7 @@ Partial Module modImport
                     bIsColumnSlanted = True
                     Dim c03 As Location = columnInstance.Location
                     Dim newCurve As Curve = CreateRevitSlantedColumnCurve(AutoDeskModel.RevitLines(firstLineNo), AutoDeskModel.RevitLines(lastLineNo))
+                    CType(c03, LocationCurve).Curve = newCurve
                 End If
             End If
 

@@ -642,6 +642,9 @@ Partial Module modImport
 
                         Else
 
+                            inCover = TempReinfData.LongitudinalRebars(i).LongitudinalRebarLayers(j).CoverFromTop
+                            inStartOffset = TempReinfData.LongitudinalRebars(i).LongitudinalRebarLayers(j).StartOffsetDistance_FromStartFace
+                            inEndOffset = TempReinfData.LongitudinalRebars(i).LongitudinalRebarLayers(j).EndOffsetDistance_FromStartFace
                             ReinfCurves = GetColumnCurve(VerticalRebarLocation.East, inCover, inStartOffset, inEndOffset, Column_Width, Column_Length, centerLn, c, points, edges, norm)
                             rebartype = GetRebarBarType("#9")
 

@@ -46,7 +46,7 @@ Partial Module modImport
                         Dim geoElemIter As IEnumerator(Of GeometryObject) = geoInst.SymbolGeometry.GetEnumerator()
                         Do While geoElemIter.MoveNext()
                             ' Solid in the column
-                            Dim solid As Solid = CType(geoElemIter.Current, Solid)
+                            Dim solid As Solid = TryCast(geoElemIter.Current, Solid)
                             If solid IsNot Nothing AndAlso solid.Faces.Size <> 0 AndAlso solid.Edges.Size <> 0 Then ' Get sweptProfile
                                 ' SymbolGeometry is in family coordinates, and geoInst.Transform
                                 ' moves the profile into model coordinates.
@@ -130,9 +130,9 @@ Partial Module modImport
                     ' the column axis. The last two flags ask Revit to create a new shape rather
                     ' than reuse an existing one.
                     Dim rebar As Autodesk.Revit.DB.Structure.Rebar = Autodesk.Revit.DB.Structure.Rebar.CreateFromCurves(doc, Autodesk.Revit.DB.Structure.RebarStyle.Standard, barType, startHookType, endHookType, column, rebarHostVector, rebarCurves, startHookOrientation, endHookOrientation, False, True)
-                    ' CInt rounds to the nearest integer, with halves going to even. Example: 10.2
-                    ' ft at 0.5 ft spacing gives 20.4, which rounds to 20, plus 1 for 21 ties.
-                    TotalRebars = CInt(m_columnLength / Spacing) + 1
+                    ' Fix drops the fraction, so the set never runs past the column. Example: 10.3 ft
+                    ' at 0.5 ft spacing gives 20.6, which becomes 20, plus 1 for 21 ties.
+                    TotalRebars = Fix(m_columnLength / Spacing) + 1
                     rebar.GetShapeDrivenAccessor().SetLayoutAsNumberWithSpacing(TotalRebars, Spacing, True, True, True)
                 End If
                 '==============================================================================================================================================
@@ -145,22 +145,22 @@ Partial Module modImport
                 TotalRebars = 3
 
                 ' East
-                rebarCurves = GetVerticalRebar(VerticalRebarLocation.East, TotalRebars, 0, m_columnLength, m_columnWidth, m_columnHeight, m_drivingVector, m_drivingLine, m_Points, m_edges, Spacing, rebarHostVector)
+                rebarCurves = GetVerticalRebar(VerticalRebarLocation.East, TotalRebars, cover, m_columnLength, m_columnWidth, m_columnHeight, m_drivingVector, m_drivingLine, m_Points, m_edges, Spacing, rebarHostVector)
                 Dim rebarEast As Autodesk.Revit.DB.Structure.Rebar = Autodesk.Revit.DB.Structure.Rebar.CreateFromCurves(doc, Autodesk.Revit.DB.Structure.RebarStyle.Standard, barType, startHookType, endHookType, column, rebarHostVector, rebarCurves, startHookOrientation, endHookOrientation, False, True)
                 rebarEast.GetShapeDrivenAccessor().SetLayoutAsNumberWithSpacing(TotalRebars, Spacing, True, True, True)
 
                 ' West
-                rebarCurves = GetVerticalRebar(VerticalRebarLocation.West, TotalRebars, 0, m_columnLength, m_columnWidth, m_columnHeight, m_drivingVector, m_drivingLine, m_Points, m_edges, Spacing, rebarHostVector)
+                rebarCurves = GetVerticalRebar(VerticalRebarLocation.West, TotalRebars, cover, m_columnLength, m_columnWidth, m_columnHeight, m_drivingVector, m_drivingLine, m_Points, m_edges, Spacing, rebarHostVector)
                 Dim rebarWest As Autodesk.Revit.DB.Structure.Rebar = Autodesk.Revit.DB.Structure.Rebar.CreateFromCurves(doc, Autodesk.Revit.DB.Structure.RebarStyle.Standard, barType, startHookType, endHookType, column, rebarHostVector, rebarCurves, startHookOrientation, endHookOrientation, False, True)
                 rebarWest.GetShapeDrivenAccessor().SetLayoutAsNumberWithSpacing(TotalRebars, Spacing, True, True, True)
 
                 ' North
-                rebarCurves = GetVerticalRebar(VerticalRebarLocation.North, TotalRebars, 0, m_columnLength, m_columnWidth, m_columnHeight, m_drivingVector, m_drivingLine, m_Points, m_edges, Spacing, rebarHostVector)
+                rebarCurves = GetVerticalRebar(VerticalRebarLocation.North, TotalRebars, cover, m_columnLength, m_columnWidth, m_columnHeight, m_drivingVector, m_drivingLine, m_Points, m_edges, Spacing, rebarHostVector)
                 Dim rebarNorth As Autodesk.Revit.DB.Structure.Rebar = Autodesk.Revit.DB.Structure.Rebar.CreateFromCurves(doc, Autodesk.Revit.DB.Structure.RebarStyle.Standard, barType, startHookType, endHookType, column, rebarHostVector, rebarCurves, startHookOrientation, endHookOrientation, False, True)
                 rebarNorth.GetShapeDrivenAccessor().SetLayoutAsNumberWithSpacing(TotalRebars, Spacing, True, True, True)
 
                 ' South
-                rebarCurves = GetVerticalRebar(VerticalRebarLocation.South, TotalRebars, 0, m_columnLength, m_columnWidth, m_columnHeight, m_drivingVector, m_drivingLine, m_Points, m_edges, Spacing, rebarHostVector)
+                rebarCurves = GetVerticalRebar(VerticalRebarLocation.South, TotalRebars, cover, m_columnLength, m_columnWidth, m_columnHeight, m_drivingVector, m_drivingLine, m_Points, m_edges, Spacing, rebarHostVector)
                 Dim rebarSouth As Autodesk.Revit.DB.Structure.Rebar = Autodesk.Revit.DB.Structure.Rebar.CreateFromCurves(doc, Autodesk.Revit.DB.Structure.RebarStyle.Standard, barType, startHookType, endHookType, column, rebarHostVector, rebarCurves, startHookOrientation, endHookOrientation, False, True)
                 rebarSouth.GetShapeDrivenAccessor().SetLayoutAsNumberWithSpacing(TotalRebars, Spacing, True, True, True)
             End If

@@ -354,7 +354,7 @@ Partial Module modImport
         Else
             If LoadFamilyNameForBeam(currentFamilyPair.fName, currentFamilyPair.tName) Then
                 ' the family was loaded now look for the corect size
-                newFamilySymbol = FindIfSectionExistsInProject(currentFamilyPair.fName, currentFamilyPair.tName, 3)
+                newFamilySymbol = FindIfSectionExistsInProject(currentFamilyPair.fName, currentFamilyPair.tName, 2)
                 If newFamilySymbol IsNot Nothing Then
                     brace.Symbol = newFamilySymbol
                     LogChange("Changed Brace section", brace.Id, "from " & currentFamily & " to " & ZENLELIXSectionName)

@@ -109,9 +109,20 @@ Namespace Autodesk.Revit.DB
             End If
         End Sub
 
-        ''' <summary>A vertical column's analytical line follows its point, levels and offsets.</summary>
+        ''' <summary>
+        ''' A vertical column's analytical line follows its point, levels and offsets. A slanted column type of 2 (end point
+        ''' driven) turns a point column into one along its axis; 0 turns it back into a point at the curve's start.
+        ''' </summary>
         Friend Overrides Sub OnChanged()
-            If StructuralType = StructuralType.Column AndAlso TypeOf Location Is LocationPoint Then ReplaceAnalyticalModel({ColumnLine()})
+            If StructuralType <> StructuralType.Column Then Return
+            Dim slanted = Parameter(BuiltInParameter.SLANTED_COLUMN_TYPE_PARAM).AsInteger() = 2
+            If slanted AndAlso TypeOf Location Is LocationPoint Then
+                Location = New LocationCurve(ColumnLine())
+                ReplaceAnalyticalModel(Nothing)
+            ElseIf Not slanted AndAlso TypeOf Location Is LocationCurve Then
+                Location = New LocationPoint(CType(Location, LocationCurve).Curve.GetEndPoint(0))
+            End If
+            If TypeOf Location Is LocationPoint Then ReplaceAnalyticalModel({ColumnLine()})
         End Sub
 
         ''' <summary>Axis of a vertical column: from base level plus offset to top level plus offset.</summary>
