@@ -123,4 +123,38 @@ Public Class ImportUpdateTests
         Assert.Equal(2, floors.Count)
         Assert.Contains(floors, Function(xs) xs.Min() = 20 AndAlso xs.Max() = 40)
     End Sub
+
+    <Fact>
+    Public Sub UpdateKeepsABeamWhoseRigidLinksEndAtItsAxis()
+        ' The analysis program puts the beam's joints 1 ft off its axis, with rigid links back onto it.
+        Dim doc = ExportTests.BuildProject()
+        Dim m = ExportTests.Export(doc, False)
+        Dim exrFile = Path.ChangeExtension(doc.PathName, "exr")
+        Dim link As New rvtRigidLink With {.alive = True, .y1 = 1}
+        m.RevitLines(3).y1 = 1 : m.RevitLines(3).y2 = 1
+        link.x1 = 0 : link.x2 = 0 : m.RevitLines(3).RigidLinkI = link
+        link.x1 = 20 : link.x2 = 20 : m.RevitLines(3).RigidLinkJ = link
+        SaveAutoDeskModel(m, exrFile, False)
+        Import(doc, exrFile)
+        Dim beam = New FilteredElementCollector(doc).OfClass(GetType(FamilyInstance)).Cast(Of FamilyInstance)().Single(Function(f) f.StructuralType = StructuralType.Beam)
+        Assert.Equal(0.0, CType(beam.Location, LocationCurve).Curve.GetEndPoint(0).Y)
+        Assert.DoesNotContain("Moved", File.ReadAllText(Path.ChangeExtension(doc.PathName, "EXRlog")))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateAddsAnAreaLoadOnAVerticalPlaneWithAnArchedEdge()
+        ' A wind load on the plane y = 0 whose top edge is a half circle: its reference normal has no Z component.
+        Dim doc = ExportTests.BuildProject()
+        Dim m = ExportTests.Export(doc, False)
+        Dim exrFile = Path.ChangeExtension(doc.PathName, "exr")
+        m.SetRevitArcs(1, {Nothing, New rvtArcs With {.radius = 10, .centerX = 10, .centerZ = 12, .startPtX = 20, .startPtZ = 12, .endPtZ = 12, .normalY = -1}})
+        Dim wind As New rvtAreaLoads With {.GUIDS = New StrGUIDS With {.ETABSGUID = "A2", .OriginatingGUID = "A2"}, .LoadCaseName = "DL", .NumberCurvePoints = 4,
+            .CurvePointX = {0, 0, 20, 20, 0}, .CurvePointY = {0, 0, 0, 0, 0}, .CurvePointz = {0, 0, 0, 12, 12}, .forceX = {0, 0, 0, 1, 0},
+            .NumberRefPoints = 1, .RefPointX = {0, 0}, .RefPointY = {0, 1}, .RefPointZ = {0, 0}, .LoadY = -0.02}
+        m.SetRevitAreaLoads(2, {Nothing, m.RevitAreaLoads(1), wind})
+        SaveAutoDeskModel(m, exrFile, False)
+        Import(doc, exrFile)
+        Assert.DoesNotContain("area load", File.ReadAllText(Path.ChangeExtension(doc.PathName, "EXRlog")))
+        Assert.Equal(2, ExportTests.Ids(Of AreaLoad)(doc).Count)
+    End Sub
 End Class

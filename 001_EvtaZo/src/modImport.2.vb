@@ -18,6 +18,7 @@ Partial Module modImport
     ''' status list.
     ''' </summary>
     Friend Sub UpDateDataToRevitApplication(ByVal AutodeskModel As S_AutoDeskModel)
+        Dim t1 As Transaction = Nothing
         Try
             'get count of Revit Elements before updating-------------------------------------------------------------
             Dim allElements As ICollection(Of ElementId) = RevitDBUtils.GetAllElements(True)
@@ -50,7 +51,7 @@ Partial Module modImport
             ' rows are used.
             Dim j As Integer = 15
             Dim numChanges As Integer = 0
-            Dim t1 As Transaction = New Transaction(pApplication.ActiveUIDocument.Document, "Update Revit Project 1/2")
+            t1 = New Transaction(pApplication.ActiveUIDocument.Document, "Update Revit Project 1/2")
             t1.Start()
             ' Version 3 files add new stories instead of updating levels. Other versions update
             ' levels only when the whole model is imported, not just selected items.
@@ -451,6 +452,7 @@ Partial Module modImport
 
         Catch ex As Exception
             AddWarning(ex.Message, 0, "update data to Revit")
+            If t1 IsNot Nothing Then t1.Dispose()
         End Try
 
     End Sub
@@ -476,7 +478,7 @@ Partial Module modImport
             If memberModel Is Nothing OrElse Not memberModel.IsEnabled() Then
                 Return True
             End If
-            Dim memberCurves As IList(Of Curve) = memberModel.GetCurves(CType(3, AnalyticalCurveType))
+            Dim memberCurves As IList(Of Curve) = memberModel.GetCurves(AnalyticalCurveType.ActiveCurves)
             If memberCurves Is Nothing OrElse memberCurves.Count = 0 Then
                 Return True
             End If

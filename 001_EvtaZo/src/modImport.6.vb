@@ -137,9 +137,9 @@ Partial Module modImport
 
             Dim rvtAreaLoad As AreaLoad = Nothing
             Dim areaLoadPt0 As Double = ZENLELIXAreaLoad.LoadZ
-            ' True whenever the magnitude of RefPointZ(1) is below 1.01, for example 0, 1 or -1,
-            ' because the 1 is subtracted after Math.Abs.
-            Dim OnCurrentAxz = (Math.Abs(ZENLELIXAreaLoad.RefPointZ(1)) - 1 < 0.01)
+            ' True when RefPointZ(1) is within 0.01 of 1 or -1, that is, the load lies in a
+            ' horizontal plane.
+            Dim OnCurrentAxz = (Math.Abs(Math.Abs(ZENLELIXAreaLoad.RefPointZ(1)) - 1) < 0.01)
             Dim SameAreaDirection = True
 
             ' A reference Z within 0.01 of -1 reverses the vertical component and marks the area

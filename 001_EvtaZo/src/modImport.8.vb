@@ -356,7 +356,7 @@ Partial Module modImport
             ' Fallback: the node comparison failed, so compare against the offset points instead.
             ' Fresh XYZ objects are passed so displacement1 and displacement2 keep the values from
             ' the node comparison.
-            crv = crvsOpenings(0)
+            crv = crvs(0)
             Return ZenleLixXRevitGeom.SameCurveLocation(AutodeskModel, crv, firstZenleLixFiNodeOffset, lastZenleLixFiNodeOffset, arcNo, reversed, New XYZ, New XYZ)
 
         Catch ex As Exception
@@ -404,7 +404,7 @@ Partial Module modImport
             Dim lineNo As Integer = frameToMoveIds(Item)
             If lineNo <= 0 Then Continue For
 
-            If Not MoveRevitFrame(AutodeskModel, rvtItemId, lineNo, n, tot) Then
+            If Not MoveRevitFrame(AutodeskModel, rvtItemId, lineNo, tot, n) Then
                 framesWontMove(Item) = lineNo
             Else
                 movedFrames.Add(rvtItemId)
