@@ -15,7 +15,7 @@ Partial Module modImport
     ''' Runs the import in three transactions. The first updates, moves, adds and deletes elements.
     ''' The second only regenerates the document. The third re-applies frame settings to moved and
     ''' new members on the regenerated model. Any exception ends the import with a warning in the
-    ''' status list.
+    ''' status list, and the transaction still open is taken back.
     ''' </summary>
     Friend Sub UpDateDataToRevitApplication(ByVal AutodeskModel As S_AutoDeskModel)
         Dim t1 As Transaction = Nothing
