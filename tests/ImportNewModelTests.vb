@@ -174,4 +174,24 @@ Public Class ImportNewModelTests
         Assert.Equal(-0.5, lineLoad.ForceVector1.Z / Kip, 6)
         Assert.Equal({"DL", "DL"}, {pointLoad.LoadCaseName, lineLoad.LoadCaseName})
     End Sub
+
+    ''' <summary>
+    ''' Issue 16: the job's family name mapping file. A line with one "=" and one quote, and one with two "=" and four
+    ''' quotes, are each reported and skipped; the line after them still loads.
+    ''' </summary>
+    <Fact>
+    Public Sub MappingFileSkipsBadLinesAndLoadsTheRest()
+        Dim mapFile = Path.Combine(Path.GetDirectoryName(GetType(clsZENLELIXNewModel).Assembly.Location), "ZenleLixXRevit Family Name Mapping.txt")
+        File.WriteAllLines(mapFile, {"ZenleLixXRevit Family Name Mapping File Internal version 1.0", "'Poutre = Beam", "'Poutre A' == 'Beam A'", "'Poutre B' = 'Beam B'"})
+        Dim driver As New DialogDriver()
+        Try
+            Using driver
+                Assert.True(InitializeInternationalToEnglishFamilyAndParameterDictionary())
+            End Using
+        Finally
+            File.Delete(mapFile)
+        End Try
+        Assert.Equal(2, driver.Messages.FindAll(Function(m) m.EndsWith("is not a correct assignment")).Count)
+        Assert.Equal({"Poutre A", "Beam B"}, {ImperialFamilyOrParameterName("Poutre A"), ImperialFamilyOrParameterName("Poutre B")})
+    End Sub
 End Class

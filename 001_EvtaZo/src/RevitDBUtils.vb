@@ -106,8 +106,9 @@ Module RevitDBUtils
 
         End If
 
+        Dim tr1 As IO.StreamReader = Nothing
         Try
-            Dim tr1 As New IO.StreamReader(fullPathOfFrameMapFile)
+            tr1 = New IO.StreamReader(fullPathOfFrameMapFile)
             Dim lineText As String = ""
             Dim foundName As Boolean = False
 
@@ -184,6 +185,8 @@ Module RevitDBUtils
 
             Return MsgBox("Unable to open " + fullPathOfFrameMapFile + vbCrLf + "Proceed anyway?", MsgBoxStyle.OkCancel) = MsgBoxResult.Ok
 
+        Finally
+            If tr1 IsNot Nothing Then tr1.Close()
         End Try
 
         Return True
@@ -212,7 +215,7 @@ Module RevitDBUtils
                 count(lineText(i)) = 1
             End If
         Next
-        If count("="c) <> 1 And count("'"c) <> 4 Then
+        If count("="c) <> 1 Or count("'"c) <> 4 Then
             lineIgnored = True
             Return False
         Else
@@ -497,8 +500,7 @@ Module RevitDBUtils
     End Sub
     Private Sub AddFamilyFileNamesToDictionary(aLibraryDir As String, familyFilenames As SortedDictionary(Of String, String))
         ' The Static counter is shared by every call, including calls from different library
-        ' paths. It stays correct only while each increment below is matched by the decrement
-        ' after the loop.
+        ' paths. Each increment below is matched by the decrement in the Finally after the loop.
         Static aLevel As Integer = 0                        '@Used to limit recursion depth
         If Not IO.Directory.Exists(aLibraryDir) Then Exit Sub
         If aLevel = 10 Then Exit Sub                        '@Extreme level: Just give up
@@ -518,11 +520,14 @@ Module RevitDBUtils
         Next
         '
         aLevel = aLevel + 1
-        For Each adirectory As String In IO.Directory.GetDirectories(aLibraryDir)               '@Search the subdirectories
-            AddFamilyFileNamesToDictionary(adirectory, familyFilenames)
-        Next
-        '
-        aLevel = aLevel - 1
+        Try
+            For Each adirectory As String In IO.Directory.GetDirectories(aLibraryDir)           '@Search the subdirectories
+                AddFamilyFileNamesToDictionary(adirectory, familyFilenames)
+            Next
+            '
+        Finally
+            aLevel = aLevel - 1
+        End Try
     End Sub
     '
     Friend Sub GetFramingFamilyNamesInLibrary()

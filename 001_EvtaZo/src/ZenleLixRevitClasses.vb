@@ -14,9 +14,8 @@ Public Class clsZENLELIXNewModel
     Implements IExternalCommand
 
     ''' <summary>
-    ''' Returns Failed when the version, dictionary or license checks fail, and Cancelled when the
-    ''' user backs out. Every other path returns Succeeded, including after an exception has been
-    ''' caught and logged.
+    ''' Returns Failed when the version, dictionary or license checks fail or an exception has been
+    ''' caught and logged, and Cancelled when the user backs out. Every other path returns Succeeded.
     ''' </summary>
     Public Function Execute(commandData As ExternalCommandData, ByRef message As String, elements As ElementSet) As Result Implements IExternalCommand.Execute
 
@@ -95,7 +94,7 @@ Public Class clsZENLELIXNewModel
             '=======================================================================================
             'Open up a New Transaction Group
             Using myTransGroup As New TransactionGroup(commandData.Application.ActiveUIDocument.Document)
-                ' Declared outside the Try so the Catch can commit whichever transaction is open
+                ' Declared outside the Try so the Catch can roll back whichever transaction is open
                 ' when an error occurs.
                 Dim myTransaction As Transaction = Nothing
                 Try
@@ -317,22 +316,24 @@ Public Class clsZENLELIXNewModel
                         myTransGroup.Commit()
                     End If
                 Catch ex As Exception
-                    ' After a failure, work done so far is regenerated and committed rather than
-                    ' rolled back, so elements created before the error remain in the project.
-                    commandData.Application.ActiveUIDocument.Document.Regenerate()
+                    ' After a failure the open transaction and the group are rolled back, so no
+                    ' part of the import stays in the project. The outer handler logs the error
+                    ' and wraps up.
                     If Not myTransaction Is Nothing Then
-                        myTransaction.Commit()
+                        myTransaction.Dispose()
                     End If
-                    myTransGroup.Commit()
+                    myTransGroup.Dispose()
+                    Throw
                 End Try
             End Using
 
             GC.Collect()
             GC.WaitForPendingFinalizers()
         Catch ex As Exception
-            ' Any error that reaches this point is recorded only as a warning.
+            ' Any error that reaches this point is recorded as a warning and the command fails.
             AddWarning(ex.Message, 0, "create new Revit project")
             WrapUpEXRImport()
+            Return Result.Failed
         End Try
 
         Return Result.Succeeded
