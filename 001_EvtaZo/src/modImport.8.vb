@@ -427,7 +427,7 @@ Partial Module modImport
         Dim anElement As FamilyInstance = TryCast(pApplication.ActiveUIDocument.Document.GetElement(elementId), FamilyInstance)
         If anElement Is Nothing Then Return False
         If lineNo <= 0 Then Return False
-        If tot = 1 Or tot Mod 5 = 0 Then
+        If n = 1 Or n Mod 5 = 0 Then
             sForm.lstActivity.Items(1) = "Processing " & anElement.Name & "..." & Trim(Str(n))
             sForm.lstActivity.Refresh()
         End If
