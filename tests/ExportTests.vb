@@ -271,6 +271,7 @@ Public Class ExportTests
         Next
     End Sub
 
+    ''' <summary>The user presses Cancel on the status form while it works through many elements: the pass stops.</summary>
     <Fact>
     Public Sub CancelDuringTheStatusPassStopsTheExport()
         Dim doc As New Document() With {.Title = "Tall"}

@@ -217,7 +217,7 @@ Partial Module modImport
 
         ' A z within 0.01 of a level takes that level, the band the checks above and the loop
         ' below leave out. Example with levels 0, 10 and 20: z = 9.995 gives level 10.
-        Dim nearLevel As Level = levelsDictionary.Where(Function(kvp) Math.Abs(kvp.Key - z) <= 0.01).Select(Function(kvp) kvp.Value).FirstOrDefault()
+        Dim nearLevel As Level = levelsDictionary.FirstOrDefault(Function(kvp) Math.Abs(kvp.Key - z) <= 0.01).Value
         If nearLevel IsNot Nothing Then
             Return nearLevel
         End If
