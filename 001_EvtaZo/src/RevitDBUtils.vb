@@ -942,7 +942,6 @@ Module RevitDBUtils
 
         Else
             If param.AsInteger <> j Then
-                changed = True
                 Dim success As Boolean = param.Set(j)
                 If success Then changed = True
             End If

@@ -427,6 +427,7 @@ Partial Module modExport
         ' Initialize runs first, so every value not found below keeps its initialized default.
         outMaterial.Initialize()
         outMaterial.ID = inMaterial.Id.IntegerValue
+        outMaterial.GUIDS.RevitGUID = inMaterial.UniqueId
         outMaterial.MaterialName = inMaterial.Name
         ' material class
         Dim param As Parameter = inMaterial.Parameter(BuiltInParameter.PHY_MATERIAL_PARAM_CLASS)

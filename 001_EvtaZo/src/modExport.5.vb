@@ -88,7 +88,7 @@ Partial Module modExport
                         End If
                     End If
                 Catch ex As Exception
-
+                    AddWarning(ex.Message, Wallx.Id.IntegerValue, "export wall material")
                 End Try
             End If
         Next
@@ -230,7 +230,7 @@ Partial Module modExport
                                     End If
                                 End If
                             Catch ex As Exception
-
+                                AddWarning(ex.Message, Floor.Id.IntegerValue, "export floor material")
                             End Try
                         End If
                     End If

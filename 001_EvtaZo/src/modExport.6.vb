@@ -340,9 +340,9 @@ Partial Module modExport
 
                 modXMLWriter.XMLMainElementAdd("Opening", "8", 0, Nothing, Nothing)
 
-                ' The counter is advanced before the record is filled, and it stays advanced
-                ' if an exception follows. RevitProjectFloors must already be sized to hold
-                ' this index; nothing here grows it.
+                ' The counter is advanced before the record is filled, and taken back if an
+                ' exception follows. RevitProjectFloors must already be sized to hold this
+                ' index; nothing here grows it.
                 NumberRevitProjectFloors = NumberRevitProjectFloors + 1
                 'try export the floor here from boundary rect data
                 Try
@@ -389,6 +389,7 @@ Partial Module modExport
 
                 Catch ex As Exception
                     AddWarning(ex.Message, Open.Id.IntegerValue, "export floor opening")
+                    NumberRevitProjectFloors = NumberRevitProjectFloors - 1
                     Return False
                 End Try
 

@@ -32,7 +32,7 @@ Partial Module modImport
             sForm.lstActivity.Items.Add("  Total Walls Moved...(0 /" & Trim(Str(AutodeskModel.NumberRevitWalls)) & ")")
             sForm.lstActivity.Items.Add("  Total Floors Updated...(0/" & Trim(Str(AutodeskModel.NumberRevitFloors)) & ")")
             sForm.lstActivity.Items.Add("  Total Openings Updated...(0/" & Trim(Str(NoEOpenings)) & ")")
-            sForm.lstActivity.Items.Add("  Total Load Cases Updated...(0/" & Trim(Str(NoEOpenings)) & ")")
+            sForm.lstActivity.Items.Add("  Total Load Cases Updated...(0/" & Trim(Str(AutodeskModel.NumberRevitLoadCases)) & ")")
             sForm.lstActivity.Items.Add("  Total Point Loads Updated...(0/" & Trim(Str(AutodeskModel.NumberRevitPointLoads)) & ")")
             sForm.lstActivity.Items.Add("  Total Line Loads Updated...(0/" & Trim(Str(AutodeskModel.NumberRevitLineLoads)) & ")")
             sForm.lstActivity.Items.Add("  Total Area Loads Updated...(0/" & Trim(Str(AutodeskModel.NumberRevitAreaLoads)) & ")")

@@ -344,10 +344,10 @@ Partial Module modImport
                 If wallsToReplaceIds.ContainsKey(i) Then
                     replacingSuffix = "to replace " & wallsToReplaceIds.Item(i).ToString
                 End If
-                LogChange("Added Wall", newElementId, replacingSuffix)
                 If newElementId = ElementId.InvalidElementId Then
                     Continue For
                 End If
+                LogChange("Added Wall", newElementId, replacingSuffix)
 
                 ' The new id is recorded so later lookups through etabsWallsInRevit, such as
                 ' opening placement, find this wall.
