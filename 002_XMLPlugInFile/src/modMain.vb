@@ -61,11 +61,11 @@ Module modMain
     ''' <summary>
     ''' Returns False with errormsg set on any failure, including exceptions, and never throws.
     ''' </summary>
-    Private Function WriteXMLFile(intialpath As String, ByRef errormsg As String) As Boolean
+    Private Function WriteXMLFile(initialPath As String, ByRef errormsg As String) As Boolean
         Try
             ' The shared data folder is used so the manifest applies to every user on the machine.
             Dim RevitAddinFile As String = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-            Dim assemblycpath As String = System.Security.SecurityElement.Escape(intialpath)
+            Dim assemblyPath As String = System.Security.SecurityElement.Escape(initialPath)
             ' This is checked on the base folder before the file name is appended, because
             ' DirectoryExists adds the add-in subfolder itself.
             If DirectoryExists(RevitAddinFile) Then
@@ -84,7 +84,7 @@ Module modMain
                 writer.WriteLine("  <AddIn Type=""Command"">")
                 ' All four commands load the same library. This path relies on the trailing
                 ' backslash having been removed in Main.
-                writer.WriteLine("  <Assembly>" + assemblycpath + "\EvtaZo.dll</Assembly>")
+                writer.WriteLine("  <Assembly>" + assemblyPath + "\EvtaZo.dll</Assembly>")
                 ' Each command has its own id and class name, and both differ in every block.
                 writer.WriteLine("  <AddInId>CB874490-D764-4B85-8A5F-D5C5B9D1107A</AddInId>")
                 writer.WriteLine("  <FullClassName>EvtaZo.RevitExportCommand</FullClassName>")
@@ -97,7 +97,7 @@ Module modMain
                 writer.WriteLine("</AddIn>")
                 ' write the Export To ETABS tool
                 writer.WriteLine("<AddIn Type=""Command"">")
-                writer.WriteLine("  <Assembly>" + assemblycpath + "\EvtaZo.dll</Assembly>")
+                writer.WriteLine("  <Assembly>" + assemblyPath + "\EvtaZo.dll</Assembly>")
                 writer.WriteLine("  <AddInId>C3BC807D-0BEA-4971-B69B-B49796120995</AddInId>")
                 writer.WriteLine("  <FullClassName>EvtaZo.ExportModelCommand</FullClassName>")
                 writer.WriteLine("  <Text>Export to Update Existing ETABS SAFE or SAP2000 Model...</Text>")
@@ -109,7 +109,7 @@ Module modMain
                 writer.WriteLine("</AddIn>")
                 ' write the Import from ETABS tool
                 writer.WriteLine("  <AddIn Type=""Command"">")
-                writer.WriteLine("  <Assembly>" + assemblycpath + "\EvtaZo.dll</Assembly>")
+                writer.WriteLine("  <Assembly>" + assemblyPath + "\EvtaZo.dll</Assembly>")
                 writer.WriteLine("  <AddInId>89F7AB6D-05AB-4b3e-97BD-6BB96030E96D</AddInId>")
                 writer.WriteLine("  <FullClassName>EvtaZo.clsZENLELIXNewModel</FullClassName>")
                 writer.WriteLine("  <Text>Import to Create New Revit Project from ETABS SAFE or SAP2000...</Text>")
@@ -121,7 +121,7 @@ Module modMain
                 writer.WriteLine("</AddIn>")
                 ' write the Import from ETABS tool
                 writer.WriteLine("<AddIn Type=""Command"">")
-                writer.WriteLine("  <Assembly>" + assemblycpath + "\EvtaZo.dll</Assembly>")
+                writer.WriteLine("  <Assembly>" + assemblyPath + "\EvtaZo.dll</Assembly>")
                 writer.WriteLine("  <AddInId>ECC8D01F-5175-4b9e-85BB-F7290E639050</AddInId>")
                 writer.WriteLine("  <FullClassName>EvtaZo.ImportModelCommand</FullClassName>")
                 writer.WriteLine("  <Text>Import to Update Existing Revit Project from ETABS SAFE or SAP2000...</Text>")
@@ -150,11 +150,11 @@ Module modMain
     ''' Returns True if the add-in subfolder already exists or is created. CreateDirectory throws on
     ''' failure, and the caller's Try catches it.
     ''' </summary>
-    Private Function DirectoryExists(XMLFIleName As String) As Boolean
-        If Directory.Exists(XMLFIleName & "\Autodesk\Revit\Addins\2020") Then
+    Private Function DirectoryExists(baseFolder As String) As Boolean
+        If Directory.Exists(baseFolder & "\Autodesk\Revit\Addins\2020") Then
             Return True
         Else
-            If (Directory.CreateDirectory(XMLFIleName & "\Autodesk\Revit\Addins\2020")).Exists Then
+            If (Directory.CreateDirectory(baseFolder & "\Autodesk\Revit\Addins\2020")).Exists Then
                 Return True
             End If
         End If
