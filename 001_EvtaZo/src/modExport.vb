@@ -270,8 +270,7 @@ Partial Module modExport
 					If ExportWalls = True Then Call ExportOneWall(TryCast(ele, Wall))
 				ElseIf TypeOf ele Is Grid Then
 					If ExportGrids = True Then
-						Dim pGrid As Grid = TryCast(ele, Grid)
-						Call ExportOneGrid(pGrid)
+						Call ExportOneGrid(TryCast(ele, Grid))
 					End If
 				ElseIf TypeOf ele Is Floor Then
 					If ExportFloors = True Then Call ExportOneFloor(TryCast(ele, Floor))
@@ -291,19 +290,19 @@ Partial Module modExport
 						Call ExportOneWallReinforcement(TryCast(ele, AreaReinforcement))
 					End If
 				ElseIf TypeOf ele Is FamilyInstance Then
-					Dim pStrcturalFamily As FamilyInstance = TryCast(ele, FamilyInstance)
+					Dim structuralFamily As FamilyInstance = TryCast(ele, FamilyInstance)
 
 					' The TypeOf test above guarantees a FamilyInstance, so this check never fails
 					' here.
-					If Not pStrcturalFamily Is Nothing Then
-						Dim stype As StructuralType = pStrcturalFamily.StructuralType
+					If Not structuralFamily Is Nothing Then
+						Dim stype As StructuralType = structuralFamily.StructuralType
 						' Only column, beam and brace instances count as frames and only footing
 						' instances as footings. Family instances of any other structural type are
 						' ignored.
 						If stype = StructuralType.Column Or stype = StructuralType.Beam Or stype = StructuralType.Brace Then
-							If ExportFrames = True Then Call ExportOneFrameModel(pStrcturalFamily)
+							If ExportFrames = True Then Call ExportOneFrameModel(structuralFamily)
 						ElseIf stype = StructuralType.Footing Then
-							If ExportFootings = True Then Call ExportOneFootingModel(pStrcturalFamily)
+							If ExportFootings = True Then Call ExportOneFootingModel(structuralFamily)
 						End If
 					End If
 				ElseIf TypeOf ele Is Opening Then
