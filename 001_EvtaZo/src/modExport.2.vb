@@ -280,11 +280,11 @@ Partial Module modExport
                 ElseIf TypeOf element Is Opening Then
                     NoOpenings = NoOpenings + 1
                 ElseIf TypeOf element Is FamilyInstance Then
-                    Dim avFl As FamilyInstance = CType(element, FamilyInstance)
-                    oModel = avFl.GetAnalyticalModel
+                    Dim avFI As FamilyInstance = CType(element, FamilyInstance)
+                    oModel = avFI.GetAnalyticalModel
                     If Not oModel Is Nothing Then
                         If oModel.IsEnabled Then
-                            Select Case avFl.StructuralType
+                            Select Case avFI.StructuralType
                                 Case StructuralType.Column
                                     NoColumns = NoColumns + 1
                                     ' NoLines counts exported segments, not members. A curved
@@ -313,7 +313,6 @@ Partial Module modExport
                     NoAreaLoads = NoAreaLoads + 1
                 ElseIf TypeOf element Is Material Then
                     NoMaterials = NoMaterials + 1
-                    Dim qMaterial As Material = CType(element, Material)
                 ElseIf TypeOf element Is Rebar Then
                     ' A Rebar counts only when its host is a column or beam family instance with
                     ' an enabled analytical model. Rebar on other hosts is left out.
@@ -371,7 +370,7 @@ Partial Module modExport
 
         ' --- Extract the spine curve ---
         Dim spineCurves As IList(Of Curve) = model.GetCurves(AnalyticalCurveType.ActiveCurves)
-        Dim outerCurve As IList(Of Curve) = model.GetCurves(CType(5, AnalyticalCurveType))
+        Dim outerCurve As IList(Of Curve) = model.GetCurves(AnalyticalCurveType.AllExtra)
         ' When the outer curve set is exactly one Arc, that arc is tessellated in place of the
         ' spine curves.
         Dim outerIsArc As Boolean = (outerCurve IsNot Nothing AndAlso outerCurve.Count = 1 AndAlso TypeOf outerCurve.Item(0) Is Arc)
@@ -392,8 +391,8 @@ Partial Module modExport
 
                 For Each c In spineCurves
 
-                    Dim tessOuterCurve As New List(Of XYZ)(c.Tessellate())
-                    iCount = iCount + (tessOuterCurve.Count - 1)
+                    Dim tessCurve As New List(Of XYZ)(c.Tessellate())
+                    iCount = iCount + (tessCurve.Count - 1)
 
                 Next
 
@@ -407,8 +406,8 @@ Partial Module modExport
                     Dim tessOuterCurve As New List(Of XYZ)(outerCurve.Item(0).Tessellate())
                     iCount = iCount + (tessOuterCurve.Count - 1)
                 Else
-                    Dim tessOuterCurve As New List(Of XYZ)(c.Tessellate())
-                    iCount = iCount + (tessOuterCurve.Count - 1)
+                    Dim tessCurve As New List(Of XYZ)(c.Tessellate())
+                    iCount = iCount + (tessCurve.Count - 1)
                 End If
             End If
 
