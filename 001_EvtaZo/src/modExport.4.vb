@@ -20,7 +20,7 @@ Partial Module modExport
     ''' outline points.
     ''' </summary>
     Private Function ExportOneAreaLoad(ByVal areaload As AreaLoad) As Boolean
-        Dim ArcPTs As Integer
+        Dim CurvePTs As Integer
         Dim x1 As Double
         Dim y1 As Double
         Dim z1 As Double
@@ -80,7 +80,7 @@ Partial Module modExport
                     Dim Curve = curveLoop.ElementAtOrDefault(i)
                     Dim curveTessellation As List(Of XYZ) = New List(Of XYZ)(Curve.Tessellate())
 
-                    ArcPTs = curveTessellation.Count
+                    CurvePTs = curveTessellation.Count
 
                     ' Every point of an arc curve carries the value returned by ExportOneArc in
                     ' forceX. Points of other curves carry 0.
@@ -89,12 +89,12 @@ Partial Module modExport
                         forcePTsX = ExportOneArc(TryCast(Curve, Arc))
                     End If
 
-                    ReDim Preserve .CurvePointX(.NumberCurvePoints + ArcPTs)
-                    ReDim Preserve .CurvePointY(.NumberCurvePoints + ArcPTs)
-                    ReDim Preserve .CurvePointz(.NumberCurvePoints + ArcPTs)
-                    ReDim Preserve .forceX(.NumberCurvePoints + ArcPTs)
+                    ReDim Preserve .CurvePointX(.NumberCurvePoints + CurvePTs)
+                    ReDim Preserve .CurvePointY(.NumberCurvePoints + CurvePTs)
+                    ReDim Preserve .CurvePointz(.NumberCurvePoints + CurvePTs)
+                    ReDim Preserve .forceX(.NumberCurvePoints + CurvePTs)
 
-                    For i2 = 1 To ArcPTs
+                    For i2 = 1 To CurvePTs
                         With RevitProjectAreaLoads(NumberRevitProjectAreaLoads)
                             .CurvePointX(.NumberCurvePoints + i2) = curveTessellation.Item(i2 - 1).X
                             .CurvePointY(.NumberCurvePoints + i2) = curveTessellation.Item(i2 - 1).Y
@@ -102,7 +102,7 @@ Partial Module modExport
                             .forceX(.NumberCurvePoints + i2) = forcePTsX
                         End With
                     Next
-                    .NumberCurvePoints = .NumberCurvePoints + ArcPTs
+                    .NumberCurvePoints = .NumberCurvePoints + CurvePTs
                 Next
                 ' ReDim without Preserve clears these arrays. forceY and forceZ end up as zeros
                 ' sized to the point count.
@@ -487,7 +487,7 @@ Partial Module modExport
 
                     Else
                         Dim vertices As IList(Of XYZ) = New List(Of XYZ)(curve.Tessellate())
-                        Dim FirstPoint As Integer
+                        Dim iVertex As Integer
                         Dim verticesCount As Integer = vertices.Count
                         .Areas(PTs).NumberPoints = .Areas(PTs).NumberPoints + verticesCount
                         ReDim Preserve .Areas(PTs).Ptx(arc + verticesCount)
@@ -495,24 +495,24 @@ Partial Module modExport
                         ReDim Preserve .Areas(PTs).Ptz(arc + verticesCount)
                         ReDim Preserve .Areas(PTs).arcNo(arc + verticesCount)
 
-                        For FirstPoint = 0 To vertices.Count - 1
+                        For iVertex = 0 To vertices.Count - 1
                             arc = arc + 1
-                            .Areas(PTs).Ptx(arc) = vertices.Item(FirstPoint).X
-                            .Areas(PTs).Pty(arc) = vertices.Item(FirstPoint).Y
-                            .Areas(PTs).Ptz(arc) = vertices.Item(FirstPoint).Z
+                            .Areas(PTs).Ptx(arc) = vertices.Item(iVertex).X
+                            .Areas(PTs).Pty(arc) = vertices.Item(iVertex).Y
+                            .Areas(PTs).Ptz(arc) = vertices.Item(iVertex).Z
 
                             ' The first tessellated vertex gets arcNo 0 and the rest get -1, the
                             ' same marks a line uses for its start and end points.
-                            If FirstPoint > 0 Then
+                            If iVertex > 0 Then
                                 .Areas(PTs).arcNo(arc) = -1
                             Else
                                 .Areas(PTs).arcNo(arc) = 0
                             End If
 
                             If PTs = 1 And arc = 1 Then
-                                SetWallMinZAndMaxZ(vertices.Item(FirstPoint), minz, maxz)
+                                SetWallMinZAndMaxZ(vertices.Item(iVertex), minz, maxz)
                             Else
-                                ReSetWallMinZAndMaxZ(vertices.Item(FirstPoint), minz, maxz)
+                                ReSetWallMinZAndMaxZ(vertices.Item(iVertex), minz, maxz)
                             End If
                         Next
                     End If
