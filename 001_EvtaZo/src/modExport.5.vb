@@ -40,18 +40,17 @@ Partial Module modExport
         For I As Integer = 0 To numLayers - 1
             Dim lyx As CompoundStructureLayer = wallLayers(I)
             aRvtWall.Section.LayerThickness(I + 1) = lyx.Width
-            Dim lyAreaOfInterest As Boolean = False
-            Dim matid = lyx.MaterialId.IntegerValue
+            Dim layerMaterialDone As Boolean = False
             ' Only the thickest layer carries a material id. Every other layer gets -1 and needs
             ' no fallback.
             If I <> layerthickest Then
                 aRvtWall.Section.LayerMaterialID(I + 1) = -1
-                lyAreaOfInterest = True
+                layerMaterialDone = True
             ElseIf lyx.MaterialId.IntegerValue > -1 Then
                 aRvtWall.Section.LayerMaterialID(I + 1) = lyx.MaterialId.IntegerValue
                 Try
                     ExportOneMaterialFromFloor(lyx.MaterialId)
-                    lyAreaOfInterest = True
+                    layerMaterialDone = True
                 Catch ex As Exception
 
                 End Try
@@ -59,7 +58,7 @@ Partial Module modExport
             ' Reached when the thickest layer has no valid material id (-1) or exporting it threw.
             ' The wall's material list is then indexed by the layer position I, and nothing is set
             ' if the list is shorter.
-            If lyAreaOfInterest = False And I = layerthickest Then
+            If layerMaterialDone = False And I = layerthickest Then
                 'create composite material on the fly
                 Try
                     Dim matarray As ICollection(Of ElementId) = Wallx.GetMaterialIds(False)
@@ -67,7 +66,7 @@ Partial Module modExport
                         If I < matarray.Count Then
                             Dim matidx As ElementId = matarray.ElementAt(I)
                             Dim mat As Material = TryCast(pApplication.ActiveUIDocument.Document.GetElement(matidx), Autodesk.Revit.DB.Material)
-                            Dim materialType As StructuralAssetClass = 0
+                            Dim materialType As StructuralAssetClass = StructuralAssetClass.Undefined
                             If Not mat Is Nothing Then
                                 materialType = modImportNew.GetMaterialType(mat)
                             End If
@@ -84,7 +83,7 @@ Partial Module modExport
                             End If
                             aRvtWall.Section.LayerMaterialID(I + 1) = mat.Id.IntegerValue
                             ExportOneMaterialFromFloor(mat.Id)
-                            lyAreaOfInterest = True
+                            layerMaterialDone = True
                         End If
                     End If
                 Catch ex As Exception
@@ -103,13 +102,13 @@ Partial Module modExport
         Try
             With RevitProjectGrids(NumberRevitProjectGrids)
                 .GUIDS.RevitGUID = gridx.UniqueId
-                Dim ETABSguid, SAFEGuid As String
+                Dim SAP2000Guid, SAFEGuid As String
                 ' Empty strings are passed in so the fields hold empty text if the call leaves
                 ' these arguments unassigned.
-                ETABSguid = ""
+                SAP2000Guid = ""
                 SAFEGuid = ""
-                .GUIDS.ETABSGUID = RetrieveETABSSAPorSAFEGUID(gridx, ETABSguid, SAFEGuid)
-                .GUIDS.SAP2000GUID = ETABSguid
+                .GUIDS.ETABSGUID = RetrieveETABSSAPorSAFEGUID(gridx, SAP2000Guid, SAFEGuid)
+                .GUIDS.SAP2000GUID = SAP2000Guid
                 .GUIDS.SAFEGUID = SAFEGuid
                 .ID = gridx.Id.IntegerValue
                 .Name = gridx.Name
@@ -158,14 +157,14 @@ Partial Module modExport
             Dim layers As IList(Of CompoundStructureLayer) = floorStructure.GetLayers
             LayerCount = layers.Count
             With RevitProjectFloors(NumberRevitProjectFloors)
-                Dim guidETABS, guidSafe As String
-                guidETABS = ""
+                Dim guidSAP2000, guidSafe As String
+                guidSAP2000 = ""
                 guidSafe = ""
                 .GUIDS.RevitGUID = Floor.UniqueId
                 .ID = Floor.Id.IntegerValue
                 .Name = Floor.Name
-                .GUIDS.ETABSGUID = RetrieveETABSSAPorSAFEGUID(Floor, guidETABS, guidSafe)
-                .GUIDS.SAP2000GUID = guidETABS
+                .GUIDS.ETABSGUID = RetrieveETABSSAPorSAFEGUID(Floor, guidSAP2000, guidSafe)
+                .GUIDS.SAP2000GUID = guidSAP2000
                 .GUIDS.SAFEGUID = guidSafe
                 Dim curves As IList(Of Curve) = floorModel.GetCurves(AnalyticalCurveType.ActiveCurves)
                 SetFloorArea(RevitProjectFloors(NumberRevitProjectFloors), curves)
@@ -191,21 +190,20 @@ Partial Module modExport
                     Else
                         ExportOneFloorLayerParameters(I + 1, lyx, .Section)
                         .Section.LayerThickness(I + 1) = lyx.Width
-                        Dim lyAreaOfInterest As Boolean = False
-                        Dim matid = lyx.MaterialId.IntegerValue
+                        Dim layerMaterialDone As Boolean = False
                         If I <> layerCritical Then
                             .Section.LayerMaterialID(I + 1) = -1
-                            lyAreaOfInterest = True
+                            layerMaterialDone = True
                         ElseIf lyx.MaterialId.IntegerValue > -1 Then
                             .Section.LayerMaterialID(I + 1) = lyx.MaterialId.IntegerValue
                             Try
                                 ExportOneMaterialFromFloor(lyx.MaterialId)
-                                lyAreaOfInterest = True
+                                layerMaterialDone = True
                             Catch ex As Exception
 
                             End Try
                         End If
-                        If lyAreaOfInterest = False And I = layerCritical Then
+                        If layerMaterialDone = False And I = layerCritical Then
                             'create composite material on the fly
                             Try
                                 Dim matarray As ICollection(Of ElementId) = Floor.GetMaterialIds(False)
@@ -213,7 +211,7 @@ Partial Module modExport
                                     If I < matarray.Count Then
                                         Dim matidx As ElementId = matarray.ElementAt(I)
                                         Dim mat As Material = TryCast(pApplication.ActiveUIDocument.Document.GetElement(matidx), Autodesk.Revit.DB.Material)
-                                        Dim materialType As StructuralAssetClass = 0
+                                        Dim materialType As StructuralAssetClass = StructuralAssetClass.Undefined
                                         If Not mat Is Nothing Then
                                             materialType = modImportNew.GetMaterialType(mat)
                                         End If
@@ -226,7 +224,7 @@ Partial Module modExport
                                         End If
                                         .Section.LayerMaterialID(I + 1) = mat.Id.IntegerValue
                                         ExportOneMaterialFromFloor(mat.Id)
-                                        lyAreaOfInterest = True
+                                        layerMaterialDone = True
                                     End If
                                 End If
                             Catch ex As Exception
@@ -303,10 +301,10 @@ Partial Module modExport
                 aFloor.NumberAreas = arcMaster
                 firstEndPoint = ptBegin
             End If
-            Dim isCircle = 0
+            Dim curveArcNo = 0
             Dim pointsList As List(Of XYZ)
             If TypeOf (CurveI) Is Arc Then
-                isCircle = ExportOneArc(TryCast(CurveI, Arc))
+                curveArcNo = ExportOneArc(TryCast(CurveI, Arc))
                 pointsList = New List(Of XYZ)() From {
                         CurveI.GetEndPoint(0),
                         CurveI.GetEndPoint(1)
@@ -330,7 +328,7 @@ Partial Module modExport
                 ' Per-point arc flag: the first point of a curve carries its arc number (0 for a
                 ' line), the last point carries 0, and tessellated points in between carry -1. A
                 ' line therefore gives 0,0 and an arc gives n,0.
-                aFloor.Areas(arcMaster).arcNo(numWallPts) = If(iPoint > 0, If(iPoint = pointsList.Count - 1, 0, -1), isCircle)
+                aFloor.Areas(arcMaster).arcNo(numWallPts) = If(iPoint > 0, If(iPoint = pointsList.Count - 1, 0, -1), curveArcNo)
             Next
             ' Returning to the loop's first point within 0.01 closes the area. Resetting
             ' numWallPts makes the next curve open a new area, so a boundary with one hole yields
