@@ -19,7 +19,7 @@ Partial Module modExport
     Private Sub SetFloorAreaFromBoundaryRect(ByRef aFloor As rvtFloors, _
                                              ByVal br As IList(Of XYZ))
         Dim StartZ, EndZ As Double
-        Dim i, j, k, xxx, n As Integer
+        Dim i, j, k, ptNo, n As Integer
         Dim PosNow As XYZ
         Dim PosLast As XYZ
         Dim XVec, YVec, ZVec, VecNow As XYZ
@@ -79,12 +79,12 @@ Partial Module modExport
                 aFloor.Z(4) = StartZ
 
                 'transfer four points into a new rect area
-                For xxx = 1 To 4
-                    aFloor.Areas(i).Ptx(xxx) = aFloor.X(xxx)
-                    aFloor.Areas(i).Pty(xxx) = aFloor.Y(xxx)
-                    aFloor.Areas(i).Ptz(xxx) = aFloor.Z(xxx)
-                    aFloor.Areas(i).arcNo(xxx) = 0
-                Next xxx
+                For ptNo = 1 To 4
+                    aFloor.Areas(i).Ptx(ptNo) = aFloor.X(ptNo)
+                    aFloor.Areas(i).Pty(ptNo) = aFloor.Y(ptNo)
+                    aFloor.Areas(i).Ptz(ptNo) = aFloor.Z(ptNo)
+                    aFloor.Areas(i).arcNo(ptNo) = 0
+                Next ptNo
 
                 ' default tjhickness information
                 aFloor.Section.NumberLayers = -1 ' thickness given below
@@ -691,13 +691,13 @@ Partial Module modExport
 
                         ' A host that already has a record gets another region in that record,
                         ' found by unique id. 0 means the host has no record yet.
-                        Dim xxx As Integer = FindIfPreviouslyReinforcementAddedFrameElement(pHost.UniqueId)
-                        If xxx = 0 Then
+                        Dim rebarInfoNo As Integer = FindIfPreviouslyReinforcementAddedFrameElement(pHost.UniqueId)
+                        If rebarInfoNo = 0 Then
                             NumberRevitProjectFrameInfos = NumberRevitProjectFrameInfos + 1
-                            xxx = NumberRevitProjectFrameInfos
+                            rebarInfoNo = NumberRevitProjectFrameInfos
                         End If
 
-                        With RevitProjectFrameRebarInfo(xxx)
+                        With RevitProjectFrameRebarInfo(rebarInfoNo)
 
                             .GUIDS.RevitGUID = pHost.UniqueId
 
