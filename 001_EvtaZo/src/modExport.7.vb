@@ -41,9 +41,9 @@ Partial Module modExport
                 Return False
             End If
 
-            Dim nowAreaRein = TryCast(hostElement, Floor)
+            Dim hostFloor = TryCast(hostElement, Floor)
 
-            If nowAreaRein Is Nothing Then
+            If hostFloor Is Nothing Then
                 Return False
             End If
 
@@ -57,7 +57,7 @@ Partial Module modExport
             With RevitProjectFloorRebarInfo(NumberRevitProjectFloorReinforcements)
 
                 .Initialize()
-                .GUIDS.RevitGUID = nowAreaRein.UniqueId
+                .GUIDS.RevitGUID = hostFloor.UniqueId
 
                 Dim D_TL1 As Double = GetRebarBarDiameterAndName(areaRein, CType(-1018105, BuiltInParameter), sBarType_TL1)
                 Dim D_TL2 As Double = GetRebarBarDiameterAndName(areaRein, CType(-1018106, BuiltInParameter), sBarType_TL2)
@@ -215,11 +215,11 @@ Partial Module modExport
         End If
 
         ' Any nonzero integer value counts as an active layer.
-        Dim pDbl As Long
+        Dim activeValue As Long
 
-        pDbl = reinParameter.AsInteger()
+        activeValue = reinParameter.AsInteger()
 
-        If pDbl = 0 Then
+        If activeValue = 0 Then
             Return False
         Else
             Return True
@@ -240,8 +240,8 @@ Partial Module modExport
             ' Hosts that are not walls are skipped with no warning and no counter change.
             If TypeOf hostElement IsNot Wall Then Return False
 
-            Dim nowAreaRein = TryCast(hostElement, Wall)
-            If nowAreaRein Is Nothing Then Return False
+            Dim hostWall = TryCast(hostElement, Wall)
+            If hostWall Is Nothing Then Return False
             ' This counter works like the floor one: raised before use, with slot 0 left unfilled.
             NumberRevitProjectWallReinforcements = NumberRevitProjectWallReinforcements + 1
 
@@ -250,7 +250,7 @@ Partial Module modExport
                 .Initialize()
 
                 ' Only the host wall's UniqueId is stored in the wall record.
-                .GUIDS.RevitGUID = nowAreaRein.UniqueId
+                .GUIDS.RevitGUID = hostWall.UniqueId
 
                 Dim hrein = areaRein.Parameter(CType(-1018206, BuiltInParameter))
 
@@ -289,9 +289,9 @@ Partial Module modExport
         End If
 
         Dim nF1 As Integer, nF2 As Integer, iSect As Integer, nLast As Integer
-        Dim nFamily As Integer
+        Dim nFirst As Integer
 
-        Dim ETABSSAPGUID As String = "", SAFEGUID As String = ""
+        Dim sap2000Guid As String = "", SAFEGUID As String = ""
 
         ' Only active analytical curves are exported. Each is tessellated and every pair of
         ' consecutive points becomes one line record, e.g. a straight curve gives 2 points and 1
@@ -307,7 +307,7 @@ Partial Module modExport
 
                 ' The first segment's index is kept so later segments of the same instance can
                 ' copy its section data.
-                If nFamily = 0 Then nFamily = NumberRevitProjectLines
+                If nFirst = 0 Then nFirst = NumberRevitProjectLines
                 If nF1 = coords.Count - 1 Then nLast = NumberRevitProjectLines
 
                 Try
@@ -319,8 +319,8 @@ Partial Module modExport
                     With RevitProjectLines(NumberRevitProjectLines)
                         .GUIDS.RevitGUID = familyInstance.UniqueId
                         .ID = familyInstance.Id.IntegerValue
-                        .GUIDS.ETABSGUID = RetrieveFrameMemberETABSGuids(familyInstance, ETABSSAPGUID, SAFEGUID)
-                        .GUIDS.SAP2000GUID = ETABSSAPGUID
+                        .GUIDS.ETABSGUID = RetrieveFrameMemberETABSGuids(familyInstance, sap2000Guid, SAFEGUID)
+                        .GUIDS.SAP2000GUID = sap2000Guid
                         .GUIDS.SAFEGUID = SAFEGUID
                         .Name = familyInstance.Name
 
@@ -355,10 +355,10 @@ Partial Module modExport
                 ' copy above failed.
                 RevitProjectLines(NumberRevitProjectLines).NumberAutoSections = 0
 
-                Dim thisApplication = pApplication.ActiveUIDocument.Document
+                Dim thisDocument = pApplication.ActiveUIDocument.Document
 
                 ' Family types are queried only for the first segment; later segments copy from
-                ' record nFamily.
+                ' record nFirst.
                 If nF1 = 1 Then
 
                     Dim secNames As List(Of String) = IsKnownRevitSectionFamily(RevitDBUtils.ImperialFamilyOrParameterName(UCASEX(familyInstance.Symbol.FamilyName)))
@@ -368,7 +368,7 @@ Partial Module modExport
 
                     For Each nowElemId As ElementId In extFamilySymbolIds
 
-                        Dim familySymbol = TryCast(thisApplication.GetElement(nowElemId), FamilySymbol)
+                        Dim familySymbol = TryCast(thisDocument.GetElement(nowElemId), FamilySymbol)
 
                         If familySymbol IsNot Nothing Then
                             iSect = RevitProjectLines(NumberRevitProjectLines).NumberAutoSections
@@ -391,17 +391,17 @@ Partial Module modExport
                         End If
                     Next
                 Else
-                    iSect = RevitProjectLines(nFamily).NumberAutoSections
+                    iSect = RevitProjectLines(nFirst).NumberAutoSections
                     RevitProjectLines(NumberRevitProjectLines).NumberAutoSections = iSect
 
                     ReDim Preserve RevitProjectLines(NumberRevitProjectLines).AutoSectionNames(iSect)
                     ReDim Preserve RevitProjectLines(NumberRevitProjectLines).AutoSections(iSect)
 
                     For nF2 = 1 To iSect
-                        RevitProjectLines(NumberRevitProjectLines).AutoSectionNames(nF2) = RevitProjectLines(nFamily).AutoSectionNames(nF2)
-                        RevitProjectLines(NumberRevitProjectLines).AutoSections(nF2) = RevitProjectLines(nFamily).AutoSections(nF2)
+                        RevitProjectLines(NumberRevitProjectLines).AutoSectionNames(nF2) = RevitProjectLines(nFirst).AutoSectionNames(nF2)
+                        RevitProjectLines(NumberRevitProjectLines).AutoSections(nF2) = RevitProjectLines(nFirst).AutoSections(nF2)
                     Next
-                    RevitProjectLines(NumberRevitProjectLines).Section = RevitProjectLines(nFamily).Section
+                    RevitProjectLines(NumberRevitProjectLines).Section = RevitProjectLines(nFirst).Section
                 End If
 
             Next   'nF1
@@ -409,11 +409,11 @@ Partial Module modExport
 
         Dim matAppearance As StructuralAssetClass = StructuralAssetClass.Undefined
 
-        Dim matAsset As Integer = ExportOneMaterialFromFamilyInstanceAndModel(familyInstance, analyticalModel, matAppearance)
+        Dim matNo As Integer = ExportOneMaterialFromFamilyInstanceAndModel(familyInstance, analyticalModel, matAppearance)
 
-        For nF1 = nFamily To nLast
-            RevitProjectLines(nF1).Section.MatNo = matAsset
-            Dim rvtMnt As Integer = RevitProjectMaterials(matAsset).MaterialType
+        For nF1 = nFirst To nLast
+            RevitProjectLines(nF1).Section.MatNo = matNo
+            Dim rvtMnt As Integer = RevitProjectMaterials(matNo).MaterialType
         Next
 
         '//-- Line emphasis.
@@ -438,23 +438,23 @@ Partial Module modExport
         modXMLWriter.XMLMainElementAdd("Frame", "5", 0, Nothing, Nothing)
         Try
             '//-- get the revit family instance points
-            Dim uBUTT As Integer = 0
-            Dim almPoints = GetFamilyInstancePoints(analyticalModel, uBUTT)
+            Dim arcNo As Integer = 0
+            Dim almPoints = GetFamilyInstancePoints(analyticalModel, arcNo)
 
             If almPoints Is Nothing Then
                 AddWarning("analytical model points cannot be retrieved", familyInstance.Id.IntegerValue, "export frame element")
                 Return False
             End If
 
-            Dim ETABSSAPGUID As String = ""
+            Dim sap2000Guid As String = ""
             Dim SAFEGUID As String = ""
             ' The GUID lookup and rotation are done once and shared by all segments of the member.
-            Dim Guid As String = RetrieveFrameMemberETABSGuids(familyInstance, ETABSSAPGUID, SAFEGUID)
+            Dim etabsGuid As String = RetrieveFrameMemberETABSGuids(familyInstance, sap2000Guid, SAFEGUID)
             Dim memberOrientationAngle As Double = GetFramingMemberRotation(familyInstance)
             Dim appearance As StructuralAssetClass = StructuralAssetClass.Generic
             ' Material is exported once per instance, and the returned number becomes
             ' Section.MatNo on every segment.
-            Dim sectNo As Integer = ExportOneMaterialFromFamilyInstanceAndModel(familyInstance, analyticalModel, appearance) 'GET SOLID AND MATERIAL NUMBER 
+            Dim matNo As Integer = ExportOneMaterialFromFamilyInstanceAndModel(familyInstance, analyticalModel, appearance) 'GET SOLID AND MATERIAL NUMBER 
 
             Dim stuType As StructuralType = familyInstance.StructuralType '//getStructuralType
 
@@ -476,14 +476,14 @@ Partial Module modExport
                     .ID = familyInstance.Id.IntegerValue
                     .Name = familyInstance.Symbol.Name
                     .LineType = If(stuType = StructuralType.Column, 1, If(stuType = StructuralType.Beam, 2, If(stuType = StructuralType.Brace, 3, 0)))
-                    .GUIDS.ETABSGUID = Guid
-                    .GUIDS.SAP2000GUID = ETABSSAPGUID
+                    .GUIDS.ETABSGUID = etabsGuid
+                    .GUIDS.SAP2000GUID = sap2000Guid
                     .GUIDS.SAFEGUID = SAFEGUID
                     .OrientationAngle = memberOrientationAngle
                     ReDim .IR(6)
-                    ' uBUTT is filled by GetFamilyInstancePoints and scaled by 100, e.g. 1 gives
+                    ' arcNo is filled by GetFamilyInstancePoints and scaled by 100, e.g. 1 gives
                     ' 100.
-                    .IR(0) = 100 * uBUTT
+                    .IR(0) = 100 * arcNo
 
 
                     Dim familyName = RevitDBUtils.ImperialFamilyOrParameterName(UCASEX(familyInstance.Symbol.FamilyName))
@@ -542,7 +542,7 @@ Partial Module modExport
                     End If
 
                     '//-- OPTIONAL PARAMETERS EXPORT:
-                    RevitProjectLines(NumberRevitProjectLines).Section.MatNo = sectNo
+                    RevitProjectLines(NumberRevitProjectLines).Section.MatNo = matNo
                     ' These are reset for every segment so a value the call leaves unset cannot
                     ' carry over from the previous segment.
                     dValue = 0 : dOffsetLeft = 0 : dOffsetRight = 0 : dOffsetYRight = 0
