@@ -475,7 +475,7 @@ Partial Module modExport
                     .GUIDS.RevitGUID = familyInstance.UniqueId
                     .ID = familyInstance.Id.IntegerValue
                     .Name = familyInstance.Symbol.Name
-                    .LineType = If(stuType = StructuralType.Column, 1, If(stuType = StructuralType.Beam, 2, If(stuType = StructuralType.Brace, 3, 0)))
+                    .LineType = If(stuType = StructuralType.Column, ColumnLineType.Column, If(stuType = StructuralType.Beam, ColumnLineType.Beam, If(stuType = StructuralType.Brace, ColumnLineType.Brace, 0)))
                     .GUIDS.ETABSGUID = etabsGuid
                     .GUIDS.SAP2000GUID = sap2000Guid
                     .GUIDS.SAFEGUID = SAFEGUID
@@ -508,11 +508,11 @@ Partial Module modExport
 
                     Else
 
-                        Dim frameSection = TryCast(rexConverter.GetFamily(familyInstance, CType(1, ECategoryType)), REXFamilyType_ParamSection)
+                        Dim frameSection = TryCast(rexConverter.GetFamily(familyInstance, ECategoryType.Framing), REXFamilyType_ParamSection)
                         Dim secParam = If(frameSection IsNot Nothing, frameSection.Parameters, Nothing)
 
                         ' Without REX section parameters, section type 0 is passed to the check.
-                        If IsExportableREXSectionShape(If(secParam IsNot Nothing, secParam.SectionType, CType(0, ESectionType))) Then
+                        If IsExportableREXSectionShape(If(secParam IsNot Nothing, secParam.SectionType, ESectionType.Undefined)) Then
 
                             ExportFamilySectionParametersWithRexConverter(secParam, familyInstance.Symbol.FamilyName, familyInstance.Symbol.Name, stuType, RevitProjectLines(NumberRevitProjectLines))
 
