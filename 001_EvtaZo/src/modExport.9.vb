@@ -57,7 +57,7 @@ Partial Friend Module modExport
 
         ' Every REX dimension is multiplied by this factor before export. For example, a b of 1.0
         ' becomes about 3.2808.
-        Const feettoinches As Double = 3.280839895013123
+        Const metersToFeet As Double = OneMeterInFeet
 
 
         Dim sectype As ESectionType = rexparameters.SectionType
@@ -71,12 +71,12 @@ Partial Friend Module modExport
         Select Case sectype
 
             Case ESectionType.Channel
-                rexparams.Add(dimensions.b * feettoinches)
+                rexparams.Add(dimensions.b * metersToFeet)
                 ' The member depth is taken as h plus two flange thicknesses before scaling. For
                 ' example, h = 1.0 and tf = 0.05 give 1.1.
-                rexparams.Add((dimensions.h + 2 * dimensions.tf) * feettoinches)
-                rexparams.Add(dimensions.tf * feettoinches)
-                rexparams.Add(dimensions.tw * feettoinches)
+                rexparams.Add((dimensions.h + 2 * dimensions.tf) * metersToFeet)
+                rexparams.Add(dimensions.tf * metersToFeet)
+                rexparams.Add(dimensions.tw * metersToFeet)
                 zenleLixParameters = SteelISectionParameters
                 If strtype = StructuralType.Column Then
                     zenleLixSectionName = "C-CHANNEL-COLUMN"
@@ -87,29 +87,29 @@ Partial Friend Module modExport
             Case ESectionType.DiameterCircular
                 ' The larger of b and d is used, so a shape that fills only one of them still
                 ' yields its diameter.
-                rexparams.Add(Math.Max(dimensions.b * feettoinches, dimensions.d * feettoinches))
+                rexparams.Add(Math.Max(dimensions.b * metersToFeet, dimensions.d * metersToFeet))
                 zenleLixParameters = RoundBarSectionParameters
                 zenleLixSectionName = "ROUND BAR"
 
             Case ESectionType.Circular
-                rexparams.Add(Math.Max(dimensions.b * feettoinches, dimensions.d * feettoinches))
+                rexparams.Add(Math.Max(dimensions.b * metersToFeet, dimensions.d * metersToFeet))
                 zenleLixParameters = SquareOrRoundSectionParameters
                 zenleLixSectionName = "CONCRETE-ROUND-COLUMN"
 
             Case ESectionType.BuiltUpBoxGirder, ESectionType.BuiltUpBoxGirder1C
-                rexparams.Add(dimensions.b * feettoinches)
-                rexparams.Add((dimensions.h + 2 * dimensions.tf) * feettoinches)
-                rexparams.Add(dimensions.tf * feettoinches)
-                rexparams.Add(dimensions.tw * feettoinches)
+                rexparams.Add(dimensions.b * metersToFeet)
+                rexparams.Add((dimensions.h + 2 * dimensions.tf) * metersToFeet)
+                rexparams.Add(dimensions.tf * metersToFeet)
+                rexparams.Add(dimensions.tw * metersToFeet)
                 zenleLixParameters = SteelISectionParameters
                 zenleLixSectionName = "BUILT-UP-BOX"
 
                 'http://rex.autodesk.com/Generic/REXSectionParams.html#isectionunsymmetrictype
             Case ESectionType.ISectionUnsymmetricType
-                rexparams.Add(dimensions.b * feettoinches)
-                rexparams.Add((dimensions.h + 2 * dimensions.tf) * feettoinches)
-                rexparams.Add(dimensions.tf * feettoinches)
-                rexparams.Add(dimensions.tw * feettoinches)
+                rexparams.Add(dimensions.b * metersToFeet)
+                rexparams.Add((dimensions.h + 2 * dimensions.tf) * metersToFeet)
+                rexparams.Add(dimensions.tf * metersToFeet)
+                rexparams.Add(dimensions.tw * metersToFeet)
                 zenleLixParameters = SteelISectionParameters
                 If strtype = StructuralType.Column Then
                     zenleLixSectionName = "W-WIDE FLANGE-COLUMN"
@@ -118,28 +118,28 @@ Partial Friend Module modExport
                 End If
 
             Case ESectionType.AsymmetricISection
-                rexparams.Add(dimensions.b1 * feettoinches)
-                rexparams.Add(dimensions.b2 * feettoinches)
+                rexparams.Add(dimensions.b1 * metersToFeet)
+                rexparams.Add(dimensions.b2 * metersToFeet)
                 ' The depth adds both flange thicknesses, which may differ. For example, h = 1.0,
                 ' tf1 = 0.05 and tf2 = 0.08 give 1.13.
-                rexparams.Add((dimensions.h + dimensions.tf1 + dimensions.tf2) * feettoinches)
-                rexparams.Add(dimensions.tf1 * feettoinches)
-                rexparams.Add(dimensions.tf2 * feettoinches)
-                rexparams.Add(dimensions.tw * feettoinches)
+                rexparams.Add((dimensions.h + dimensions.tf1 + dimensions.tf2) * metersToFeet)
+                rexparams.Add(dimensions.tf1 * metersToFeet)
+                rexparams.Add(dimensions.tf2 * metersToFeet)
+                rexparams.Add(dimensions.tw * metersToFeet)
 
             Case ESectionType.VoidedTee
-                rexparams.Add(dimensions.b * feettoinches)
-                rexparams.Add(dimensions.h * feettoinches)
+                rexparams.Add(dimensions.b * metersToFeet)
+                rexparams.Add(dimensions.h * metersToFeet)
                 ' The last two values are the extents left after removing the web and the flange.
                 ' For example, b = 2.0 and tw = 0.5 give 1.5.
-                rexparams.Add((dimensions.b - dimensions.tw) * feettoinches)
-                rexparams.Add((dimensions.h - dimensions.tf) * feettoinches)
+                rexparams.Add((dimensions.b - dimensions.tw) * metersToFeet)
+                rexparams.Add((dimensions.h - dimensions.tf) * metersToFeet)
                 zenleLixParameters = PrecastLShapedTeeOrInvertedTeeParameters
                 zenleLixSectionName = "PRECAST-L SHAPED BEAM"
 
             Case ESectionType.Rectangular
-                rexparams.Add(dimensions.b * feettoinches)
-                rexparams.Add(dimensions.h * feettoinches)
+                rexparams.Add(dimensions.b * metersToFeet)
+                rexparams.Add(dimensions.h * metersToFeet)
                 zenleLixParameters = RectangularSectionParameters
                 If strtype = StructuralType.Column Then
                     zenleLixSectionName = "CONCRETE-RECTANGULAR-COLUMN"
@@ -148,9 +148,9 @@ Partial Friend Module modExport
                 End If
 
             Case ESectionType.RectangularHSS
-                rexparams.Add(dimensions.b * feettoinches)
-                rexparams.Add(dimensions.h * feettoinches)
-                rexparams.Add(dimensions.t * feettoinches)
+                rexparams.Add(dimensions.b * metersToFeet)
+                rexparams.Add(dimensions.h * metersToFeet)
+                rexparams.Add(dimensions.t * metersToFeet)
                 zenleLixParameters = RectangularTubeSectionParameters
                 If strtype = StructuralType.Column Then
                     zenleLixSectionName = "HSS-HOLLOW STRUCTURAL SECTION-COLUMN"
@@ -161,18 +161,18 @@ Partial Friend Module modExport
             Case ESectionType.PrecastSingleTee
                 ' Five values are pushed, with tw appearing twice, to line up one to one with
                 ' RexPrecastSingleTeeParameters. Their order must follow that list.
-                rexparams.Add(dimensions.b * feettoinches)
-                rexparams.Add((dimensions.h + dimensions.tf) * feettoinches)
-                rexparams.Add(dimensions.tw * feettoinches)
-                rexparams.Add(dimensions.tf * feettoinches)
-                rexparams.Add(dimensions.tw * feettoinches)
+                rexparams.Add(dimensions.b * metersToFeet)
+                rexparams.Add((dimensions.h + dimensions.tf) * metersToFeet)
+                rexparams.Add(dimensions.tw * metersToFeet)
+                rexparams.Add(dimensions.tf * metersToFeet)
+                rexparams.Add(dimensions.tw * metersToFeet)
                 zenleLixParameters = RexPrecastSingleTeeParameters
                 zenleLixSectionName = "PRECAST-Single TEE"
 
             Case ESectionType.RoundHssTube
                 'default is round tube
-                rexparams.Add(dimensions.d * feettoinches)
-                rexparams.Add(dimensions.t * feettoinches)
+                rexparams.Add(dimensions.d * metersToFeet)
+                rexparams.Add(dimensions.t * metersToFeet)
                 zenleLixParameters = RoundTubeSectionParameters
                 If strtype = StructuralType.Column Then
                     zenleLixSectionName = "HSS-ROUND HOLLOW STRUCTURAL SECTION-COLUMN"
