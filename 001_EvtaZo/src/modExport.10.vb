@@ -204,14 +204,14 @@ Partial Module modExport
         ' comes from the analytical point.
         If thisModel Is Nothing OrElse Not thisModel.IsEnabled() Then Return False
 
-        Dim rfnSymbol As FamilySymbol = familyInstance.Symbol
+        Dim footingSymbol As FamilySymbol = familyInstance.Symbol
 
         Dim width As Double
         Dim length As Double
         Dim thickness As Double
         ' Dimensions that are not found stay 0. THICKNESS and DEPTH both set the depth, and the
         ' one enumerated last wins.
-        For Each p As Parameter In rfnSymbol.Parameters
+        For Each p As Parameter In footingSymbol.Parameters
             Select Case RevitDBUtils.ImperialFamilyOrParameterName(UCase(p.Definition.Name))
                 Case "WIDTH"                'documented
                     width = p.AsDouble
@@ -382,17 +382,17 @@ Partial Module modExport
 
         ' The same factor scales every modulus and strength below. Poisson's ratio is
         ' dimensionless and copied unscaled.
-        outMaterial.YoungsModulus(1) = sa.YoungModulus.X * 0.334554
-        outMaterial.YoungsModulus(2) = sa.YoungModulus.Y * 0.334554
-        outMaterial.YoungsModulus(3) = sa.YoungModulus.Z * 0.334554
+        outMaterial.YoungsModulus(1) = sa.YoungModulus.X * ToMetricStress
+        outMaterial.YoungsModulus(2) = sa.YoungModulus.Y * ToMetricStress
+        outMaterial.YoungsModulus(3) = sa.YoungModulus.Z * ToMetricStress
 
         outMaterial.PoissonModulus(1) = sa.PoissonRatio.X
         outMaterial.PoissonModulus(2) = sa.PoissonRatio.Y
         outMaterial.PoissonModulus(3) = sa.PoissonRatio.Z
 
-        outMaterial.ShearModulus(1) = sa.ShearModulus.X * 0.334554
-        outMaterial.ShearModulus(2) = sa.ShearModulus.Y * 0.334554
-        outMaterial.ShearModulus(3) = sa.ShearModulus.Z * 0.334554
+        outMaterial.ShearModulus(1) = sa.ShearModulus.X * ToMetricStress
+        outMaterial.ShearModulus(2) = sa.ShearModulus.Y * ToMetricStress
+        outMaterial.ShearModulus(3) = sa.ShearModulus.Z * ToMetricStress
 
         ' The factor 5/9 turns a per-Kelvin (per-°C) coefficient into a per-°F coefficient,
         ' because one °F step is 5/9 of a Kelvin step.
@@ -400,20 +400,20 @@ Partial Module modExport
         outMaterial.ThermalExpCoeff(2) = sa.ThermalExpansionCoefficient.Y * 5 / 9
         outMaterial.ThermalExpCoeff(3) = sa.ThermalExpansionCoefficient.Z * 5 / 9
 
-        outMaterial.UnitWeight = sa.Density * 0.010764 * 32.174
+        outMaterial.UnitWeight = sa.Density * ToMetricUnitWeight * GravityAcceleration
 
         outMaterial.DampingRatio = 0.0       'Structural asset does not give a viscous damping ratio
 
         'Concrete properties
         If materialType = StructuralAssetClass.Concrete Then
-            outMaterial.BendingReinforcement = sa.ConcreteBendingReinforcement * 0.334554
-            outMaterial.ShearReinforcement = sa.ConcreteShearReinforcement * 0.334554
-            outMaterial.ConcreteCompression = sa.ConcreteCompression * 0.334554
+            outMaterial.BendingReinforcement = sa.ConcreteBendingReinforcement * ToMetricStress
+            outMaterial.ShearReinforcement = sa.ConcreteShearReinforcement * ToMetricStress
+            outMaterial.ConcreteCompression = sa.ConcreteCompression * ToMetricStress
             outMaterial.ConcreteLightWeight = If(sa.Lightweight, 1, 0)
             outMaterial.ConcreteShearStrengthReduction = sa.ConcreteShearStrengthReduction
         ElseIf materialType = StructuralAssetClass.Metal Or materialType = StructuralAssetClass.Generic Then
-            outMaterial.SteelMinimumYieldStress = sa.MinimumYieldStress * 0.334554
-            outMaterial.SteelMinimumTensileStrength = sa.MinimumTensileStrength * 0.334554
+            outMaterial.SteelMinimumYieldStress = sa.MinimumYieldStress * ToMetricStress
+            outMaterial.SteelMinimumTensileStrength = sa.MinimumTensileStrength * ToMetricStress
             If materialType = StructuralAssetClass.Metal Then
                 outMaterial.SteelReductionFactor = sa.MetalReductionFactor
                 outMaterial.ResistanceCalcStrength = sa.MetalResistanceCalculationStrength
@@ -447,13 +447,13 @@ Partial Module modExport
         ' Behaviour 0 is homogeneous: one value for each property is read and copied to all three
         ' axes. Any other value reads separate X, Y and Z parameters.
         If outMaterial.Behaviour = 0 Then 'homogeneous
-            SetDoubleFromParameter(outMaterial.YoungsModulus(1), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MODULUS_OF_ELASTICITY), 0.334554)
+            SetDoubleFromParameter(outMaterial.YoungsModulus(1), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MODULUS_OF_ELASTICITY), ToMetricStress)
             outMaterial.YoungsModulus(2) = outMaterial.YoungsModulus(1)
             outMaterial.YoungsModulus(3) = outMaterial.YoungsModulus(1)
             SetDoubleFromParameter(outMaterial.PoissonModulus(1), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_POISSONS_RATIO), 1.0)
             outMaterial.PoissonModulus(2) = outMaterial.PoissonModulus(1)
             outMaterial.PoissonModulus(3) = outMaterial.PoissonModulus(1)
-            SetDoubleFromParameter(outMaterial.ShearModulus(1), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_MODULUS), 0.334554)
+            SetDoubleFromParameter(outMaterial.ShearModulus(1), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_MODULUS), ToMetricStress)
             outMaterial.ShearModulus(2) = outMaterial.ShearModulus(1)
             outMaterial.ShearModulus(3) = outMaterial.ShearModulus(1)
             SetDoubleFromParameter(outMaterial.ThermalExpCoeff(1), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_COEFFICIENT_OF_THERMAL_EXPANSION), 5 / 9)
@@ -461,32 +461,32 @@ Partial Module modExport
             outMaterial.ThermalExpCoeff(3) = outMaterial.ThermalExpCoeff(1)
         Else
             'orthotropic
-            SetDoubleFromParameter(outMaterial.YoungsModulus(1), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MODULUS_OF_ELASTICITY_X), 0.334554)
-            SetDoubleFromParameter(outMaterial.YoungsModulus(2), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MODULUS_OF_ELASTICITY_Y), 0.334554)
-            SetDoubleFromParameter(outMaterial.YoungsModulus(3), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MODULUS_OF_ELASTICITY_Z), 0.334554)
+            SetDoubleFromParameter(outMaterial.YoungsModulus(1), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MODULUS_OF_ELASTICITY_X), ToMetricStress)
+            SetDoubleFromParameter(outMaterial.YoungsModulus(2), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MODULUS_OF_ELASTICITY_Y), ToMetricStress)
+            SetDoubleFromParameter(outMaterial.YoungsModulus(3), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MODULUS_OF_ELASTICITY_Z), ToMetricStress)
             SetDoubleFromParameter(outMaterial.PoissonModulus(1), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_POISSONS_RATIO_X), 1.0)
             SetDoubleFromParameter(outMaterial.PoissonModulus(2), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_POISSONS_RATIO_Y), 1.0)
             SetDoubleFromParameter(outMaterial.PoissonModulus(3), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_POISSONS_RATIO_Z), 1.0)
-            SetDoubleFromParameter(outMaterial.ShearModulus(1), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_MODULUS_X), 0.334554)
-            SetDoubleFromParameter(outMaterial.ShearModulus(2), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_MODULUS_Y), 0.334554)
-            SetDoubleFromParameter(outMaterial.ShearModulus(3), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_MODULUS_Z), 0.334554)
+            SetDoubleFromParameter(outMaterial.ShearModulus(1), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_MODULUS_X), ToMetricStress)
+            SetDoubleFromParameter(outMaterial.ShearModulus(2), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_MODULUS_Y), ToMetricStress)
+            SetDoubleFromParameter(outMaterial.ShearModulus(3), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_MODULUS_Z), ToMetricStress)
             SetDoubleFromParameter(outMaterial.ThermalExpCoeff(1), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_COEFFICIENT_OF_THERMAL_EXPANSION_X), 5 / 9)
             SetDoubleFromParameter(outMaterial.ThermalExpCoeff(2), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_COEFFICIENT_OF_THERMAL_EXPANSION_Y), 5 / 9)
             SetDoubleFromParameter(outMaterial.ThermalExpCoeff(3), inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_COEFFICIENT_OF_THERMAL_EXPANSION_Z), 5 / 9)
         End If
 
-        SetDoubleFromParameter(outMaterial.UnitWeight, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_DENSITY), 0.010764)
+        SetDoubleFromParameter(outMaterial.UnitWeight, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_DENSITY), ToMetricUnitWeight)
 
         ' Unlike the asset path, every strength parameter that exists is read here, whatever the
         ' material class.
         Dim rebarParameter As Parameter = inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_YIELD_STRESS_REBAR)
         If Not rebarParameter Is Nothing Then
-            SetDoubleFromParameter(outMaterial.BendingReinforcement, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_YIELD_STRESS_REBAR), 0.334554)
+            SetDoubleFromParameter(outMaterial.BendingReinforcement, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_YIELD_STRESS_REBAR), ToMetricStress)
         End If
 
         rebarParameter = inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_TENSILE_STRESS_REBAR)
         If Not rebarParameter Is Nothing Then
-            SetDoubleFromParameter(outMaterial.ShearReinforcement, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_TENSILE_STRESS_REBAR), 0.334554)
+            SetDoubleFromParameter(outMaterial.ShearReinforcement, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_TENSILE_STRESS_REBAR), ToMetricStress)
         End If
 
         rebarParameter = inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_RESISTANCE_CALC_STRENGTH)
@@ -494,14 +494,14 @@ Partial Module modExport
             SetDoubleFromParameter(outMaterial.ResistanceCalcStrength, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_RESISTANCE_CALC_STRENGTH), 1.0)
         End If
 
-        SetDoubleFromParameter(outMaterial.ConcreteCompression, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_CONCRETE_COMPRESSION), 0.334554)
+        SetDoubleFromParameter(outMaterial.ConcreteCompression, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_CONCRETE_COMPRESSION), ToMetricStress)
 
         Dim temp As Integer = 0
         SetIntegerFromParameter(temp, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_LIGHTWEIGHT))
         outMaterial.ConcreteLightWeight = temp
         SetDoubleFromParameter(outMaterial.ConcreteShearStrengthReduction, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_STRENGTH_REDUCTIION), 1.0)
-        SetDoubleFromParameter(outMaterial.SteelMinimumYieldStress, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_YIELD_STRESS_METAL), 0.334554)
-        SetDoubleFromParameter(outMaterial.SteelMinimumTensileStrength, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_TENSILE_STRESS_METAL), 0.334554)
+        SetDoubleFromParameter(outMaterial.SteelMinimumYieldStress, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_YIELD_STRESS_METAL), ToMetricStress)
+        SetDoubleFromParameter(outMaterial.SteelMinimumTensileStrength, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_TENSILE_STRESS_METAL), ToMetricStress)
         SetDoubleFromParameter(outMaterial.SteelReductionFactor, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_REDUCTION_FACTOR_METAL),
                                1.0)
     End Sub
