@@ -15,7 +15,7 @@ Partial Module modExport
 
         Try
             Dim materialId As ElementId
-            materialId = GetFamilyInstanceAndModelMaterialParamater(famInstance, model)
+            materialId = GetFamilyInstanceAndModelMaterialParameter(famInstance, model)
             If materialId = ElementId.InvalidElementId Then
                 Return Nothing
             End If
@@ -45,7 +45,7 @@ Partial Module modExport
         End Try
         Return materialNo
     End Function
-    Private Function GetFamilyInstanceAndModelMaterialParamater(famInstance As Autodesk.Revit.DB.FamilyInstance,
+    Private Function GetFamilyInstanceAndModelMaterialParameter(famInstance As Autodesk.Revit.DB.FamilyInstance,
                                       model As AnalyticalModel) As ElementId
 
         ' Sources are tried in a fixed order: the analytical model, the structural material, then
@@ -268,9 +268,9 @@ Partial Module modExport
                                       startPtX, startPtY, startPtZ) Then
                             If ZenleLixXRevitGeom.SamePoints(RevitProjectArcs(i).endPtX, RevitProjectArcs(i).endPtY, RevitProjectArcs(i).endPtZ,
                                           endPtX, endPtY, endPtZ) Then
-                                If Abs(RevitProjectArcs(i).normalX - normalX) < 0.00001 Then
-                                    If Abs(RevitProjectArcs(i).normalY - normalY) < 0.00001 Then
-                                        If Abs(RevitProjectArcs(i).normalZ - normalZ) < 0.00001 Then
+                                If Abs(RevitProjectArcs(i).normalX - normalX) < Precision Then
+                                    If Abs(RevitProjectArcs(i).normalY - normalY) < Precision Then
+                                        If Abs(RevitProjectArcs(i).normalZ - normalZ) < Precision Then
                                             Return i
                                         End If
                                     End If
