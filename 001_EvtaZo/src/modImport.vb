@@ -169,11 +169,11 @@ Partial Module modImport
                     Else
                         Select Case ElementStructuralType
                             Case StructuralType.Beam
-                                EtabsLineType = 2
+                                EtabsLineType = ColumnLineType.Beam
                             Case StructuralType.Column
-                                EtabsLineType = 1
+                                EtabsLineType = ColumnLineType.Column
                             Case StructuralType.Brace
-                                EtabsLineType = 3
+                                EtabsLineType = ColumnLineType.Brace
                         End Select
                     End If
 
@@ -187,13 +187,13 @@ Partial Module modImport
                     ' matching a single line, or none, gets no entry.
                     If Not etabsMeshedLines Is Nothing AndAlso etabsMeshedLines.Count > 1 Then
                         Select Case EtabsLineType
-                            Case 1
+                            Case ColumnLineType.Column
                                 ' Indexer assignment overwrites an existing key instead of
                                 ' throwing, so a repeated element id keeps its last mapping.
                                 modImportNew.MappedColumns(revitID) = New modVer3.strMappingObject(etabsMeshedLines)
-                            Case 2
+                            Case ColumnLineType.Beam
                                 modImportNew.MappedBeams(revitID) = New modVer3.strMappingObject(etabsMeshedLines)
-                            Case 3
+                            Case ColumnLineType.Brace
                                 modImportNew.MappedBraces(revitID) = New modVer3.strMappingObject(etabsMeshedLines)
                             Case Else
                                 ' Type 0 falls here and is left unmapped.
@@ -220,13 +220,13 @@ Partial Module modImport
         ' first, so a zero-length or level line counts as a beam (2). Example: (0,0,10) to
         ' (5,0,10.005) gives 2; (0,0,10) to (0,0.005,0) gives 1; anything else gives a brace (3).
         If Math.Abs(pt1.Z - pt2.Z) < 0.01 Then
-            LineType = 2
+            LineType = ColumnLineType.Beam
             Return LineType
         ElseIf Math.Abs(pt1.X - pt2.X) < 0.01 And Math.Abs(pt1.Y - pt2.Y) < 0.01 Then
-            LineType = 1
+            LineType = ColumnLineType.Column
             Return LineType
         Else
-            LineType = 3
+            LineType = ColumnLineType.Brace
             Return LineType
         End If
 
