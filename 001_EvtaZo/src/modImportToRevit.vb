@@ -189,17 +189,17 @@ Partial Module modImport
                         Continue For
                     End If
                     XMLMainElementAdd("Update-Floor", "6", 0, Nothing, Nothing)
-                    Dim bUpdateredRevitCeiling As Boolean = False
-                    Dim bDeleteRevitCeiling As Boolean = False
+                    Dim bUpdatedRevitFloor As Boolean = False
+                    Dim bDeleteRevitFloor As Boolean = False
                     Dim iZENLELIXFloorStiff As List(Of Integer)
-                    iZENLELIXFloorStiff = UpdateOneRevitFloor(AutodeskModel, oFloor, bUpdateredRevitCeiling, bDeleteRevitCeiling)
+                    iZENLELIXFloorStiff = UpdateOneRevitFloor(AutodeskModel, oFloor, bUpdatedRevitFloor, bDeleteRevitFloor)
 
-                    If bDeleteRevitCeiling = True Then
+                    If bDeleteRevitFloor = True Then
                         IDSet.Add(oFloor.Id)
                     ElseIf iZENLELIXFloorStiff IsNot Nothing Then
                         ' A floor that needs updating is handed on for replacement rather than
                         ' kept in the result.
-                        If bUpdateredRevitCeiling = True Then
+                        If bUpdatedRevitFloor = True Then
                             For Each etabsid As Integer In iZENLELIXFloorStiff
                                 floorsToReplaceIds(etabsid) = oFloor.Id
                             Next
@@ -263,16 +263,16 @@ Partial Module modImport
                 End If
                 ' Floor openings are logged under the same tag as floors.
                 XMLMainElementAdd("Update-Floor", "6", 0, Nothing, Nothing)
-                Dim bUpdateredRevitOpening As Boolean = False
+                Dim bUpdatedRevitOpening As Boolean = False
                 Dim bDeleteRevitOpening As Boolean = False
                 Dim iZENLELIXOpeningStiff As List(Of Integer)
 
-                iZENLELIXOpeningStiff = UpdateOneRevitFloorOpening(AutodeskModel, opening, bUpdateredRevitOpening, bDeleteRevitOpening)
+                iZENLELIXOpeningStiff = UpdateOneRevitFloorOpening(AutodeskModel, opening, bUpdatedRevitOpening, bDeleteRevitOpening)
 
                 If bDeleteRevitOpening = True Then
                     IDSet.Add(opening.Id)
                 ElseIf iZENLELIXOpeningStiff IsNot Nothing Then
-                    If bUpdateredRevitOpening = True Then
+                    If bUpdatedRevitOpening = True Then
                         For Each etabsid As Integer In iZENLELIXOpeningStiff
                             openingsToReplaceIds(etabsid) = opening.Id
                         Next
