@@ -175,8 +175,7 @@ Partial Module modImport
 
                         SDLineIDs.Remove(idNo)
 
-                        Dim idNo2 As Integer = element.Key
-                        Dim elementId As ElementId = New ElementId(idNo2)
+                        Dim elementId As ElementId = New ElementId(element.Key)
                         sdFramesMovedFramesID(idNo) = elementId
                         deleteList.Add(elementId)
                     Next
@@ -193,8 +192,7 @@ Partial Module modImport
                 For Each element In sdWallsPastMovedWallsOld
                     Dim idNo As Integer = element.Value
                     sdWallIDs.Remove(idNo)
-                    Dim idNo2 As Integer = element.Key
-                    Dim elementId As ElementId = New ElementId(idNo2)
+                    Dim elementId As ElementId = New ElementId(element.Key)
                     sdWallsMovedWallTypeID(idNo) = elementId
                     deleteList.Add(elementId)
                 Next
@@ -436,14 +434,14 @@ Partial Module modImport
                 For Each idF As ElementId In LineArray
                     Dim currentElementFramingMembers As Autodesk.Revit.DB.FamilyInstance = TryCast(pApplication.ActiveUIDocument.Document.GetElement(idF), Autodesk.Revit.DB.FamilyInstance)
                     If currentElementFramingMembers IsNot Nothing Then
-                        Dim blnHasBraces As Boolean
-                        Dim blnHasColumns As Boolean
+                        Dim moveIt As Boolean
+                        Dim eraseIt As Boolean
 
-                        Dim blnHasBeams As Boolean
-                        Dim blnFlag As Boolean
-                        Dim ptFirstEnd As XYZ = New XYZ(0.00, 0.00, 0.00)
-                        ' The flags and end point returned here are not used afterwards.
-                        UpdateOneFrameModel(AutodeskModel, currentElementFramingMembers, blnHasBraces, blnHasBeams, blnHasColumns, ptFirstEnd, blnFlag)
+                        Dim replaceIt As Boolean
+                        Dim isPrecastSlab As Boolean
+                        Dim displacement As XYZ = New XYZ(0.00, 0.00, 0.00)
+                        ' The flags and displacement returned here are not used afterwards.
+                        UpdateOneFrameModel(AutodeskModel, currentElementFramingMembers, moveIt, replaceIt, eraseIt, displacement, isPrecastSlab)
                     End If
                 Next
             End If
