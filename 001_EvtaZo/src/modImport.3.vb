@@ -51,7 +51,7 @@ Partial Module modImport
 
         XMLMainElementAdd("Update-Point-Load", "9", 0)
 
-        Dim eraseIndicies As New SortedSet(Of Integer)
+        Dim pointLoadIndices As New SortedSet(Of Integer)
 
         Dim pointLoadCount As Integer = 0
 
@@ -80,7 +80,7 @@ Partial Module modImport
                     Else
                         ' Not reached for erased loads. When nothing matched and geometry is
                         ' not imported, the index is 0, and 0 is added here.
-                        eraseIndicies.Add(AutoDeskIndex)
+                        pointLoadIndices.Add(AutoDeskIndex)
                     End If
 
                     pointLoadCount += 1
@@ -97,7 +97,7 @@ Partial Module modImport
             End If
         Next pointLoadId
 
-        Return eraseIndicies
+        Return pointLoadIndices
 
     End Function
 
@@ -113,7 +113,7 @@ Partial Module modImport
 
         Dim LineLoad As LineLoad
 
-        Dim eraseIndicies As New SortedSet(Of Integer)
+        Dim lineLoadIndices As New SortedSet(Of Integer)
 
         XMLMainElementAdd("Update-Line-Load", "10", 0)
 
@@ -140,7 +140,7 @@ Partial Module modImport
                     ElseIf AutoDeskIndices IsNot Nothing Then
                         ' A line load can match several file records, and all of them go into
                         ' the set.
-                        eraseIndicies.UnionWith(AutoDeskIndices)
+                        lineLoadIndices.UnionWith(AutoDeskIndices)
                     End If
 
                     LineLoadCount += 1
@@ -156,7 +156,7 @@ Partial Module modImport
             End If
         Next lineLoadId
 
-        Return eraseIndicies
+        Return lineLoadIndices
 
     End Function
 
@@ -197,13 +197,13 @@ Partial Module modImport
                     If tot Mod 25 = 0 Then System.Windows.Forms.Application.DoEvents()
 
                     Dim AreaLoadWasErased As Boolean = False
-                    Dim ChangedIndicies As Boolean = False
-                    Dim AutoDeskIndices As List(Of Integer) = UpdateOneRevitAreaLoad(AutodeskModel, AreaLoad, ChangedIndicies, AreaLoadWasErased, True)
+                    Dim ChangedIndices As Boolean = False
+                    Dim AutoDeskIndices As List(Of Integer) = UpdateOneRevitAreaLoad(AutodeskModel, AreaLoad, ChangedIndices, AreaLoadWasErased, True)
 
                     If AreaLoadWasErased Then
                         IDSet.Add(AreaLoad.Id)
                     ElseIf AutoDeskIndices IsNot Nothing Then
-                        If ChangedIndicies Then
+                        If ChangedIndices Then
                             'Mark the indicies to be replaced
                             For Each eraseIndex As Integer In AutoDeskIndices
                                 areaLoadsToReplace.Item(eraseIndex) = AreaLoad.Id
@@ -595,8 +595,7 @@ Partial Module modImport
                         ' Line.CreateBound throws when the two points are too close together.
                         ' The Catch below turns that into a warning, and the rest of the
                         ' update for this load is skipped.
-                        Dim myline As Line = Line.CreateBound(P1, P2)
-                        locCurve.Curve = myline
+                        locCurve.Curve = Line.CreateBound(P1, P2)
                         LogMove("Line Load", aLineLoad.Id, ZenleLixXRevitGeom.MidPointXYZ(origCurveStart, origCurveEnd))
                     Else
                         AddWarning("its being pinned", aLineLoad.Id.IntegerValue, "move line load")
