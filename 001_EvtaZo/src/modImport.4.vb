@@ -94,8 +94,8 @@ Partial Module modImport
                 End If
             End If
 
-            Dim ErrorInParamater As Boolean
-            Dim replacedParam As Boolean = RevitDBUtils.SetIntegerParameter(anAreaLoad, BuiltInParameter.ELEMENT_IS_CURVE_DRIVEN, 0, ErrorInParamater)
+            Dim paramChanged As Boolean
+            Dim replacedParam As Boolean = RevitDBUtils.SetIntegerParameter(anAreaLoad, BuiltInParameter.ELEMENT_IS_CURVE_DRIVEN, 0, paramChanged)
 
             Dim zenlelixLoadDirectionVec As New XYZ(LoadX, LoadY, LoadZ)
             Dim numberPoints As Integer = anAreaLoad.NumRefPoints
@@ -157,32 +157,32 @@ Partial Module modImport
     ''' </summary>
     Private Function rvtAreaCharacteristicDBXYZs(ByVal numPnts As Integer, ByVal planeArea As rvtPlaneArea, ByVal x As Double(), ByVal y As Double(), ByVal z As Double(), ByVal zenlelixArcs() As rvtArcs) As SortedSet(Of XYZ)
         Dim m As XYZ
-        Dim myDict As New SortedSet(Of XYZ)(New ZenleLixXRevitGeom.DBXYZCompare(0.01))
+        Dim pointSet As New SortedSet(Of XYZ)(New ZenleLixXRevitGeom.DBXYZCompare(0.01))
 
         If planeArea.NumberPoints > 0 Then
             For j As Integer = 1 To planeArea.NumberPoints
                 If planeArea.arcNo(j) > 0 Then
                     Dim theArc As rvtArcs = zenlelixArcs(planeArea.arcNo(j))
                     m = theArc.EndPoint
-                    myDict.Add(m)
+                    pointSet.Add(m)
                     m = theArc.CenterPoint
-                    myDict.Add(m)
+                    pointSet.Add(m)
                 Else
                     ' With 4 points, j = 1..4 reads indices 2, 3, 4, 1, so each corner is added
                     ' once.
                     Dim index As Integer = (j Mod planeArea.NumberPoints) + 1
                     m = New XYZ(planeArea.Ptx(index), planeArea.Pty(index), planeArea.Ptz(index))
-                    myDict.Add(m)
+                    pointSet.Add(m)
                 End If
             Next
         Else
             For i As Integer = 1 To numPnts
                 Dim index As Integer = (i Mod numPnts) + 1
                 m = New XYZ(x(index), y(index), z(index))
-                myDict.Add(m)
+                pointSet.Add(m)
             Next
         End If
-        Return myDict
+        Return pointSet
     End Function
 
     ''' <summary>
@@ -235,15 +235,15 @@ Partial Module modImport
     ''' the caller.
     ''' </summary>
     Private Function UpdateFloorSpanDirection(ByRef theFloor As Autodesk.Revit.DB.Floor, ByVal ZENLELIXFloor As rvtFloors, ByVal logIt As Boolean) As Boolean
-        Dim ErrorInParameter As Boolean = False
+        Dim paramChanged As Boolean = False
         Dim tolerance As Double = 0.001
-        Dim paramSucess As Boolean = RevitDBUtils.SetDoubleParameter(theFloor, BuiltInParameter.STRUCTURAL_FLOOR_REF_ANGLE, ZENLELIXFloor.Length, tolerance, ErrorInParameter)
-        If logIt And ErrorInParameter Then LogChange("Changed floor span direction", theFloor.Id, "")
-        If Not paramSucess Then AddWarning("", theFloor.Id.IntegerValue, "Unable to update floor span")
-        Return paramSucess
+        Dim paramSuccess As Boolean = RevitDBUtils.SetDoubleParameter(theFloor, BuiltInParameter.STRUCTURAL_FLOOR_REF_ANGLE, ZENLELIXFloor.Length, tolerance, paramChanged)
+        If logIt And paramChanged Then LogChange("Changed floor span direction", theFloor.Id, "")
+        If Not paramSuccess Then AddWarning("", theFloor.Id.IntegerValue, "Unable to update floor span")
+        Return paramSuccess
     End Function
     Friend Sub UpdateFloorDirectionThicknessAndSection(ByVal AutodeskModel As S_AutoDeskModel, ByVal revitfloor As Autodesk.Revit.DB.Floor, ByVal ZENLELIXFloor As rvtFloors, ByVal logIt As Boolean)
-        Dim ErrorInParameter As Boolean
+        Dim paramChanged As Boolean
         ' Revit stores lengths in feet internally, so 1/96 ft is 1/8 inch.
         Dim tolerance As Double = 1.0 / 96.0
         Try
@@ -272,7 +272,7 @@ Partial Module modImport
                     ' Deck floors also get their composite thickness set to TotalThickness, but
                     ' only when the type actually changes.
                     If ZENLELIXFloor.isDeck Then _
-                        RevitDBUtils.SetDoubleParameter(revitfloor, BuiltInParameter.FLOOR_ATTR_DEFAULT_THICKNESS_COMPOSITE_PARAM, ZENLELIXFloor.TotalThickness, tolerance, ErrorInParameter)
+                        RevitDBUtils.SetDoubleParameter(revitfloor, BuiltInParameter.FLOOR_ATTR_DEFAULT_THICKNESS_COMPOSITE_PARAM, ZENLELIXFloor.TotalThickness, tolerance, paramChanged)
                 End If
             Else
                 Dim duplicatedFloorType As FloorType = revitfloor.FloorType.Duplicate(zenlelixSectionName)
@@ -283,7 +283,7 @@ Partial Module modImport
                 revitfloor.FloorType = duplicatedFloorType
                 If logIt Then LogChange("Changed Floor type", revitfloor.Id, "to " & duplicatedFloorType.Name)
                 If ZENLELIXFloor.isDeck Then _
-                        RevitDBUtils.SetDoubleParameter(revitfloor, BuiltInParameter.FLOOR_ATTR_DEFAULT_THICKNESS_COMPOSITE_PARAM, ZENLELIXFloor.TotalThickness, tolerance, ErrorInParameter)
+                        RevitDBUtils.SetDoubleParameter(revitfloor, BuiltInParameter.FLOOR_ATTR_DEFAULT_THICKNESS_COMPOSITE_PARAM, ZENLELIXFloor.TotalThickness, tolerance, paramChanged)
                 ' New types are cached for reuse by later floors with the same section name.
                 AvailableFloorTypes(zenlelixSectionName) = revitfloor.FloorType
             End If
