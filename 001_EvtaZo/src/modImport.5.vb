@@ -16,7 +16,7 @@ Partial Module modImport
         Dim i As Integer
 
         ' Indexed 1 to NumberRevitFloors like RevitFloors; element 0 is never filled.
-        Dim pNullLimits(AutoDeskModel.NumberRevitFloors) As udtObjectLimit
+        Dim floorLimits(AutoDeskModel.NumberRevitFloors) As udtObjectLimit
 
         Dim numberOfNewFloorOpenings As Integer = 0
         '
@@ -45,7 +45,7 @@ Partial Module modImport
         For i = 1 To AutoDeskModel.NumberRevitFloors
             ' Limits are filled for every floor, openings or not, before any opening is added,
             ' because the whole array is passed to each AddOneZENLELIXFloorOpening call.
-            pNullLimits(i) = FillLimit(AutoDeskModel.RevitFloors(i).NumberPoints, AutoDeskModel.RevitFloors(i).X,
+            floorLimits(i) = FillLimit(AutoDeskModel.RevitFloors(i).NumberPoints, AutoDeskModel.RevitFloors(i).X,
                                         AutoDeskModel.RevitFloors(i).y, AutoDeskModel.RevitFloors(i).z)
         Next i
         '
@@ -67,7 +67,7 @@ Partial Module modImport
                 End If
                     '
                     Dim newFloorOpeningId As ElementId = AddOneZENLELIXFloorOpening(AutoDeskModel.RevitFloors(i), i, AutoDeskModel.NumberRevitFloors,
-                                                                               etabsFloorsInRevit, pNullLimits)
+                                                                               etabsFloorsInRevit, floorLimits)
                 ' The DoEvents check after this If runs for every opening that reaches it, not
                 ' only successful ones. So while the added count sits on a multiple of 25,
                 ' including 0 before the first success, events are pumped on each such pass.
@@ -242,10 +242,10 @@ Partial Module modImport
             Dim adskLoadCaseId As ElementId = FindLoadCaseIdFromName(ZENLELIXPointLoad.LoadCaseName)
             Dim newPointLoad As PointLoad
             '
-            Dim xayz As New XYZ(ZENLELIXPointLoad.x, ZENLELIXPointLoad.y, ZENLELIXPointLoad.z)
-            Dim xayzF As New XYZ(ZENLELIXPointLoad.Fx, ZENLELIXPointLoad.Fy, ZENLELIXPointLoad.Fz)
-            Dim xayzM As New XYZ(ZENLELIXPointLoad.mx, ZENLELIXPointLoad.myy, ZENLELIXPointLoad.mz)
-            newPointLoad = PointLoad.Create(pApplication.ActiveUIDocument.Document, xayz, xayzF, xayzM, Nothing, Nothing)
+            Dim loadPoint As New XYZ(ZENLELIXPointLoad.x, ZENLELIXPointLoad.y, ZENLELIXPointLoad.z)
+            Dim forceVector As New XYZ(ZENLELIXPointLoad.Fx, ZENLELIXPointLoad.Fy, ZENLELIXPointLoad.Fz)
+            Dim momentVector As New XYZ(ZENLELIXPointLoad.mx, ZENLELIXPointLoad.myy, ZENLELIXPointLoad.mz)
+            newPointLoad = PointLoad.Create(pApplication.ActiveUIDocument.Document, loadPoint, forceVector, momentVector, Nothing, Nothing)
             '
             If adskLoadCaseId <> ElementId.InvalidElementId Then
                 ' When the case name is not found, the load keeps the load case PointLoad.Create
@@ -475,8 +475,7 @@ Partial Module modImport
                 loadCaseId = FindLoadCaseIdFromName(ZENLELIXLoadCombo.LoadCases(i))
                 '
                 If Not loadCaseId = ElementId.InvalidElementId Then ' try and add only the ones that exist because user may have deleted some case
-                    Dim loadCombo As New LoadComponent(loadCaseId, ZENLELIXLoadCombo.Factors(i))
-                    loadCombList.Add(loadCombo)
+                    loadCombList.Add(New LoadComponent(loadCaseId, ZENLELIXLoadCombo.Factors(i)))
                 End If
             Next
             '
