@@ -136,7 +136,7 @@ Partial Module modImport
             Dim loadcaseid As ElementId = FindLoadCaseIdFromName(ZENLELIXAreaLoad.LoadCaseName)
 
             Dim rvtAreaLoad As AreaLoad = Nothing
-            Dim areaLoadPt0 As Double = ZENLELIXAreaLoad.LoadZ
+            Dim loadZ As Double = ZENLELIXAreaLoad.LoadZ
             ' True when RefPointZ(1) is within 0.01 of 1 or -1, that is, the load lies in a
             ' horizontal plane.
             Dim OnCurrentAxz = (Math.Abs(Math.Abs(ZENLELIXAreaLoad.RefPointZ(1)) - 1) < 0.01)
@@ -145,7 +145,7 @@ Partial Module modImport
             ' A reference Z within 0.01 of -1 reverses the vertical component and marks the area
             ' as facing the opposite way. For example, LoadZ 5 becomes -5.
             If Math.Abs(ZENLELIXAreaLoad.RefPointZ(1) + 1) <= 0.01 Then
-                areaLoadPt0 = -areaLoadPt0
+                loadZ = -loadZ
                 SameAreaDirection = False
             End If
 
@@ -167,7 +167,7 @@ Partial Module modImport
                     ' SameAreaDirection, so two flips can cancel. For example, RefPointZ(1) = -1
                     ' with a clockwise loop leaves LoadZ at its original sign.
                     If SameAreaDirection <> CCWEdgeLoop Then
-                        areaLoadPt0 = -areaLoadPt0
+                        loadZ = -loadZ
                     End If
                 End If
 
@@ -178,10 +178,10 @@ Partial Module modImport
             Dim floorCurveLoop As CurveLoop = CreateCurveLoopFromCurveList(floorCurves)
 
             ' Carries X, Y and the possibly flipped Z component as the force of the area load.
-            Dim HorizVector As XYZ = New XYZ(ZENLELIXAreaLoad.LoadX, ZENLELIXAreaLoad.LoadY, areaLoadPt0)
+            Dim forceVector As XYZ = New XYZ(ZENLELIXAreaLoad.LoadX, ZENLELIXAreaLoad.LoadY, loadZ)
 
             Dim LstCurvLoop As New List(Of CurveLoop) From {floorCurveLoop}
-            rvtAreaLoad = AreaLoad.Create(pApplication.ActiveUIDocument.Document, LstCurvLoop, HorizVector, Nothing)
+            rvtAreaLoad = AreaLoad.Create(pApplication.ActiveUIDocument.Document, LstCurvLoop, forceVector, Nothing)
 
             RevitDBUtils.SetIntegerParameter(rvtAreaLoad, CType(-1015001, BuiltInParameter), 0, paramSet)
             If loadcaseid <> ElementId.InvalidElementId Then
@@ -211,8 +211,7 @@ Partial Module modImport
             Dim pointj As New XYZ(x(j), y(j), z(j))
             ' A repeated consecutive point gives a zero-length segment, which Line.CreateBound
             ' rejects. The exception reaches the caller's Catch.
-            Dim rvtcurve As Curve = Line.CreateBound(pointi, pointj)
-            m_curves.Add(rvtcurve)
+            m_curves.Add(Line.CreateBound(pointi, pointj))
         Next
         Return m_curves
     End Function
@@ -265,9 +264,9 @@ Partial Module modImport
                 NewFramingObjects = NewFramingObjects + 1
             End If
         Next
-        Dim revitFrameIdsColumnsReplace As New SortedDictionary(Of Integer, ElementId)
+        Dim newFrameIds As New SortedDictionary(Of Integer, ElementId)
         If NewFramingObjects = 0 Then
-            Return revitFrameIdsColumnsReplace
+            Return newFrameIds
         End If
 
         XMLMainElementAdd("Add-New-Frame", "13", 0, Nothing, Nothing)
@@ -279,7 +278,7 @@ Partial Module modImport
         For i = 1 To AutodeskModel.NumberRevitLines
             ' A cancelled run returns the ids gathered so far.
             If GetFormCancelled() Then
-                Return revitFrameIdsColumnsReplace
+                Return newFrameIds
             End If
             Try
                 If If(EXRFileVersionNumber < 5, AutodeskModel.RevitLines(i).ID = -1, Not etabsFramesInRevit.Contains(i)) Then
@@ -292,9 +291,9 @@ Partial Module modImport
                         Continue For
                     End If
 
-                    Dim typememeber = AutodeskModel.RevitLines(i).LineType
-                    Select Case typememeber
-                        Case 1 'a column with revit orientation (vert = 3, ht = 20) or (vert = 20, ht = 3)
+                    Dim memberType = AutodeskModel.RevitLines(i).LineType
+                    Select Case memberType
+                        Case ColumnLineType.Column 'a column with revit orientation (vert = 3, ht = 20) or (vert = 20, ht = 3)
                             Dim pt1 As XYZ = AutodeskModel.RevitLines(i).NodePoint1
                             Dim joffset As Double = 0
                             Dim ioffset As Double = 0
@@ -304,7 +303,7 @@ Partial Module modImport
                             'add physical column and offsets to physical column - then weld pt to the jpt of the last physical column to this point
                             Dim physicalcolumn = AutodeskModel.GetPhysicalColumn(i, ioffset, joffset)
                             If physicalcolumn IsNot Nothing Then
-                                revitFrameIdsColumnsReplace(i) = AddOneZENLELIXFrameObject(AutodeskModel, physicalcolumn, ioffset, joffset)
+                                newFrameIds(i) = AddOneZENLELIXFrameObject(AutodeskModel, physicalcolumn, ioffset, joffset)
                                 ' This counts every line merged into the physical column, so one
                                 ' Revit column can advance the total by several.
                                 addcounter += physicalcolumn.Count
@@ -312,18 +311,17 @@ Partial Module modImport
                                 If framesToReplaceIds.ContainsKey(i) Then
                                     replacing = "to replace " & framesToReplaceIds(i).ToString()
                                 End If
-                                LogChange("Added Column", revitFrameIdsColumnsReplace(i), replacing)
+                                LogChange("Added Column", newFrameIds(i), replacing)
 
 
                             End If
-                        Case 2, 3
-                            Dim biminsList As List(Of Integer) = New List(Of Integer) From {i}
-                            revitFrameIdsColumnsReplace(i) = AddOneZENLELIXFrameObject(AutodeskModel, biminsList, 0.0, 0.0)
+                        Case ColumnLineType.Beam, ColumnLineType.Brace
+                            newFrameIds(i) = AddOneZENLELIXFrameObject(AutodeskModel, New List(Of Integer) From {i}, 0.0, 0.0)
                             Dim replacing As String = ""
                             If framesToReplaceIds.ContainsKey(i) Then
                                 replacing = "to replace " & framesToReplaceIds(i).ToString()
                             End If
-                            LogChange(If(typememeber = 2, "Added Beam", "Added Brace"), revitFrameIdsColumnsReplace(i), replacing)
+                            LogChange(If(memberType = ColumnLineType.Beam, "Added Beam", "Added Brace"), newFrameIds(i), replacing)
                             addcounter += 1
 
 
@@ -337,7 +335,7 @@ Partial Module modImport
                 AddWarning(ex.Message, 0, "add New structural framing")
             End Try
         Next
-        Return revitFrameIdsColumnsReplace
+        Return newFrameIds
     End Function
 
     ''' <summary>
@@ -361,7 +359,7 @@ Partial Module modImport
             If GetFormCancelled() Then Exit For
             Try
                 Select Case AutodeskModel.RevitLines(iMsgCtr).LineType
-                    Case 1
+                    Case ColumnLineType.Column
                         If Not ElementArray(iMsgCtr) Then
 
                             ' A one-element array has Count 1, so a column without a RevitGUID
@@ -496,7 +494,7 @@ Partial Module modImport
             If GetFormCancelled() Then Exit For
             Try
                 Select Case AutodeskModel.RevitLines(iMsgCtr).LineType
-                    Case 2, 3
+                    Case ColumnLineType.Beam, ColumnLineType.Brace
                         If ElementArray(iMsgCtr) = False Then
                             'Create all the beams
                             ReDim MeshedGroupIDS(0)
@@ -507,15 +505,14 @@ Partial Module modImport
                             If MeshedGroupIDS.Count > 2 Then
                                 For i = 1 To MeshedGroupIDS.Count - 1
                                     ElementArray(MeshedGroupIDS(i)) = True
-                                    Dim beamfraimgID = New List(Of Integer) From {MeshedGroupIDS(i)}
-                                    Dim rvtFramingId As ElementId = AddOneZENLELIXFrameObject(AutodeskModel, beamfraimgID, 0.0, 0.0)
+                                    Dim rvtFramingId As ElementId = AddOneZENLELIXFrameObject(AutodeskModel, New List(Of Integer) From {MeshedGroupIDS(i)}, 0.0, 0.0)
                                     If rvtFramingId <> ElementId.InvalidElementId Then
                                         iMsgCtrAdd = iMsgCtrAdd + 1
                                         totalNewMembers += 1
                                         ' The label comes from the line that led to the group, not
                                         ' from each piece, so every piece of one group logs the
                                         ' same label.
-                                        LogChange(If(AutodeskModel.RevitLines(iMsgCtr).LineType = 2, "Added Beam", "Added Brace"), rvtFramingId, "")
+                                        LogChange(If(AutodeskModel.RevitLines(iMsgCtr).LineType = ColumnLineType.Beam, "Added Beam", "Added Brace"), rvtFramingId, "")
                                     End If
                                 Next
                             End If
