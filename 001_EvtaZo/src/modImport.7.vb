@@ -26,15 +26,15 @@ Partial Module modImport
             Dim wId As Integer = w.Id.IntegerValue
             Dim wUniqueId As String = w.UniqueId
             Dim originatingGUID As String = RetrieveOriginatingGUID(w)
-            Dim foundMainCounpart As Boolean = False
-            ' Also sets foundMainCounpart, which decides between the meshed path and the direct
+            Dim foundMainCounterpart As Boolean = False
+            ' Also sets foundMainCounterpart, which decides between the meshed path and the direct
             ' path below.
-            Dim indx As Integer = AutodeskModel.GetRevitWallIndex(wId, wUniqueId, originatingGUID, foundMainCounpart)
+            Dim indx As Integer = AutodeskModel.GetRevitWallIndex(wId, wUniqueId, originatingGUID, foundMainCounterpart)
 
             ' -----------------------------------------------------------------
 
             Dim meshed_wall_Ids As List(Of Integer) = Nothing
-            If foundMainCounpart Then
+            If foundMainCounterpart Then
                 meshed_wall_Ids = AutodeskModel.FindMeshedWalls(w.Id.IntegerValue, w.UniqueId, originatingGUID)
                 ' Returns before the design update, since the caller rebuilds the wall from its
                 ' mesh parts.
@@ -65,7 +65,7 @@ Partial Module modImport
 
             ' Location is only compared for walls matched directly; walls matched through a main
             ' part keep their location.
-            If ImportGeometry And foundMainCounpart = False Then
+            If ImportGeometry And foundMainCounterpart = False Then
                 ' ----------------------------------
                 ' Atention index 1 based here !!
                 Try
@@ -128,7 +128,7 @@ Partial Module modImport
             End If
 
             If ImportDesigns Then
-                If foundMainCounpart = False Then
+                If foundMainCounterpart = False Then
                     UpdateWallThicknessAndSection(AutodeskModel, w, AutodeskModel.RevitWalls(indx), True)
                 Else
                     ' Walls matched through a main part take their section from the record chosen
@@ -303,13 +303,13 @@ Partial Module modImport
                                          ByRef eraseIt As Boolean) As List(Of Integer)
         Try
             Dim originatingGUID As String = RetrieveOriginatingGUID(f)
-            Dim foundMainCounpart As Boolean = False
-            Dim indx As Integer = AutodeskModel.GetRevitFloorIndex(f.Id.IntegerValue, f.UniqueId, originatingGUID, foundMainCounpart)
+            Dim foundMainCounterpart As Boolean = False
+            Dim indx As Integer = AutodeskModel.GetRevitFloorIndex(f.Id.IntegerValue, f.UniqueId, originatingGUID, foundMainCounterpart)
 
             ' -----------------------------------------------------------------
 
             Dim meshed_floor_Ids As List(Of Integer) = Nothing
-            If foundMainCounpart Then
+            If foundMainCounterpart Then
                 meshed_floor_Ids = AutodeskModel.FindMeshedFloors(f.Id.IntegerValue, f.UniqueId, originatingGUID)
                 If ImportGeometry And FloorDeleteAndCreatedETABMeshedOnes Then
                     replaceIt = True
@@ -353,7 +353,7 @@ Partial Module modImport
             End If
 
             If ImportDesigns Then
-                If foundMainCounpart = False Then
+                If foundMainCounterpart = False Then
                     UpdateFloorDirectionThicknessAndSection(AutodeskModel, f, AutodeskModel.RevitFloors(indx), True)
                 Else
                     ' Floors matched through a main part take their section from the record chosen
@@ -436,12 +436,12 @@ Partial Module modImport
         Dim xyzSet As New SortedSet(Of XYZ)(New ZenleLixXRevitGeom.DBXYZCompare(0.01))
         If curvesLoopList Is Nothing OrElse curvesLoopList.Count = 0 Then Return xyzSet
         Dim oneLoop As List(Of CurveAndStartPoint) = curvesLoopList(0)
-        For Each caspit As CurveAndStartPoint In oneLoop
-            xyzSet.Add(caspit.mstartPoint)
+        For Each curveAndStart As CurveAndStartPoint In oneLoop
+            xyzSet.Add(curveAndStart.mstartPoint)
             ' Arc centers are added so that arcs with the same ends but a different curvature
             ' count as different.
-            If TypeOf (caspit.mCurve) Is Arc Then
-                Dim a As Arc = TryCast(caspit.mCurve, Arc)
+            If TypeOf (curveAndStart.mCurve) Is Arc Then
+                Dim a As Arc = TryCast(curveAndStart.mCurve, Arc)
                 xyzSet.Add(a.Center)
             End If
         Next
