@@ -71,7 +71,7 @@ Partial Module modImport
             If wasMeshed And (Not isPrecastSlab) Then
                 'This is an original ETABS 3d object ETABS either meshed nor a deleted ETABS extrude object (which was repositioned and meshed here)
                 Select Case eType
-                    Case 1
+                    Case ColumnLineType.Column
                         MeshedPartsLineNos = AutodeskModel.FindMeshedLines(anElement.Id.IntegerValue, anElement.UniqueId, guid, eType)
                         If ImportGeometry And ColumnDeleteAndCreatedETABMeshedOnes Then
                             replaceIt = True
@@ -88,7 +88,7 @@ Partial Module modImport
                         End If
 
 
-                    Case 2
+                    Case ColumnLineType.Beam
                         MeshedPartsLineNos = AutodeskModel.FindMeshedLines(anElement.Id.IntegerValue, anElement.UniqueId, guid, eType)
                         If ImportGeometry And BeamBraceDeleteAndCreatedETABMeshedOnes Then
                             replaceIt = True
@@ -105,7 +105,7 @@ Partial Module modImport
                         End If
 
 
-                    Case 3
+                    Case ColumnLineType.Brace
                         MeshedPartsLineNos = AutodeskModel.FindMeshedLines(anElement.Id.IntegerValue, anElement.UniqueId, guid, eType)
                         If ImportGeometry And BeamBraceDeleteAndCreatedETABMeshedOnes Then
                             replaceIt = True
@@ -128,7 +128,7 @@ Partial Module modImport
                 If isPrecastSlab Then
                     ' A precast slab is handled as a beam type, with its section and material read
                     ' from RevitFloors.
-                    eType = 2
+                    eType = ColumnLineType.Beam
                     newSectionName = If(firstLineNo > 0, AutodeskModel.RevitFloors(firstLineNo).Section.Name, "")
                     newmatNo = If(firstLineNo > 0, Math.Max(AutodeskModel.RevitFloors(firstLineNo).MatNo, AutodeskModel.RevitFloors(firstLineNo).Section.MatNo), 0)
 
@@ -149,15 +149,15 @@ Partial Module modImport
 
             Dim lineNo As Integer = firstLineNo
             Dim physicalsLines As List(Of Integer) = Nothing
-            Dim discreteCrossFootage As Double = 0.0
-            Dim slopedFootage As Double = 0.0
+            Dim bottomSpliceHeight As Double = 0.0
+            Dim topSpliceHeight As Double = 0.0
 
             ' A physical column can span several analysis lines. lineNo becomes the last of them,
             ' and a missing chain marks the element for erasing.
-            If eType = 1 Then
+            If eType = ColumnLineType.Column Then
                 Dim activeZenleLixLine = AutodeskModel.RevitLines(firstLineNo)
                 Dim pt11 = activeZenleLixLine.NodePoint1
-                physicalsLines = AutodeskModel.GetPhysicalColumn(firstLineNo, discreteCrossFootage, slopedFootage)
+                physicalsLines = AutodeskModel.GetPhysicalColumn(firstLineNo, bottomSpliceHeight, topSpliceHeight)
                 If physicalsLines Is Nothing Then
                     eraseIt = True
                     Return Nothing
@@ -170,7 +170,7 @@ Partial Module modImport
             Dim displacement2 As XYZ = New XYZ(0, 0, 0)
 
             If ImportGeometry AndAlso Not wasMeshed AndAlso Not isPrecastSlab AndAlso
-                        Not SameFrameModelLocation(AutodeskModel, firstLineNo, lineNo, discreteCrossFootage, slopedFootage, aModel, reversed, displacement1, displacement2) Then
+                        Not SameFrameModelLocation(AutodeskModel, firstLineNo, lineNo, bottomSpliceHeight, topSpliceHeight, aModel, reversed, displacement1, displacement2) Then
                 ' The two end displacements are combined into the single displacement used for the
                 ' move.
                 displacement = ZenleLixXRevitGeom.MidPointXYZ(displacement1, displacement2)
@@ -180,7 +180,7 @@ Partial Module modImport
             ' When no meshed parts were found, columns report all their physical lines and other
             ' members report only the first line.
             If MeshedPartsLineNos Is Nothing Then
-                If eType = 1 Then
+                If eType = ColumnLineType.Column Then
                     MeshedPartsLineNos = physicalsLines
                 Else
                     MeshedPartsLineNos = New List(Of Integer) From {firstLineNo}
@@ -237,7 +237,7 @@ Partial Module modImport
                     ' the last line.
                     Dim newZ1 = Math.Min(firstLine4End.z1, firstLine4End.z2)
                     Dim newZ2 = Math.Max(lastLine4End.z1, lastLine4End.z2)
-                    UpdateColumnLevelOffsetParameters(anElement, newZ1, newZ2, discreteCrossFootage, slopedFootage, True)
+                    UpdateColumnLevelOffsetParameters(anElement, newZ1, newZ2, bottomSpliceHeight, topSpliceHeight, True)
                 Else
                     UpdateOneFrameEndReleases(AutodeskModel.RevitLines(firstLineNo), reversed, anElement, True)
                     ' A beam or brace uses one line, so the same line and reversal apply to both
@@ -294,11 +294,10 @@ Partial Module modImport
     ''' curve when slanted, a point when vertical.
     ''' </summary>
     Friend Function MakeRevitColumnSlanted(anElement As FamilyInstance, doIt As Boolean) As Boolean
-        Dim idoIt As Integer = 0
-        If doIt Then idoIt = 2 ' slanted
+        Dim slantedType As Integer = 0
+        If doIt Then slantedType = 2 ' slanted
         Dim changed As Boolean
-        Dim hr = RevitDBUtils.SetIntegerParameter(anElement, BuiltInParameter.SLANTED_COLUMN_TYPE_PARAM, idoIt, changed)
-        If Not hr Then Return False
+        If Not RevitDBUtils.SetIntegerParameter(anElement, BuiltInParameter.SLANTED_COLUMN_TYPE_PARAM, slantedType, changed) Then Return False
         If doIt Then
             Return TypeOf (anElement.Location) Is LocationCurve
         Else
@@ -323,8 +322,8 @@ Partial Module modImport
         Dim lineType = AutodeskModel.RevitLines(firstLineNo).LineType
         ' Beams (LineType 2) compare against the plan offset points; other types compare against
         ' the offset points.
-        Dim firstZenleLixFiNodeOffset As XYZ = If(lineType = 2, AutodeskModel.RevitLines(firstLineNo).PlanOffsetPoint1, AutodeskModel.RevitLines(firstLineNo).OffsetPoint1)
-        Dim lastZenleLixFiNodeOffset As XYZ = If(lineType = 2, AutodeskModel.RevitLines(lastLineNo).PlanOffsetPoint2, AutodeskModel.RevitLines(lastLineNo).OffsetPoint2)
+        Dim firstZenleLixFiNodeOffset As XYZ = If(lineType = ColumnLineType.Beam, AutodeskModel.RevitLines(firstLineNo).PlanOffsetPoint1, AutodeskModel.RevitLines(firstLineNo).OffsetPoint1)
+        Dim lastZenleLixFiNodeOffset As XYZ = If(lineType = ColumnLineType.Beam, AutodeskModel.RevitLines(lastLineNo).PlanOffsetPoint2, AutodeskModel.RevitLines(lastLineNo).OffsetPoint2)
         Dim arcNo = AutodeskModel.RevitLines(firstLineNo).ArcNo
 
         Try
@@ -390,10 +389,10 @@ Partial Module modImport
         Dim n As Integer = 1
         Dim moved As Integer = 0
         Dim tot As Integer = frameToMoveIds.Count
-        Dim modelLines As List(Of Integer) = New List(Of Integer)(frameToMoveIds.Keys)
-        modelLines.Reverse()
+        Dim elementIds As List(Of Integer) = New List(Of Integer)(frameToMoveIds.Keys)
+        elementIds.Reverse()
 
-        For Each Item As Integer In modelLines
+        For Each Item As Integer In elementIds
             n += 1
             ' Every 25 members the form is allowed to process messages so the status window stays
             ' responsive.
@@ -433,14 +432,14 @@ Partial Module modImport
         End If
 
         ' Truss members are moved as frames even when their line is a column type.
-        If (AutodeskModel.RevitLines(lineNo).LineType = 1) And Not IsATrussMember(elementId) Then
+        If (AutodeskModel.RevitLines(lineNo).LineType = ColumnLineType.Column) And Not IsATrussMember(elementId) Then
             'Column or Pier of wall Type of Object
-            Dim discreteCrossFootage As Double
-            Dim slopedFootage As Double
-            Dim physicalLines As List(Of Integer) = AutodeskModel.GetPhysicalColumn(lineNo, discreteCrossFootage, slopedFootage)
+            Dim bottomSpliceHeight As Double
+            Dim topSpliceHeight As Double
+            Dim physicalLines As List(Of Integer) = AutodeskModel.GetPhysicalColumn(lineNo, bottomSpliceHeight, topSpliceHeight)
             If physicalLines Is Nothing Then Return False
             Dim lastLineNo As Integer = physicalLines(physicalLines.Count - 1)
-            Return UpdateOneColumnLocation(anElement, AutodeskModel.RevitLines(lineNo), AutodeskModel.RevitLines(lastLineNo), discreteCrossFootage, slopedFootage)
+            Return UpdateOneColumnLocation(anElement, AutodeskModel.RevitLines(lineNo), AutodeskModel.RevitLines(lastLineNo), bottomSpliceHeight, topSpliceHeight)
         Else
             Return UpdateOneFrameLocation(anElement, AutodeskModel.RevitLines(lineNo), AutodeskModel.RevitArcs)
         End If
@@ -500,8 +499,8 @@ Partial Module modImport
             If loc Is Nothing Then Return False
 
             If TypeOf (loc) Is LocationPoint Then
-                Dim oldPt As XYZ = If(reversed, ZENLELIXLine1.OffsetPoint2, ZENLELIXLine1.OffsetPoint1)
-                TryCast(loc, LocationPoint).Point = oldPt
+                Dim newPoint As XYZ = If(reversed, ZENLELIXLine1.OffsetPoint2, ZENLELIXLine1.OffsetPoint1)
+                TryCast(loc, LocationPoint).Point = newPoint
             ElseIf TypeOf (loc) Is LocationCurve Then
                 Dim locCurv As LocationCurve = TryCast(fam.Location, LocationCurve)
                 Dim crv = CreateRevitSlantedColumnCurve(ZENLELIXLine1, zenlelixLine2)
@@ -523,16 +522,16 @@ Partial Module modImport
             ' Truss members are forced to type 3. A column in a truss therefore keeps a column
             ' section, and other members get a brace section.
             If IsATrussMember(memb.Id) Then ' Revit may have aligned a column frame to a truss depth, but we do not want to change the column type because of this.
-                ltype = 3
+                ltype = ColumnLineType.Brace
             End If
             Select Case ltype
-                Case 1, 3
+                Case ColumnLineType.Column, ColumnLineType.Brace
                     If isColumn Then
                         SetOneColumnSection(memb, ZENLELIXSectionName)
                     Else
                         SetOneBraceSection(memb, ZENLELIXSectionName)
                     End If
-                Case 2
+                Case ColumnLineType.Beam
                     SetOneBeamSection(memb, ZENLELIXSectionName, isPrecastSlab)
             End Select
 
