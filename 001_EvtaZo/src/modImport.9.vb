@@ -10,8 +10,8 @@ Partial Module modImport
 
     Friend Sub UpdateOneColumnEndReleases(FirstLine As rvtLines, lastLine As rvtLines,
                                               upsideDown1 As Boolean, upsideDown2 As Boolean, elem As FamilyInstance, logIt As Boolean)
-        Dim bStartSame As Boolean
-        Dim bEndSame As Boolean
+        Dim bStartChanged As Boolean
+        Dim bEndChanged As Boolean
         ' Truss members are skipped with no warning.
         If Not IsATrussMember(elem.Id) Then 'skip truss member for now
             ' The column may span several lines. The first line supplies the bottom and the last
@@ -39,13 +39,13 @@ Partial Module modImport
                     ComputedEndStartColumn = 3
                 End If
                 If aiEndStartColumn <> ComputedEndStartColumn Then
-                    If Not RevitDBUtils.SetIntegerParameter(realElem, BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_TYPE, ComputedEndStartColumn, bStartSame) Then
+                    If Not RevitDBUtils.SetIntegerParameter(realElem, BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_TYPE, ComputedEndStartColumn, bStartChanged) Then
                         AddWarning("", elem.Id.IntegerValue, "Unable to set column bottom releases")
                     Else
                         ' Re-read after writing because the later per-DOF step runs only when both
                         ' the computed and the stored type are 3.
                         aiEndStartColumn = realElem.Parameter(BuiltInParameter.STRUCTURAL_BOTTOM_RELEASE_TYPE).AsInteger
-                        If logIt And bStartSame Then
+                        If logIt And bStartChanged Then
                             LogChange("Changed Column bottom releases", elem.Id, "")
                         End If
                     End If
@@ -63,11 +63,11 @@ Partial Module modImport
                     ComputedEndColumnRelease = 3
                 End If
                 If aiEndColumnRelease <> ComputedEndColumnRelease Then
-                    If Not RevitDBUtils.SetIntegerParameter(realElem, BuiltInParameter.STRUCTURAL_TOP_RELEASE_TYPE, ComputedEndColumnRelease, bEndSame) Then
+                    If Not RevitDBUtils.SetIntegerParameter(realElem, BuiltInParameter.STRUCTURAL_TOP_RELEASE_TYPE, ComputedEndColumnRelease, bEndChanged) Then
                         AddWarning("", elem.Id.IntegerValue, "Unable to set column top releases")
                     Else
                         aiEndColumnRelease = realElem.Parameter(BuiltInParameter.STRUCTURAL_TOP_RELEASE_TYPE).AsInteger
-                        If logIt And bEndSame Then
+                        If logIt And bEndChanged Then
                             LogChange("Changed Column top releases", elem.Id, "")
                         End If
                     End If
@@ -83,8 +83,8 @@ Partial Module modImport
         End If
     End Sub
     Friend Sub UpdateOneFrameEndReleases(ZenlelixLine As rvtLines, reversed As Boolean, ByRef elem As FamilyInstance, logIt As Boolean)
-        Dim bStartSame As Boolean
-        Dim bEndSame As Boolean
+        Dim bStartChanged As Boolean
+        Dim bEndChanged As Boolean
         ' Truss members are skipped with no warning.
         If Not IsATrussMember(elem.Id) Then 'skip truss member for now
             ' Reversal swaps which line end feeds the member start, so start and end always come
@@ -108,11 +108,11 @@ Partial Module modImport
                     ComputedStartFrameRelease = 3
                 End If
                 If aiStartFrameRelease <> ComputedStartFrameRelease Then
-                    If Not RevitDBUtils.SetIntegerParameter(AnalyticalMember, BuiltInParameter.STRUCTURAL_START_RELEASE_TYPE, ComputedStartFrameRelease, bStartSame) Then
+                    If Not RevitDBUtils.SetIntegerParameter(AnalyticalMember, BuiltInParameter.STRUCTURAL_START_RELEASE_TYPE, ComputedStartFrameRelease, bStartChanged) Then
                         AddWarning("", elem.Id.IntegerValue, "Unable to set framing member start releases")
                     Else
                         aiStartFrameRelease = AnalyticalMember.Parameter(BuiltInParameter.STRUCTURAL_START_RELEASE_TYPE).AsInteger
-                        If logIt And bStartSame Then
+                        If logIt And bStartChanged Then
                             LogChange("Changed Framing member start releases", elem.Id, "")
                         End If
                     End If
@@ -130,11 +130,11 @@ Partial Module modImport
                     ComputedEndFrameRelease = 3
                 End If
                 If aiEndFrameRelease <> ComputedEndFrameRelease Then
-                    If Not RevitDBUtils.SetIntegerParameter(AnalyticalMember, BuiltInParameter.STRUCTURAL_END_RELEASE_TYPE, ComputedEndFrameRelease, bEndSame) Then
+                    If Not RevitDBUtils.SetIntegerParameter(AnalyticalMember, BuiltInParameter.STRUCTURAL_END_RELEASE_TYPE, ComputedEndFrameRelease, bEndChanged) Then
                         AddWarning("", elem.Id.IntegerValue, "Unable to set framing member end releases")
                     Else
                         aiEndFrameRelease = AnalyticalMember.Parameter(BuiltInParameter.STRUCTURAL_END_RELEASE_TYPE).AsInteger
-                        If logIt And bEndSame Then
+                        If logIt And bEndChanged Then
                             LogChange("Changed Framing member end releases", elem.Id, "")
                         End If
                     End If
@@ -387,11 +387,9 @@ Partial Module modImport
     Friend Sub GetOneFrameZenleLixEndOffsets(firstLine As rvtLines, lastLine As rvtLines,
                                         reversed1 As Boolean, reversed2 As Boolean, ByRef offsetI As XYZ, ByRef offsetJ As XYZ)
 
-        Dim offLi As XYZ = If(reversed1, firstLine.RigidLinkJ.Offset, firstLine.RigidLinkI.Offset)
-        offsetI = offLi
+        offsetI = If(reversed1, firstLine.RigidLinkJ.Offset, firstLine.RigidLinkI.Offset)
 
-        Dim offLj As XYZ = If(reversed2, lastLine.RigidLinkI.Offset, lastLine.RigidLinkJ.Offset)
-        offsetJ = offLj
+        offsetJ = If(reversed2, lastLine.RigidLinkI.Offset, lastLine.RigidLinkJ.Offset)
     End Sub
 
     Friend Function UpdateOneFrameEndOffsets(offsetI As XYZ, offsetJ As XYZ, ByRef Elem As FamilyInstance) As Boolean
@@ -406,15 +404,15 @@ Partial Module modImport
             Dim negItem0 As XYZ = offsetI.Negate
             Dim negItem1 As XYZ = offsetJ.Negate
 
-            Dim AnaticalMember As AnalyticalModel = Elem.GetAnalyticalModel
-            If AnaticalMember Is Nothing OrElse Not AnaticalMember.IsEnabled Then
+            Dim AnalyticalMember As AnalyticalModel = Elem.GetAnalyticalModel
+            If AnalyticalMember Is Nothing OrElse Not AnalyticalMember.IsEnabled Then
                 AddWarning("analytical model not found", Elem.Id.IntegerValue, "set member end offsets")
                 Return False
             End If
 
             ' A zero offset leaves that end's existing offset as it is; it is not reset.
-            If Not offsetI.IsZeroLength Then AnaticalMember.SetOffset(AnalyticalElementSelector.StartOrBottom, negItem0)
-            If Not offsetJ.IsZeroLength Then AnaticalMember.SetOffset(AnalyticalElementSelector.EndOrTop, negItem1)
+            If Not offsetI.IsZeroLength Then AnalyticalMember.SetOffset(AnalyticalElementSelector.StartOrBottom, negItem0)
+            If Not offsetJ.IsZeroLength Then AnalyticalMember.SetOffset(AnalyticalElementSelector.EndOrTop, negItem1)
         Catch ex As Exception
             AddWarning(ex.Message, Elem.Id.IntegerValue, "set member end offsets")
             Return False
@@ -436,8 +434,7 @@ Partial Module modImport
             ' warning.
             Dim doc As Document = pApplication.ActiveUIDocument.Document
             ' The loaded symbol is not registered anywhere here, unlike the framing case.
-            Dim bFamLoaded As Boolean = doc.LoadFamilySymbol(sFamName, inSectionName, LoadingOptions, famSymbol)
-            Return bFamLoaded
+            Return doc.LoadFamilySymbol(sFamName, inSectionName, LoadingOptions, famSymbol)
         Catch ex As Exception
             AddWarning(ex.Message, 0, " load column family '" & inFamilyName & "'")
             Return False
