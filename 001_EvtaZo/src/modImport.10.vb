@@ -479,9 +479,8 @@ Partial Module modImport
             If Not isETABSVerticalColumn(AutoDeskModel.RevitLines(firstLineNo)) Then
                 If MakeRevitColumnSlanted(columnInstance, True) Then
                     bIsColumnSlanted = True
-                    Dim c03 As Location = columnInstance.Location
                     Dim newCurve As Curve = CreateRevitSlantedColumnCurve(AutoDeskModel.RevitLines(firstLineNo), AutoDeskModel.RevitLines(lastLineNo))
-                    CType(c03, LocationCurve).Curve = newCurve
+                    CType(columnInstance.Location, LocationCurve).Curve = newCurve
                 End If
             End If
 
