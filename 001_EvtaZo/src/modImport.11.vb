@@ -20,7 +20,7 @@ Partial Module modImport
         Dim rebartype As RebarBarType = Nothing
         Dim uHook_type, wHook_type As RebarHookType
         Dim uHook_type_orientation, wHook_type_orientation As RebarHookOrientation
-        Dim SpacingBetweenBars, RceierLength, OffsetAtStart, OffsetAtEnd As Double
+        Dim SpacingBetweenBars, rebarLength, OffsetAtStart, OffsetAtEnd As Double
         Dim inCover, inStartOffset, inEndOffset As Double
         Dim numBars As Integer
         Dim newRebar As Rebar = Nothing
@@ -58,7 +58,7 @@ Partial Module modImport
                         inStartOffset = TempReinfData.TransverseRebars(i).TransverseRebarLayers(j).StartOffsetDistance_FromStartFace
                         inEndOffset = TempReinfData.TransverseRebars(i).TransverseRebarLayers(j).EndOffsetDistance_FromStartFace
 
-                        RceierLength = inEndOffset - inStartOffset
+                        rebarLength = inEndOffset - inStartOffset
                         ' The beam axis is the plane normal for transverse bars. It is reset for
                         ' every layer because the longitudinal pass overwrites norm.
                         norm = centerDir
@@ -67,7 +67,7 @@ Partial Module modImport
                         Dim ReinfCurves As List(Of Curve) = New List(Of Curve)
 
                         If Not TempReinfData.TransverseRebars(i).TransverseRebarLayers(j).UseCurves Then
-                            Call FindFrameGeometryForTransverseRebar(RceierLength, _
+                            Call FindFrameGeometryForTransverseRebar(rebarLength, _
                                                     SpacingBetweenBars, inCover, inStartOffset, _
                                                     points, edges, norm, ReinfCurves)
                         Else
@@ -79,7 +79,7 @@ Partial Module modImport
                         If ReinfCurves IsNot Nothing Then
                             ' Layers whose end offset is not beyond their start offset are
                             ' skipped.
-                            If RceierLength > 0.0 Then
+                            If rebarLength > 0.0 Then
                                 ' A layer whose bar type comes back as Nothing is skipped without
                                 ' any warning.
                                 If rebartype IsNot Nothing Then
@@ -107,7 +107,7 @@ Partial Module modImport
                         SpacingBetweenBars = TempReinfData.LongitudinalRebars(i).LongitudinalRebarLayers(j).Spacing
                         OffsetAtStart = TempReinfData.LongitudinalRebars(i).LongitudinalRebarLayers(j).StartOffsetDistance_FromStartFace
                         OffsetAtEnd = TempReinfData.LongitudinalRebars(i).LongitudinalRebarLayers(j).EndOffsetDistance_FromStartFace
-                        RceierLength = OffsetAtEnd - OffsetAtStart
+                        rebarLength = OffsetAtEnd - OffsetAtStart
 
 
                         Dim ReinfCurves As List(Of Curve) = New List(Of Curve)
@@ -134,7 +134,7 @@ Partial Module modImport
                         End If
 
                         If ReinfCurves IsNot Nothing Then
-                            If RceierLength > 0.0 Then
+                            If rebarLength > 0.0 Then
                                 If rebartype IsNot Nothing Then
                                     ' The first curve must be a Line. An arc or an empty list
                                     ' throws here, and the Catch logs it.
@@ -293,11 +293,11 @@ Partial Module modImport
             Dim vectorToElem As XYZ = SubXYZ(elemCenter, InsertionPoint)
             vectorToElem = UnitVector(vectorToElem)
 
-            Dim righAngle As Double = DotMatrix(rightVector, vectorToElem)
+            Dim rightDotProduct As Double = DotMatrix(rightVector, vectorToElem)
 
             ' Only the sign of the DotMatrix result decides here. A positive value gives Left, and
             ' zero or negative gives Right.
-            If righAngle < 1.5707963267948966 AndAlso righAngle > 0.0 Then
+            If rightDotProduct < 1.5707963267948966 AndAlso rightDotProduct > 0.0 Then
                 Return RebarHookOrientation.Left
             Else
                 Return RebarHookOrientation.Right
@@ -414,9 +414,7 @@ Partial Module modImport
                     familyBeamTransform.Origin = New XYZ(drivingLine.Origin.X, drivingLine.Origin.Y, drivingLine.Origin.Z - 1.0)
                     familyBeamTransform.BasisX = drivingLine.Direction
                     familyBeamTransform.BasisZ = New XYZ(0, 0, 1)
-                    Dim BasisY As XYZ = CrossMatrix(familyBeamTransform.BasisZ, familyBeamTransform.BasisX)
-
-                    familyBeamTransform.BasisY = BasisY
+                    familyBeamTransform.BasisY = CrossMatrix(familyBeamTransform.BasisZ, familyBeamTransform.BasisX)
 
                     Call GetSweptProfile(TheSolid, edges, points, familyBeamTransform, drivingVector, drivingLine)
 
@@ -452,20 +450,20 @@ Partial Module modImport
         ' is not shifted.
         Dim dY As Double = lineOrigin_Y - PointsAveY
 
-        Dim newTranform As Transform = Transform.Identity
+        Dim newTransform As Transform = Transform.Identity
 
-        newTranform.Origin = New XYZ(dX, dY, 0.0)
+        newTransform.Origin = New XYZ(dX, dY, 0.0)
 
         ' This is an exact comparison, so even a rounding-sized offset still triggers the
         ' translation.
         If dX <> 0.0 OrElse dY <> 0.0 Then
             For W As Integer = 0 To (points.Count - 1)
-                points(W) = TransformPoint(points(W), newTranform)
+                points(W) = TransformPoint(points(W), newTransform)
             Next W
 
             For Wcv As Integer = 0 To (edges.Count - 1)
 
-                edges(Wcv) = TransformEdge(edges(Wcv), newTranform)
+                edges(Wcv) = TransformEdge(edges(Wcv), newTransform)
             Next Wcv
 
         End If
@@ -551,7 +549,7 @@ Partial Module modImport
         Dim rebartype As RebarBarType = Nothing
         Dim uHook_type, wHook_type As RebarHookType
         Dim uHook_type_orientation, wHook_type_orientation As RebarHookOrientation
-        Dim SpacingBetweenBars, RceierLength As Double
+        Dim SpacingBetweenBars, rebarLength As Double
         Dim inCover, inStartOffset, inEndOffset As Double
         Dim numBars As Integer
         Dim newRebar As Rebar = Nothing
@@ -584,7 +582,7 @@ Partial Module modImport
                         inCover = TempReinfData.TransverseRebars(i).TransverseRebarLayers(j).Cover
                         inStartOffset = TempReinfData.TransverseRebars(i).TransverseRebarLayers(j).StartOffsetDistance_FromStartFace
                         inEndOffset = TempReinfData.TransverseRebars(i).TransverseRebarLayers(j).EndOffsetDistance_FromStartFace
-                        RceierLength = inEndOffset - inStartOffset
+                        rebarLength = inEndOffset - inStartOffset
                         norm = centerLn
                         numBars = TempReinfData.TransverseRebars(i).TransverseRebarLayers(j).NumberOfBars
 
@@ -592,7 +590,7 @@ Partial Module modImport
                         Dim ReinfCurves As List(Of Curve) = New List(Of Curve)
 
                         If Not TempReinfData.TransverseRebars(i).TransverseRebarLayers(j).UseCurves Then
-                            Call FindFrameGeometryForTransverseRebar(RceierLength, _
+                            Call FindFrameGeometryForTransverseRebar(rebarLength, _
                                                     SpacingBetweenBars, inCover, inStartOffset, _
                                                     points, edges, norm, ReinfCurves)
                         Else
@@ -603,7 +601,7 @@ Partial Module modImport
 
                         If ReinfCurves IsNot Nothing Then
 
-                            If RceierLength > 0.0 Then
+                            If rebarLength > 0.0 Then
                                 If rebartype IsNot Nothing Then
                                     newRebar = Rebar.CreateFromCurves(revitDoc, RebarStyle.Standard, rebartype, uHook_type, wHook_type, _
                                                         column, norm, ReinfCurves, uHook_type_orientation, wHook_type_orientation, False, True)
@@ -707,12 +705,12 @@ Partial Module modImport
         If geomElem IsNot Nothing AndAlso geomObjItor.MoveNext() Then
 
             Dim familyColumnTransform As Transform
-            Dim beamProfile As SweptProfile = column.GetSweptProfile()
+            Dim columnProfile As SweptProfile = column.GetSweptProfile()
 
-            If beamProfile IsNot Nothing Then
-                If TypeOf beamProfile.GetDrivingCurve() Is Line Then
+            If columnProfile IsNot Nothing Then
+                If TypeOf columnProfile.GetDrivingCurve() Is Line Then
 
-                    Dim profileLine As Line = DirectCast(beamProfile.GetDrivingCurve(), Line)
+                    Dim profileLine As Line = DirectCast(columnProfile.GetDrivingCurve(), Line)
                     drivingLine = profileLine
                     drivingVector = SubXYZ(profileLine.GetEndPoint(1), profileLine.GetEndPoint(0))
 
