@@ -284,7 +284,7 @@ Partial Module modImport
         DrivingVector = UnitVector(DrivingVector)
         Normal = UnitVector(Normal)
 
-        Dim rightVector As XYZ = CrossMatrix(DrivingVector, Normal)
+        Dim rightVector As XYZ = CrossXYZ(DrivingVector, Normal)
         rightVector = UnitVector(rightVector)
         Dim elemCenter As XYZ = Nothing
 
@@ -293,9 +293,9 @@ Partial Module modImport
             Dim vectorToElem As XYZ = SubXYZ(elemCenter, InsertionPoint)
             vectorToElem = UnitVector(vectorToElem)
 
-            Dim rightDotProduct As Double = DotMatrix(rightVector, vectorToElem)
+            Dim rightDotProduct As Double = DotXYZ(rightVector, vectorToElem)
 
-            ' Only the sign of the DotMatrix result decides here. A positive value gives Left, and
+            ' Only the sign of the DotXYZ result decides here. A positive value gives Left, and
             ' zero or negative gives Right.
             If rightDotProduct < 1.5707963267948966 AndAlso rightDotProduct > 0.0 Then
                 Return RebarHookOrientation.Left
@@ -414,7 +414,7 @@ Partial Module modImport
                     familyBeamTransform.Origin = New XYZ(drivingLine.Origin.X, drivingLine.Origin.Y, drivingLine.Origin.Z - 1.0)
                     familyBeamTransform.BasisX = drivingLine.Direction
                     familyBeamTransform.BasisZ = New XYZ(0, 0, 1)
-                    familyBeamTransform.BasisY = CrossMatrix(familyBeamTransform.BasisZ, familyBeamTransform.BasisX)
+                    familyBeamTransform.BasisY = CrossXYZ(familyBeamTransform.BasisZ, familyBeamTransform.BasisX)
 
                     Call GetSweptProfile(TheSolid, edges, points, familyBeamTransform, drivingVector, drivingLine)
 

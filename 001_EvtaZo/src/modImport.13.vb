@@ -59,8 +59,8 @@ Partial Module modImport
         Dim vLine As XYZ = SubXYZ(lineP1, lineP2)
 
         ' Dot products
-        Dim dot1 As Double = DotMatrix(V12, vLine)
-        Dim dot2 As Double = DotMatrix(V13, vLine)
+        Dim dot1 As Double = DotXYZ(V12, vLine)
+        Dim dot2 As Double = DotXYZ(V13, vLine)
 
         ' Line is vertical if both dot products are zero (lack of precision...)
         Return IsEqual(dot1, 0) And IsEqual(dot2, 0)
@@ -74,13 +74,13 @@ Partial Module modImport
     Private Function IsSameDirection(ByVal firstVec As XYZ, ByVal secondVec As XYZ) As Boolean
         Dim unit1 As XYZ = UnitVector(firstVec)
         Dim unit2 As XYZ = UnitVector(secondVec)
-        Return IsEqual(DotMatrix(unit1, unit2), 1)
+        Return IsEqual(DotXYZ(unit1, unit2), 1)
     End Function
 
     Friend Function IsOppositeDirection(ByVal firstVec As XYZ, ByVal secondVec As XYZ) As Boolean
         Dim unit1 As XYZ = UnitVector(firstVec)
         Dim unit2 As XYZ = UnitVector(secondVec)
-        Return IsEqual(DotMatrix(unit1, unit2), -1)
+        Return IsEqual(DotXYZ(unit1, unit2), -1)
     End Function
 
     ''' <summary>
@@ -102,7 +102,7 @@ Partial Module modImport
         Return New XYZ(x, y, z)
     End Function
 
-    Private Function DotMatrix(ByVal p1 As XYZ, ByVal p2 As XYZ) As Double
+    Private Function DotXYZ(ByVal p1 As XYZ, ByVal p2 As XYZ) As Double
         Dim X1 As Double = p1.X, Y1 As Double = p1.Y, Z1 As Double = p1.Z
         Dim X2 As Double = p2.X, Y2 As Double = p2.Y, Z2 As Double = p2.Z
         Return X1 * X2 + Y1 * Y2 + Z1 * Z2
@@ -112,7 +112,7 @@ Partial Module modImport
     ''' Computes p1 × p2, and swapping the arguments negates the result. Example: (1,0,0) × (0,1,0)
     ''' = (0,0,1).
     ''' </summary>
-    Public Function CrossMatrix(ByVal p1 As XYZ, ByVal p2 As XYZ) As XYZ
+    Public Function CrossXYZ(ByVal p1 As XYZ, ByVal p2 As XYZ) As XYZ
         Dim X1 As Double = p1.X, Y1 As Double = p1.Y, Z1 As Double = p1.Z
         Dim X2 As Double = p2.X, Y2 As Double = p2.Y, Z2 As Double = p2.Z
         Dim v1 As Double = Z2 * Y1 - Y2 * Z1
