@@ -50,8 +50,7 @@ Partial Module modImport
                             If solid IsNot Nothing AndAlso solid.Faces.Size <> 0 AndAlso solid.Edges.Size <> 0 Then ' Get sweptProfile
                                 ' SymbolGeometry is in family coordinates, and geoInst.Transform
                                 ' moves the profile into model coordinates.
-                                Dim m_transform As Autodesk.Revit.DB.Transform = geoInst.Transform
-                                GetSweptProfile(solid, m_edges, m_Points, m_transform, m_drivingVector, m_drivingLine)
+                                GetSweptProfile(solid, m_edges, m_Points, geoInst.Transform, m_drivingVector, m_drivingLine)
                             End If
                         Loop
                     End If
@@ -184,11 +183,11 @@ Partial Module modImport
         ' Sorts the caller's list in place. Item(3) needs at least four points, and
         ' GetRelatedVectors throws unless exactly two edges meet there.
         m_points.Sort(heightComparer)
-        Dim relatedpoints As List(Of XYZ) = GetRelatedVectors(m_points.Item(3), m_edges)
-        relatedpoints.Sort(heightComparer)
+        Dim relatedVectors As List(Of XYZ) = GetRelatedVectors(m_points.Item(3), m_edges)
+        relatedVectors.Sort(heightComparer)
         ' After sorting, the second related edge vector becomes the layout normal returned through
         ' ByRef.
-        normal = relatedpoints.Item(1)
+        normal = relatedVectors.Item(1)
         ' Set Offset
         Dim drivingOffset As Double = 0
         Dim offsetFromBegin As Double = 0
@@ -231,9 +230,9 @@ Partial Module modImport
         ' This will make sure the first 4 points are on the same face.
         Dim heightComparer As New XYZHeightComparer()
         m_points.Sort(heightComparer)
-        Dim relatedpoints As List(Of XYZ) = GetRelatedVectors(m_points.Item(3), m_edges)
-        relatedpoints.Sort(heightComparer)
-        normal = relatedpoints.Item(1)
+        Dim relatedVectors As List(Of XYZ) = GetRelatedVectors(m_points.Item(3), m_edges)
+        relatedVectors.Sort(heightComparer)
+        normal = relatedVectors.Item(1)
         Dim offsetFromBegin As Double = m_StartDistance
         ' Equal distances give a zero-length line, which Line.CreateBound rejects. An
         ' m_EndDistance below m_StartDistance gives a negative length.
@@ -295,8 +294,8 @@ Partial Module modImport
         ' Bar Qty and spacing
         Spacing = sectionLength / TotalRebars
         ' Origin startPoint will be moved to startPoint with the offset from the beam start face.
-        Dim barStart As XYZ = OffsetPoint(startPoint, m_drivingVector, length)
-        Dim rebarCurve As Curve = Line.CreateBound(startPoint, barStart)
+        Dim barEnd As XYZ = OffsetPoint(startPoint, m_drivingVector, length)
+        Dim rebarCurve As Curve = Line.CreateBound(startPoint, barEnd)
         Dim ColumnLongitudinalCurves As New List(Of Curve)
         ColumnLongitudinalCurves.Add(rebarCurve)
         Return ColumnLongitudinalCurves
@@ -336,8 +335,8 @@ Partial Module modImport
                 startPoint = sweptOffsetPoints.Item(0)
         End Select
         ' Origin startPoint will be moved to startPoint with the offset from the beam start face.
-        Dim barStart As XYZ = OffsetPoint(startPoint, m_drivingVector, length)
-        Dim rebarCurve As Curve = Line.CreateBound(startPoint, barStart)
+        Dim barEnd As XYZ = OffsetPoint(startPoint, m_drivingVector, length)
+        Dim rebarCurve As Curve = Line.CreateBound(startPoint, barEnd)
         Dim ColumnLongitudinalCurves As New List(Of Curve)
         ColumnLongitudinalCurves.Add(rebarCurve)
         Return ColumnLongitudinalCurves
@@ -374,12 +373,12 @@ Partial Module modImport
     Friend Function OffsetPoints(ByVal offset As Double, ByVal m_points As List(Of XYZ), ByVal m_Edges As List(Of Line)) As List(Of XYZ)
         Dim offsetPointList As New List(Of XYZ)
         For Each point As XYZ In m_points
-            Dim relatedPoints As List(Of XYZ) = GetRelatedVectors(point, m_Edges)
-            Dim p1 As XYZ = relatedPoints.Item(0)
-            Dim p2 As XYZ = relatedPoints.Item(1)
-            Dim offestPoint As XYZ = OffsetPoint(point, p1, offset)
-            offestPoint = OffsetPoint(offestPoint, p2, offset)
-            offsetPointList.Add(offestPoint)
+            Dim relatedVectors As List(Of XYZ) = GetRelatedVectors(point, m_Edges)
+            Dim p1 As XYZ = relatedVectors.Item(0)
+            Dim p2 As XYZ = relatedVectors.Item(1)
+            Dim shiftedPoint As XYZ = OffsetPoint(point, p1, offset)
+            shiftedPoint = OffsetPoint(shiftedPoint, p2, offset)
+            offsetPointList.Add(shiftedPoint)
         Next
         Return offsetPointList
     End Function
@@ -387,20 +386,17 @@ Partial Module modImport
         Dim x As Double = vector.X * rate
         Dim y As Double = vector.Y * rate
         Dim z As Double = vector.Z * rate
-        Dim point As New XYZ(x, y, z)
-        Return point
+        Return New XYZ(x, y, z)
     End Function
     Friend Function OffsetPoint(ByVal point As XYZ, ByVal direction As XYZ, ByVal offset As Double) As XYZ
         Dim offsetVector As XYZ = MultiplyVector(UnitVector(direction), offset)
-        Dim offestPoint As XYZ = AddXYZ(point, offsetVector)
-        Return offestPoint
+        Return AddXYZ(point, offsetVector)
     End Function
     Friend Function AddXYZ(ByVal p1 As XYZ, ByVal p2 As XYZ) As XYZ
         Dim x As Double = p1.X + p2.X
         Dim y As Double = p1.Y + p2.Y
         Dim z As Double = p1.Z + p2.Z
-        Dim point1 As New XYZ(x, y, z)
-        Return point1
+        Return New XYZ(x, y, z)
     End Function
 
     ''' <summary>
@@ -412,10 +408,9 @@ Partial Module modImport
         ' This will make sure the first 4 points are on the same face.
         Dim heightComparer As New XYZHeightComparer()
         m_points.Sort(heightComparer)
-        Dim relatedpoints As List(Of XYZ) = GetRelatedVectors(m_points.Item(0), m_edges)
-        relatedpoints.Sort(heightComparer)
-        Dim m_columnLength As Double = GetLength(relatedpoints.Item(0))
-        Return m_columnLength
+        Dim relatedVectors As List(Of XYZ) = GetRelatedVectors(m_points.Item(0), m_edges)
+        relatedVectors.Sort(heightComparer)
+        Return GetLength(relatedVectors.Item(0))
     End Function
 
     Private Function GetColumnWidth(ByVal m_points As List(Of XYZ), ByVal m_edges As List(Of Line)) As Double
@@ -423,10 +418,9 @@ Partial Module modImport
         ' This will make sure the first 4 points are on the same face.
         Dim heightComparer As New XYZHeightComparer()
         m_points.Sort(heightComparer)
-        Dim relatedpoints As List(Of XYZ) = GetRelatedVectors(m_points.Item(0), m_edges)
-        relatedpoints.Sort(heightComparer)
-        Dim m_columnWidth As Double = GetLength(relatedpoints.Item(1))
-        Return m_columnWidth
+        Dim relatedVectors As List(Of XYZ) = GetRelatedVectors(m_points.Item(0), m_edges)
+        relatedVectors.Sort(heightComparer)
+        Return GetLength(relatedVectors.Item(1))
     End Function
     ''' <summary>
     ''' For each edge touching the point, returns the vector from the point to the edge's other end,
@@ -506,9 +500,9 @@ Partial Module modImport
         Return lines
     End Function
     Private Function TransformEdge(inLine As Line, transform As Autodesk.Revit.DB.Transform) As Line
-        Dim tempLine = CType(inLine.Tessellate(), List(Of XYZ))
-        Dim start As XYZ = TransformPoint(tempLine(0), transform)
-        Dim [end] As XYZ = TransformPoint(tempLine(1), transform)
+        Dim edgePoints = CType(inLine.Tessellate(), List(Of XYZ))
+        Dim start As XYZ = TransformPoint(edgePoints(0), transform)
+        Dim [end] As XYZ = TransformPoint(edgePoints(1), transform)
         Return Line.CreateBound(start, [end])
     End Function
 
@@ -530,12 +524,12 @@ Partial Module modImport
             End If
             Dim start As XYZ = TransformPoint(edgePoints(0), transform)
             Dim [end] As XYZ = TransformPoint(edgePoints(edgePoints.Count - 1), transform)
-            Dim drivingVector As XYZ = SubXYZ([end], start)
-            If IsSameDirection(drivingVector, m_drivingVector) Then
+            Dim edgeVector As XYZ = SubXYZ([end], start)
+            If IsSameDirection(edgeVector, m_drivingVector) Then
                 pStartPoint = start
                 Exit For
             End If
-            If IsOppositeDirection(drivingVector, m_drivingVector) Then
+            If IsOppositeDirection(edgeVector, m_drivingVector) Then
                 pStartPoint = [end]
                 Exit For
             End If
