@@ -29,8 +29,8 @@ Partial Module modImport
     ''' fewer than 3 vertices gives False.
     ''' </summary>
     Friend Function IsVertical(ByVal face As Face, ByVal line As Line, ByVal faceTrans As Transform, ByVal lineTrans As Transform) As Boolean
-        Dim points As List(Of XYZ) = face.Triangulate().Vertices, faceNo = points.Count
-        If faceNo < 3 Then Return False
+        Dim points As List(Of XYZ) = face.Triangulate().Vertices, vertexCount = points.Count
+        If vertexCount < 3 Then Return False
 
         ' Get 3 points of the face and the end points of the line
         Dim faceP1 = points.Item(0), faceP2 = points.Item(1), faceP3 = points.Item(2)
@@ -323,7 +323,7 @@ Partial Module modImport
         Else
             If LoadFamilyNameForBeam(currentFamilyPair.fName, currentFamilyPair.tName) Then
                 ' the family was loaded now look for the corect size
-                newFamilySymbol = FindIfSectionExistsInProject(currentFamilyPair.fName, currentFamilyPair.tName, 2)
+                newFamilySymbol = FindIfSectionExistsInProject(currentFamilyPair.fName, currentFamilyPair.tName, modVer3.eRevitFrameType.BEAM)
                 If newFamilySymbol IsNot Nothing Then
                     beam.Symbol = newFamilySymbol
                     LogChange("Changed Beam section", beam.Id, "from " & currentFamily & " to " & ZENLELIXSectionName)

@@ -511,7 +511,7 @@ Partial Module modImport
     ''' </summary>
     Friend Function FindIfSectionExistsInProject(ByVal familyName As String, ByVal typeName As String, ByVal frameType As Integer) As FamilySymbol
         Dim doc As Document = pApplication.ActiveUIDocument.Document
-        Dim categories As BuiltInCategory() = If(frameType = 2, {BuiltInCategory.OST_StructuralFraming}, {BuiltInCategory.OST_StructuralColumns, BuiltInCategory.OST_StructuralFraming})
+        Dim categories As BuiltInCategory() = If(frameType = modVer3.eRevitFrameType.BEAM, {BuiltInCategory.OST_StructuralFraming}, {BuiltInCategory.OST_StructuralColumns, BuiltInCategory.OST_StructuralFraming})
         For Each cat As BuiltInCategory In categories
             For Each fam As Family In RevitDBUtils.GetFamiliesOfCat(cat)
                 If String.Compare(fam.Name, familyName, True) <> 0 AndAlso String.Compare(RevitDBUtils.ImperialFamilyOrParameterName(fam.Name), familyName, True) <> 0 Then Continue For
@@ -614,7 +614,7 @@ Partial Module modImport
         For Each pair As KeyValuePair(Of Integer, ElementId) In newLineIds
             If pair.Key <= 0 OrElse pair.Key > AutodeskModel.NumberRevitLines OrElse pair.Value Is Nothing Then Continue For
             Dim ZenlelixLine As rvtLines = AutodeskModel.RevitLines(pair.Key)
-            If ZenlelixLine.LineType <> 2 AndAlso ZenlelixLine.LineType <> 3 Then Continue For
+            If ZenlelixLine.LineType <> ColumnLineType.Beam AndAlso ZenlelixLine.LineType <> ColumnLineType.Brace Then Continue For
             Dim member As FamilyInstance = TryCast(doc.GetElement(pair.Value), FamilyInstance)
             If member Is Nothing Then Continue For
             Try
