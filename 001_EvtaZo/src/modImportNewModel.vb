@@ -343,11 +343,11 @@ Partial Module modImportNew
             Dim zSection As modVer3.rvtSection = AutoDeskModel.RevitLines(i).Section
             If String.IsNullOrEmpty(zSection.Name) Then Continue For
             Select Case AutoDeskModel.RevitLines(i).LineType
-                Case 1
+                Case ColumnLineType.Column
                     If Not columns.ContainsKey(zSection.Name) Then columns(zSection.Name) = zSection
-                Case 2
+                Case ColumnLineType.Beam
                     If Not beams.ContainsKey(zSection.Name) Then beams(zSection.Name) = zSection
-                Case 3
+                Case ColumnLineType.Brace
                     If Not braces.ContainsKey(zSection.Name) Then braces(zSection.Name) = zSection
             End Select
         Next
@@ -491,22 +491,22 @@ Partial Module modImportNew
                 End If
                 Dim lineType As Integer = AutoDeskModel.RevitLines(i).LineType
                 Dim lineNos As List(Of Integer) = New List(Of Integer) From {i}
-                Dim ioffset As Double = 0
-                Dim joffset As Double = 0
-                If lineType = 1 Then
+                Dim bottomSpliceHeight As Double = 0
+                Dim topSpliceHeight As Double = 0
+                If lineType = ColumnLineType.Column Then
                     ' Nothing unless line i is the bottom of its column stack.
-                    lineNos = AutoDeskModel.GetPhysicalColumn(i, ioffset, joffset)
+                    lineNos = AutoDeskModel.GetPhysicalColumn(i, bottomSpliceHeight, topSpliceHeight)
                     If lineNos Is Nothing Then Continue For
-                ElseIf lineType <> 2 And lineType <> 3 Then
+                ElseIf lineType <> ColumnLineType.Beam And lineType <> ColumnLineType.Brace Then
                     Continue For
                 End If
-                Dim newId As ElementId = AddOneZENLELIXFrameObject(AutoDeskModel, lineNos, ioffset, joffset)
+                Dim newId As ElementId = AddOneZENLELIXFrameObject(AutoDeskModel, lineNos, bottomSpliceHeight, topSpliceHeight)
                 If newId = ElementId.InvalidElementId Then
                     AddWarning("", 0, "add line object '" & AutoDeskModel.RevitLines(i).Name & "'")
                     Continue For
                 End If
                 lineIds(i) = newId
-                LogChange(If(lineType = 1, "Added Column", If(lineType = 2, "Added Beam", "Added Brace")), newId, "")
+                LogChange(If(lineType = ColumnLineType.Column, "Added Column", If(lineType = ColumnLineType.Beam, "Added Beam", "Added Brace")), newId, "")
             Catch ex As Exception
                 AddWarning(ex.Message, 0, "add new structural framing")
             End Try
