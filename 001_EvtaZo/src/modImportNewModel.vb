@@ -250,9 +250,8 @@ Partial Module modImportNew
                 If baseType Is Nothing Then baseType = If(decks, DefaultSlabFloorType, DefaultDeckFloorType)
                 Dim typeName As String = sectionName
                 Dim floorType As FloorType = Nothing
-                Dim zMatNo As Integer = Math.Max(zFloor.Section.MatNo, zFloor.MatNo)
                 Dim revitMatId As String = ""
-                GetRevitMaterialIdFromMatNo(AutoDeskModel, zMatNo, revitMatId)
+                GetRevitMaterialIdFromMatNo(AutoDeskModel, Math.Max(zFloor.Section.MatNo, zFloor.MatNo), revitMatId)
                 ' A project type of another construction is reused and rebuilt only in a new project.
                 ' An update keeps it and looks for, or makes, a "name-1", "name-2"... of its own.
                 For k As Integer = 1 To Integer.MaxValue
@@ -417,13 +416,13 @@ Partial Module modImportNew
         For i As Integer = 1 To n
             Try
                 Dim elevation As Double = levels(i).Elevation
-                Dim newLevel As Level = levelsDictionary.Where(Function(kvp) Math.Abs(kvp.Key - elevation) < 0.01).Select(Function(kvp) kvp.Value).FirstOrDefault()
-                If newLevel Is Nothing Then
-                    newLevel = Level.Create(pApplication.ActiveUIDocument.Document, elevation)
-                    levelsDictionary(newLevel.Elevation) = newLevel
-                    LogChange("Added Level", newLevel.Id, levels(i).Name)
+                Dim projectLevel As Level = levelsDictionary.Where(Function(kvp) Math.Abs(kvp.Key - elevation) < 0.01).Select(Function(kvp) kvp.Value).FirstOrDefault()
+                If projectLevel Is Nothing Then
+                    projectLevel = Level.Create(pApplication.ActiveUIDocument.Document, elevation)
+                    levelsDictionary(projectLevel.Elevation) = projectLevel
+                    LogChange("Added Level", projectLevel.Id, levels(i).Name)
                 End If
-                If Not String.IsNullOrEmpty(levels(i).Name) AndAlso newLevel.Name <> levels(i).Name Then newLevel.Name = levels(i).Name
+                If Not String.IsNullOrEmpty(levels(i).Name) AndAlso projectLevel.Name <> levels(i).Name Then projectLevel.Name = levels(i).Name
             Catch ex As Exception
                 AddWarning(ex.Message, 0, "add level '" & levels(i).Name & "'")
             End Try
