@@ -250,9 +250,8 @@ Partial Module modImportNew
                 If baseType Is Nothing Then baseType = If(decks, DefaultSlabFloorType, DefaultDeckFloorType)
                 Dim typeName As String = sectionName
                 Dim floorType As FloorType = Nothing
-                Dim zMatNo As Integer = Math.Max(zFloor.Section.MatNo, zFloor.MatNo)
                 Dim revitMatId As String = ""
-                GetRevitMaterialIdFromMatNo(AutoDeskModel, zMatNo, revitMatId)
+                GetRevitMaterialIdFromMatNo(AutoDeskModel, Math.Max(zFloor.Section.MatNo, zFloor.MatNo), revitMatId)
                 ' A project type of another construction is reused and rebuilt only in a new project.
                 ' An update keeps it and looks for, or makes, a "name-1", "name-2"... of its own.
                 For k As Integer = 1 To Integer.MaxValue
@@ -343,11 +342,11 @@ Partial Module modImportNew
             Dim zSection As modVer3.rvtSection = AutoDeskModel.RevitLines(i).Section
             If String.IsNullOrEmpty(zSection.Name) Then Continue For
             Select Case AutoDeskModel.RevitLines(i).LineType
-                Case 1
+                Case ColumnLineType.Column
                     If Not columns.ContainsKey(zSection.Name) Then columns(zSection.Name) = zSection
-                Case 2
+                Case ColumnLineType.Beam
                     If Not beams.ContainsKey(zSection.Name) Then beams(zSection.Name) = zSection
-                Case 3
+                Case ColumnLineType.Brace
                     If Not braces.ContainsKey(zSection.Name) Then braces(zSection.Name) = zSection
             End Select
         Next
@@ -417,13 +416,13 @@ Partial Module modImportNew
         For i As Integer = 1 To n
             Try
                 Dim elevation As Double = levels(i).Elevation
-                Dim newLevel As Level = levelsDictionary.Where(Function(kvp) Math.Abs(kvp.Key - elevation) < 0.01).Select(Function(kvp) kvp.Value).FirstOrDefault()
-                If newLevel Is Nothing Then
-                    newLevel = Level.Create(pApplication.ActiveUIDocument.Document, elevation)
-                    levelsDictionary(newLevel.Elevation) = newLevel
-                    LogChange("Added Level", newLevel.Id, levels(i).Name)
+                Dim projectLevel As Level = levelsDictionary.Where(Function(kvp) Math.Abs(kvp.Key - elevation) < 0.01).Select(Function(kvp) kvp.Value).FirstOrDefault()
+                If projectLevel Is Nothing Then
+                    projectLevel = Level.Create(pApplication.ActiveUIDocument.Document, elevation)
+                    levelsDictionary(projectLevel.Elevation) = projectLevel
+                    LogChange("Added Level", projectLevel.Id, levels(i).Name)
                 End If
-                If Not String.IsNullOrEmpty(levels(i).Name) AndAlso newLevel.Name <> levels(i).Name Then newLevel.Name = levels(i).Name
+                If Not String.IsNullOrEmpty(levels(i).Name) AndAlso projectLevel.Name <> levels(i).Name Then projectLevel.Name = levels(i).Name
             Catch ex As Exception
                 AddWarning(ex.Message, 0, "add level '" & levels(i).Name & "'")
             End Try
@@ -491,22 +490,22 @@ Partial Module modImportNew
                 End If
                 Dim lineType As Integer = AutoDeskModel.RevitLines(i).LineType
                 Dim lineNos As List(Of Integer) = New List(Of Integer) From {i}
-                Dim ioffset As Double = 0
-                Dim joffset As Double = 0
-                If lineType = 1 Then
+                Dim bottomSpliceHeight As Double = 0
+                Dim topSpliceHeight As Double = 0
+                If lineType = ColumnLineType.Column Then
                     ' Nothing unless line i is the bottom of its column stack.
-                    lineNos = AutoDeskModel.GetPhysicalColumn(i, ioffset, joffset)
+                    lineNos = AutoDeskModel.GetPhysicalColumn(i, bottomSpliceHeight, topSpliceHeight)
                     If lineNos Is Nothing Then Continue For
-                ElseIf lineType <> 2 And lineType <> 3 Then
+                ElseIf lineType <> ColumnLineType.Beam And lineType <> ColumnLineType.Brace Then
                     Continue For
                 End If
-                Dim newId As ElementId = AddOneZENLELIXFrameObject(AutoDeskModel, lineNos, ioffset, joffset)
+                Dim newId As ElementId = AddOneZENLELIXFrameObject(AutoDeskModel, lineNos, bottomSpliceHeight, topSpliceHeight)
                 If newId = ElementId.InvalidElementId Then
                     AddWarning("", 0, "add line object '" & AutoDeskModel.RevitLines(i).Name & "'")
                     Continue For
                 End If
                 lineIds(i) = newId
-                LogChange(If(lineType = 1, "Added Column", If(lineType = 2, "Added Beam", "Added Brace")), newId, "")
+                LogChange(If(lineType = ColumnLineType.Column, "Added Column", If(lineType = ColumnLineType.Beam, "Added Beam", "Added Brace")), newId, "")
             Catch ex As Exception
                 AddWarning(ex.Message, 0, "add new structural framing")
             End Try
