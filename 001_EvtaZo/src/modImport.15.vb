@@ -62,7 +62,7 @@ Partial Module modImport
     Private Function GetWallTypeForZENLELIXWall(ByVal AutoDeskModel As S_AutoDeskModel, ByVal ZENLELIXWall As rvtWalls) As WallType
         If AvailableWallTypes Is Nothing OrElse AvailableWallTypes.Count = 0 Then Return Nothing
         Dim sectionName As String = ZENLELIXWall.Section.Name(True)
-        If ZENLELIXWallSectionXRefrence.ContainsKey(sectionName) Then sectionName = ZENLELIXWallSectionXRefrence(sectionName)
+        If ZENLELIXWallSectionXReference.ContainsKey(sectionName) Then sectionName = ZENLELIXWallSectionXReference(sectionName)
         If AvailableWallTypes.ContainsKey(sectionName) Then Return AvailableWallTypes(sectionName)
 
         Dim baseType As WallType = AvailableWallTypes.Values.FirstOrDefault(Function(wt) wt.GetCompoundStructure() IsNot Nothing)
@@ -168,7 +168,7 @@ Partial Module modImport
     ''' </summary>
     Private Function GetFloorTypeForZENLELIXFloor(ByVal AutoDeskModel As S_AutoDeskModel, ByVal ZENLELIXFloor As rvtFloors) As FloorType
         Dim sectionName As String = ZENLELIXFloor.Section.Name(EXRFileVersionNumber = 3)
-        If ZENLELIXFloorSectionXRefrence.ContainsKey(sectionName) Then sectionName = ZENLELIXFloorSectionXRefrence(sectionName)
+        If ZENLELIXFloorSectionXReference.ContainsKey(sectionName) Then sectionName = ZENLELIXFloorSectionXReference(sectionName)
         If AvailableFloorTypes IsNot Nothing AndAlso AvailableFloorTypes.ContainsKey(sectionName) Then Return AvailableFloorTypes(sectionName)
 
         Dim baseType As FloorType = If(ZENLELIXFloor.isDeck, If(DefaultDeckFloorType, DefaultSlabFloorType), If(DefaultSlabFloorType, DefaultDeckFloorType))

@@ -193,7 +193,7 @@ Partial Module modImport
         If ZENLELIXWall.Thickness = 0 Then Exit Sub
         Try
             Dim zenlelixSectionName As String = ZENLELIXWall.Section.Name(True)
-            If ZENLELIXWallSectionXRefrence.ContainsKey(zenlelixSectionName) Then zenlelixSectionName = ZENLELIXWallSectionXRefrence(zenlelixSectionName)
+            If ZENLELIXWallSectionXReference.ContainsKey(zenlelixSectionName) Then zenlelixSectionName = ZENLELIXWallSectionXReference(zenlelixSectionName)
             Dim revitSectionName As String = revitwall.WallType.Name
             If String.Compare(zenlelixSectionName, revitSectionName, True) = 0 Then
                 If IsIdenticalWallTypeConstruction(AutodeskModel, revitwall.WallType, ZENLELIXWall) Then
@@ -255,8 +255,8 @@ Partial Module modImport
             ' Only version 3 passes True when choosing the section name.
             Dim isETABS As Boolean = EXRFileVersionNumber = 3
             Dim zenlelixSectionName As String = ZENLELIXFloor.Section.Name(isETABS)
-            If ZENLELIXFloorSectionXRefrence.ContainsKey(zenlelixSectionName) Then _
-                            zenlelixSectionName = ZENLELIXFloorSectionXRefrence(zenlelixSectionName)
+            If ZENLELIXFloorSectionXReference.ContainsKey(zenlelixSectionName) Then _
+                            zenlelixSectionName = ZENLELIXFloorSectionXReference(zenlelixSectionName)
             Dim revitSectionName As String = revitfloor.FloorType.Name
             If String.Compare(zenlelixSectionName, revitSectionName, True) = 0 Then
                 If IsIdenticalFloorTypeConstruction(AutodeskModel, revitfloor.FloorType, ZENLELIXFloor) Then

@@ -92,8 +92,8 @@ Partial Module modImportNew
     Friend SelectedPrecastSlabBeamTypes As New SortedDictionary(Of String, PairStrings)(StringComparer.OrdinalIgnoreCase)
 
     ' Model section name -> project type name to use instead.
-    Friend ZENLELIXWallSectionXRefrence As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-    Friend ZENLELIXFloorSectionXRefrence As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Friend ZENLELIXWallSectionXReference As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Friend ZENLELIXFloorSectionXReference As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     ''' <summary>
     ''' The project load case with this exact name, or InvalidElementId. Cases found in the document

@@ -21,8 +21,8 @@ Partial Module modImportNew
         Try
             EXRFileVersionNumber = AutoDeskModel.VersionNo
             OriginatingProgramEnum = GetOriginatingProgram(AutoDeskModel)
-            ZENLELIXFloorSectionXRefrence = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-            ZENLELIXWallSectionXRefrence = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            ZENLELIXFloorSectionXReference = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            ZENLELIXWallSectionXReference = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             SAP2000levelCutoffs = New SortedDictionary(Of Double, Double)
             Dim doc As Document = pApplication.ActiveUIDocument.Document
 
@@ -235,7 +235,7 @@ Partial Module modImportNew
 
     ''' <summary>
     ''' Maps each section name of the model's floors (decks or slabs only) to a project floor type
-    ''' of the same construction in ZENLELIXFloorSectionXRefrence, making the type when needed.
+    ''' of the same construction in ZENLELIXFloorSectionXReference, making the type when needed.
     ''' </summary>
     Private Sub AddFloorSectionTypes(ByVal AutoDeskModel As modVer3.S_AutoDeskModel, ByVal decks As Boolean, ByVal updating As Boolean)
         ' Only version 3 names sections the ETABS way, as in UpdateFloorDirectionThicknessAndSection.
@@ -244,7 +244,7 @@ Partial Module modImportNew
             Dim zFloor As modVer3.rvtFloors = AutoDeskModel.RevitFloors(i)
             If zFloor.IsOpening Or zFloor.isDeck <> decks Or zFloor.Thickness <= 0 Then Continue For
             Dim sectionName As String = zFloor.Section.Name(isETABS)
-            If ZENLELIXFloorSectionXRefrence.ContainsKey(sectionName) Then Continue For
+            If ZENLELIXFloorSectionXReference.ContainsKey(sectionName) Then Continue For
             Try
                 Dim baseType As FloorType = If(decks, DefaultDeckFloorType, DefaultSlabFloorType)
                 If baseType Is Nothing Then baseType = If(decks, DefaultSlabFloorType, DefaultDeckFloorType)
@@ -275,7 +275,7 @@ Partial Module modImportNew
                     AvailableFloorTypes(typeName) = floorType
                     LogChange("Added Floor Type", floorType.Id, typeName)
                 End If
-                ZENLELIXFloorSectionXRefrence(sectionName) = typeName
+                ZENLELIXFloorSectionXReference(sectionName) = typeName
             Catch ex As Exception
                 AddWarning(ex.Message, 0, "add floor section '" & sectionName & "'")
             End Try
@@ -284,7 +284,7 @@ Partial Module modImportNew
 
     ''' <summary>
     ''' As the floor sections: maps each wall section name to a project wall type of the same
-    ''' construction in ZENLELIXWallSectionXRefrence, copying a basic wall type when needed.
+    ''' construction in ZENLELIXWallSectionXReference, copying a basic wall type when needed.
     ''' </summary>
     Friend Sub ImportGetZENLELIXWallSections(ByVal AutoDeskModel As modVer3.S_AutoDeskModel, ByVal updating As Boolean)
         ' Curtain and stacked walls have no compound structure and cannot take the section's layers.
@@ -293,7 +293,7 @@ Partial Module modImportNew
             Dim zWall As modVer3.rvtWalls = AutoDeskModel.RevitWalls(i)
             If zWall.isOpeningProp Or zWall.Thickness = 0 Then Continue For
             Dim sectionName As String = zWall.Section.Name(True)
-            If ZENLELIXWallSectionXRefrence.ContainsKey(sectionName) Then Continue For
+            If ZENLELIXWallSectionXReference.ContainsKey(sectionName) Then Continue For
             Try
                 Dim typeName As String = sectionName
                 Dim wallType As WallType = Nothing
@@ -321,7 +321,7 @@ Partial Module modImportNew
                     AvailableWallTypes(typeName) = wallType
                     LogChange("Added Wall Type", wallType.Id, typeName)
                 End If
-                ZENLELIXWallSectionXRefrence(sectionName) = typeName
+                ZENLELIXWallSectionXReference(sectionName) = typeName
             Catch ex As Exception
                 AddWarning(ex.Message, 0, "add wall section '" & sectionName & "'")
             End Try
