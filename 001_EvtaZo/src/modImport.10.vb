@@ -168,7 +168,7 @@ Partial Module modImport
     ''' Returns the name of the first other line whose envelope contains both end nodes of line i,
     ''' or Nothing if there is none.
     ''' </summary>
-    Friend Function IsLineObjectWithinOtherLineObject(i As Int32, AutodeskModel As modVer3.S_AutoDeskModel) As String
+    Friend Function GetEnclosingLineObjectName(i As Int32, AutodeskModel As modVer3.S_AutoDeskModel) As String
         With AutodeskModel.RevitLines(i)
             Dim newp1 As XYZ = .NodePoint1
             Dim newp2 As XYZ = .NodePoint2

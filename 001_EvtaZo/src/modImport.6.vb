@@ -285,7 +285,7 @@ Partial Module modImport
 
                     ' A line lying wholly inside another is skipped with a warning and never
                     ' counted, so addcounter can end below NewFramingObjects.
-                    Dim nameOfEncloser = IsLineObjectWithinOtherLineObject(i, AutodeskModel)
+                    Dim nameOfEncloser = GetEnclosingLineObjectName(i, AutodeskModel)
                     If Not String.IsNullOrEmpty(nameOfEncloser) Then
                         AddOmittedMemberWarning(AutodeskModel.RevitLines(i).Name, " because it is entirely within line object " & nameOfEncloser)
                         Continue For

@@ -54,7 +54,7 @@ Partial Module modImport
             If firstLineNo > 0 Then
                 ' A line lying inside another line object marks the element for erasing. Its line
                 ' number is still returned.
-                Dim st = IsLineObjectWithinOtherLineObject(firstLineNo, AutodeskModel)
+                Dim st = GetEnclosingLineObjectName(firstLineNo, AutodeskModel)
                 If Not String.IsNullOrEmpty(st) Then
                     eraseIt = True
                     Return New List(Of Integer) From {firstLineNo}

@@ -483,7 +483,7 @@ Partial Module modImportNew
         If AutoDeskModel.NumberRevitLines > 0 Then XMLMainElementAdd("Add-New-Frame", "13", 0, Nothing, Nothing)
         For i As Integer = 1 To AutoDeskModel.NumberRevitLines
             Try
-                Dim nameOfEncloser As String = IsLineObjectWithinOtherLineObject(i, AutoDeskModel)
+                Dim nameOfEncloser As String = GetEnclosingLineObjectName(i, AutoDeskModel)
                 If Not String.IsNullOrEmpty(nameOfEncloser) Then
                     AddOmittedMemberWarning(AutoDeskModel.RevitLines(i).Name, " because it is entirely within line object " & nameOfEncloser)
                     Continue For
