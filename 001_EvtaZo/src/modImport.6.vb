@@ -295,15 +295,15 @@ Partial Module modImport
                     Select Case memberType
                         Case ColumnLineType.Column 'a column with revit orientation (vert = 3, ht = 20) or (vert = 20, ht = 3)
                             Dim pt1 As XYZ = AutodeskModel.RevitLines(i).NodePoint1
-                            Dim joffset As Double = 0
-                            Dim ioffset As Double = 0
+                            Dim topSpliceHeight As Double = 0
+                            Dim bottomSpliceHeight As Double = 0
 
                             'start from the param column returned, and if there is another that is continuous and spikes 90 deg at the end of the ifound column then 
                             ' just return an assembly of the complete column Joist dimention should match
                             'add physical column and offsets to physical column - then weld pt to the jpt of the last physical column to this point
-                            Dim physicalcolumn = AutodeskModel.GetPhysicalColumn(i, ioffset, joffset)
+                            Dim physicalcolumn = AutodeskModel.GetPhysicalColumn(i, bottomSpliceHeight, topSpliceHeight)
                             If physicalcolumn IsNot Nothing Then
-                                newFrameIds(i) = AddOneZENLELIXFrameObject(AutodeskModel, physicalcolumn, ioffset, joffset)
+                                newFrameIds(i) = AddOneZENLELIXFrameObject(AutodeskModel, physicalcolumn, bottomSpliceHeight, topSpliceHeight)
                                 ' This counts every line merged into the physical column, so one
                                 ' Revit column can advance the total by several.
                                 addcounter += physicalcolumn.Count

@@ -329,7 +329,7 @@ Partial Module modImport
         Try
 
             Dim crvs = aModel.GetCurves(AnalyticalCurveType.ActiveCurves)
-            Dim crvsOpenings = aModel.GetCurves(CType(5, AnalyticalCurveType))
+            Dim crvsOpenings = aModel.GetCurves(AnalyticalCurveType.AllExtra)
             ' An opening curve counts only when exactly one curve of type 5 exists and it is an
             ' Arc. In that case it replaces the active curve and is compared against the offset
             ' points.
