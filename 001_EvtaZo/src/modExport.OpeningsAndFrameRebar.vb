@@ -284,9 +284,7 @@ Partial Module modExport
         Dim pdef As Autodesk.Revit.DB.ParameterDefinition
         Dim r As Autodesk.Revit.DB.Reference
         Dim ArcCenter As Autodesk.Revit.DB.XYZ
-        Dim xxx As String
         Dim XMLGUID, UniqueID As String
-        Dim jjj As String
         Dim OpenCenter As XYZ
         Dim Section As rvtSection
         Dim ZenleLixSecNo As Integer
