@@ -14,10 +14,10 @@ Module RevitDBUtils
     Private framingEtabsGuidParameterGuid As String = "ccf2cdbe-2932-4c09-af60-dc835b455e6d"
     Private framingSAP2000GuidParameterGuid As String = "de865d83-86be-4a4f-9c42-ae60f46178b4"
     Private framingSAFEGuidParameterGuid As String = "8fa0ba48-66ec-4ec3-ab34-dfa278503438"
-    Private startMaxReactionParamaterGuid As String = "6c8fb4b0-075c-4662-85d0-7c5cae01232b"
-    Private endMaxReactionParamaterGuid As String = "11908a99-8d2e-43a6-9dba-52cc782c954a"
+    Private startMaxReactionParameterGuid As String = "6c8fb4b0-075c-4662-85d0-7c5cae01232b"
+    Private endMaxReactionParameterGuid As String = "11908a99-8d2e-43a6-9dba-52cc782c954a"
     Private framingETABSLabelParameterGuid As String = "c164a46e-44e5-402e-b5cf-c251bfda81b6"
-    Private framingETABNameParameterGuid As String = "5c5c0995-cbfb-4963-82f8-740d527c1c72"
+    Private framingETABSNameParameterGuid As String = "5c5c0995-cbfb-4963-82f8-740d527c1c72"
     Private framingSap2000NameParameterGuid As String = "44790c92-c00a-4b39-809d-9d0aafa6baa0"
     Private framingSAFENameParameterGuid As String = "5510c184-bd34-464f-8a81-6618fac84989"
 
@@ -31,7 +31,7 @@ Module RevitDBUtils
 
 
     Private floorEtabsGuidParameterGuid As String = "16b0c55a-9d14-430d-94c8-a9c20f7887a7"
-    Private floorSAP200GuidParameterGuid As String = "2f605bb4-be41-420b-af7d-9367f2c382eb"
+    Private floorSAP2000GuidParameterGuid As String = "2f605bb4-be41-420b-af7d-9367f2c382eb"
     Private floorSAFEGuidParameterGuid As String = "a89c4742-4ada-4ad4-a31c-181d577126de"
     Private floorETABSLabelParameterGuid As String = "27e3ac7f-8ab3-45f4-89df-1fd8a55b6ad4"
     Private floorETABSNameParameterGuid As String = "b4f9a869-9405-4a0c-9252-960b4b1f043b"
@@ -40,7 +40,7 @@ Module RevitDBUtils
     Private floorComputedSlopeParameterGuid As String = "e11a938c-fef6-4f8b-9796-862b3f976cd7"
 
     Private wallEtabsGuidParameterGuid As String = "cbff3249-0b3c-4efd-ab2c-e9f7599a04c8"
-    Private wallSAP200GuidParameterGuid As String = "5840d32c-37d6-42aa-b391-aa28ee269c48"
+    Private wallSAP2000GuidParameterGuid As String = "5840d32c-37d6-42aa-b391-aa28ee269c48"
     Private wallSAFEGuidParameterGuid As String = "eed77daa-2ca4-42f1-b843-504b4575ed8f"
     Private wallETABSLabelParameterGuid As String = "8e4d7796-9bb9-406c-a49b-42e31a0a0d63"
     Private wallETABSNameParameterGuid As String = "914d5729-749e-4626-b05f-8560fffbadef"
@@ -92,7 +92,7 @@ Module RevitDBUtils
         ' Resource entries are loaded first. File lines add only names not already present, so a
         ' resource entry wins over a file line for the same localized name. Among file lines, the
         ' first mapping of a name wins.
-        InitializeIChineseToEnglishFamilyAndParameterDictionary()
+        InitializeChineseToEnglishFamilyAndParameterDictionary()
 
         ExecutableFilePath = My.Application.Info.DirectoryPath
 
@@ -243,7 +243,7 @@ Module RevitDBUtils
 
     End Function
 
-    Private Sub InitializeIChineseToEnglishFamilyAndParameterDictionary()
+    Private Sub InitializeChineseToEnglishFamilyAndParameterDictionary()
 
         InternationalToEnglishFamilyAndParameterDictionary(My.Resources.strCONCRETE_RECTANGULAR_COLUMN) = strCONCRETE_RECTANGULAR_COLUMN
         InternationalToEnglishFamilyAndParameterDictionary(My.Resources.strCONCRETE_ROUND_COLUMN) = strCONCRETE_ROUND_COLUMN
@@ -586,7 +586,7 @@ Module RevitDBUtils
             ' Names and GUIDs are paired by position, so both lists must have the same order and
             ' length. If a list is short, CreateSpecificCategoryParameters throws inside its
             ' handler and the group returns False.
-            Dim frameParamGuids = New List(Of String)({framingEtabsGuidParameterGuid, framingSAP2000GuidParameterGuid, framingSAFEGuidParameterGuid, startMaxReactionParamaterGuid, endMaxReactionParamaterGuid, framingETABSLabelParameterGuid, framingETABNameParameterGuid, framingSap2000NameParameterGuid, framingSAFENameParameterGuid})
+            Dim frameParamGuids = New List(Of String)({framingEtabsGuidParameterGuid, framingSAP2000GuidParameterGuid, framingSAFEGuidParameterGuid, startMaxReactionParameterGuid, endMaxReactionParameterGuid, framingETABSLabelParameterGuid, framingETABSNameParameterGuid, framingSap2000NameParameterGuid, framingSAFENameParameterGuid})
             Dim frameParamOk As Boolean = CreateSpecificCategoryParameters(SharedParametersFile,
                                                                            BuiltInCategory.OST_StructuralFraming,
                                                                            "ZENLELIX_PARAMETERS", frameParamNames, frameParamGuids)
@@ -603,7 +603,7 @@ Module RevitDBUtils
             Dim floorParamNames As List(Of String) = New List(Of String)(
             {"ETABS GUID", "SAP2000 GUID", "SAFE GUID", "ETABS Label", "ETABS Name", "SAP2000 Name", "SAFE Name"})
 
-            Dim floorParamGuids As List(Of String) = New List(Of String)({floorEtabsGuidParameterGuid, floorSAP200GuidParameterGuid, floorSAFEGuidParameterGuid, floorETABSLabelParameterGuid, floorETABSNameParameterGuid, floorSap2000NameParameterGuid, floorSAFENameParameterGuid})
+            Dim floorParamGuids As List(Of String) = New List(Of String)({floorEtabsGuidParameterGuid, floorSAP2000GuidParameterGuid, floorSAFEGuidParameterGuid, floorETABSLabelParameterGuid, floorETABSNameParameterGuid, floorSap2000NameParameterGuid, floorSAFENameParameterGuid})
             Dim floorParamOk As Boolean = CreateSpecificCategoryParameters(SharedParametersFile,
                                                                            BuiltInCategory.OST_Floors,
                                                                            "ZENLELIX_PARAMETERS_FLOORS", floorParamNames, floorParamGuids)
@@ -611,7 +611,7 @@ Module RevitDBUtils
             Dim wallParamNames As List(Of String) = New List(Of String)(
             {"ETABS GUID", "SAP2000 GUID", "SAFE GUID", "ETABS Label", "ETABS Name", "SAP2000 Name", "SAFE Name"})
 
-            Dim wallParamGuids As List(Of String) = New List(Of String)({wallEtabsGuidParameterGuid, wallSAP200GuidParameterGuid, wallSAFEGuidParameterGuid, wallETABSLabelParameterGuid, wallETABSNameParameterGuid, wallSap2000NameParameterGuid, wallSAFENameParameterGuid})
+            Dim wallParamGuids As List(Of String) = New List(Of String)({wallEtabsGuidParameterGuid, wallSAP2000GuidParameterGuid, wallSAFEGuidParameterGuid, wallETABSLabelParameterGuid, wallETABSNameParameterGuid, wallSap2000NameParameterGuid, wallSAFENameParameterGuid})
             Dim wallParamOk As Boolean = CreateSpecificCategoryParameters(SharedParametersFile,
                                                                           BuiltInCategory.OST_Walls,
                                                                           "ZENLELIX_PARAMETERS_WALLS", wallParamNames, wallParamGuids)
