@@ -389,10 +389,10 @@ Module RevitDBUtils
         '
         Dim retFamilies As List(Of Family) = New List(Of Family)
         Dim families As ICollection(Of Autodesk.Revit.DB.ElementId) = GetElementsOfClass(GetType(Family), False)
-        Dim uiDoc As Document = pApplication.ActiveUIDocument.Document
+        Dim doc As Document = pApplication.ActiveUIDocument.Document
 
         For Each elId As ElementId In families
-            Dim fam As Family = TryCast(uiDoc.GetElement(elId), Family)
+            Dim fam As Family = TryCast(doc.GetElement(elId), Family)
             If fam IsNot Nothing AndAlso fam.FamilyCategory IsNot Nothing Then
                 ' A built-in category's id has the same integer value as its BuiltInCategory
                 ' member, so the two can be compared directly.
@@ -408,10 +408,10 @@ Module RevitDBUtils
     Friend Function GetNamedFamilyOfCat(ByVal targetName As String, ByVal targetCategory As BuiltInCategory) As Family
 
         Dim families As ICollection(Of Autodesk.Revit.DB.ElementId) = GetElementsOfClass(GetType(Family), False)
-        Dim uiDoc As Document = pApplication.ActiveUIDocument.Document
+        Dim doc As Document = pApplication.ActiveUIDocument.Document
 
         For Each elId As ElementId In families
-            Dim fam As Family = TryCast(uiDoc.GetElement(elId), Family)
+            Dim fam As Family = TryCast(doc.GetElement(elId), Family)
             If fam IsNot Nothing AndAlso fam.FamilyCategory IsNot Nothing Then
                 If fam.FamilyCategory.Id.IntegerValue = targetCategory Then
                     ' The first family in collector order whose name matches, ignoring case, is
@@ -428,10 +428,10 @@ Module RevitDBUtils
     '
     Friend Function GetFamilyTypes(ByVal inFamily As Family) As SortedSet(Of String)
         '
-        Dim uiDoc As Document = pApplication.ActiveUIDocument.Document
+        Dim doc As Document = pApplication.ActiveUIDocument.Document
         ' Returns Nothing, not an empty set, when no family is given. Type names that differ only
         ' in case are collapsed into one.
-        If inFamily Is Nothing Or uiDoc Is Nothing Then
+        If inFamily Is Nothing Or doc Is Nothing Then
             Return Nothing
         End If
         '
@@ -439,7 +439,7 @@ Module RevitDBUtils
         '
         Dim famTypes As ISet(Of ElementId) = inFamily.GetFamilySymbolIds()
         For Each elId As ElementId In famTypes
-            Dim famType As FamilySymbol = TryCast(uiDoc.GetElement(elId), FamilySymbol)
+            Dim famType As FamilySymbol = TryCast(doc.GetElement(elId), FamilySymbol)
             If famType IsNot Nothing Then
                 retTypes.Add(famType.Name)
             End If
@@ -1406,11 +1406,11 @@ ByRef answer As Integer) As Boolean
         DefaultDeckFloorType = Nothing
         '
         Dim famTypes As ICollection(Of ElementId) = GetElementsOfClass(GetType(FloorType))
-        Dim uiDoc As Document = pApplication.ActiveUIDocument.Document
+        Dim doc As Document = pApplication.ActiveUIDocument.Document
 
-        For Each elem As ElementId In famTypes
+        For Each elId As ElementId In famTypes
             '
-            Dim ff As FloorType = TryCast(uiDoc.GetElement(elem), FloorType)
+            Dim ff As FloorType = TryCast(doc.GetElement(elId), FloorType)
             If ff Is Nothing Then Continue For
             '
             AvailableFloorTypes(ff.Name) = ff
@@ -1464,10 +1464,10 @@ ByRef answer As Integer) As Boolean
         '
         Dim famTypes As ICollection(Of ElementId) = GetElementsOfClass(GetType(WallType))
         '
-        Dim uiDoc As Document = pApplication.ActiveUIDocument.Document
+        Dim doc As Document = pApplication.ActiveUIDocument.Document
         '
-        For Each elem As ElementId In famTypes
-            Dim ff As WallType = TryCast(uiDoc.GetElement(elem), WallType)
+        For Each elId As ElementId In famTypes
+            Dim ff As WallType = TryCast(doc.GetElement(elId), WallType)
             If ff Is Nothing Then Continue For
             ' Type names that differ only in case share one entry, and the later type replaces the
             ' earlier.
