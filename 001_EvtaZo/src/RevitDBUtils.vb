@@ -895,7 +895,6 @@ Module RevitDBUtils
 
         Dim p As Parameter = e.LookupParameter(ParameterName)
         If p IsNot Nothing Then
-            Dim oldvalue As Double = p.AsDouble
             p.Set(v)
         End If
 
@@ -964,8 +963,7 @@ ByVal newVal As Double, ByVal tol As Double, ByRef changed As Boolean) As Boolea
         If elem Is Nothing Then Return Nothing
         '
         'See if the family specific parametername exists
-        Dim params As ParameterSet = elem.Parameters
-        For Each param As Parameter In params
+        For Each param As Parameter In elem.Parameters
             ' Element parameter names are mapped, and any "M_" prefix is dropped, before the
             ' case-insensitive comparison with paramName.
             Dim pname As String = ImperialFamilyOrParameterName(UCase(param.Definition.Name))
@@ -1238,10 +1236,9 @@ ByVal newVal As Double, ByVal tol As Double, ByRef changed As Boolean) As Boolea
         Dim uniqueIdField As Field = guidSchema.GetField("RevitUniqueId")
         If uniqueIdField Is Nothing Then Return Nothing
         '
-        Dim uniqueId As String = Elem.UniqueId
         ' The element's UniqueId is rewritten on every call, so the entity always names the
         ' element it is attached to, even when it was copied from elsewhere.
-        aEntity.Set(Of String)(uniqueIdField, uniqueId)
+        aEntity.Set(Of String)(uniqueIdField, Elem.UniqueId)
         '
         Select Case OriginatingProgramEnum
             Case eOriginatingProgram.eFromETABS
@@ -1275,7 +1272,7 @@ ByVal newVal As Double, ByVal tol As Double, ByRef changed As Boolean) As Boolea
             guidsList IsNot Nothing AndAlso guidsList.Count >= 1 Then
             Dim ETABSGuidsField As Field = guidSchema.GetField("ETABSGuids")
             If ETABSGuidsField Is Nothing Then Return Nothing
-            aEntity.Set(Of IList(Of String))(ETABSGuidsField, CType(guidsList, IList(Of String)))
+            aEntity.Set(Of IList(Of String))(ETABSGuidsField, guidsList)
 
         End If
 
