@@ -932,7 +932,7 @@ Module RevitDBUtils
         Return result
 
     End Function
-    Friend Function SetIntParameter(ByVal param As Parameter, ByVal j As Integer, ByRef changed As Boolean) As Integer
+    Friend Function SetIntParameter(ByVal param As Parameter, ByVal newVal As Integer, ByRef changed As Boolean) As Integer
         '
         '
         changed = False
@@ -940,8 +940,8 @@ Module RevitDBUtils
             Return -1
 
         Else
-            If param.AsInteger <> j Then
-                Dim success As Boolean = param.Set(j)
+            If param.AsInteger <> newVal Then
+                Dim success As Boolean = param.Set(newVal)
                 If success Then changed = True
             End If
         End If
@@ -1222,12 +1222,12 @@ ByVal newVal As Double, ByVal tol As Double, ByRef changed As Boolean) As Boolea
         ' Element.SetEntity is called with it, which AssignETABSSAP2000orSAFEGUID does. This
         ' function only builds the entity and stores nothing itself.
         Dim aEntity As Entity = Elem.GetEntity(guidSchema)              'This returns an invalid entity if the entity does not exist
-        Dim alglobalGuid As String = ""
+        Dim olderSchemaEtabsGuid As String = ""
         If aEntity Is Nothing OrElse Not aEntity.IsValid Then
 
             ' The pre-2020 ETABS GUID is read only when the element has no entity under the
             ' current schema yet. Once an entity exists, the older schema is no longer consulted.
-            alglobalGuid = RetrievePre2020SchemaETABSGUID(Elem)
+            olderSchemaEtabsGuid = RetrievePre2020SchemaETABSGUID(Elem)
             aEntity = New Entity(guidSchema)
         End If
 
@@ -1259,10 +1259,10 @@ ByVal newVal As Double, ByVal tol As Double, ByRef changed As Boolean) As Boolea
         ' A GUID carried over from the older schema goes into ETABSGuid only when the current
         ' import is not from ETABS. For an ETABS import, the incoming GUID set above takes that
         ' field instead.
-        If Not String.IsNullOrEmpty(alglobalGuid) And Not OriginatingProgramEnum = eOriginatingProgram.eFromETABS Then
+        If Not String.IsNullOrEmpty(olderSchemaEtabsGuid) And Not OriginatingProgramEnum = eOriginatingProgram.eFromETABS Then
             Dim ETABSGuidField As Field = guidSchema.GetField("ETABSGuid")
             If ETABSGuidField Is Nothing Then Return Nothing
-            aEntity.Set(Of String)(ETABSGuidField, alglobalGuid)
+            aEntity.Set(Of String)(ETABSGuidField, olderSchemaEtabsGuid)
         End If
 
 
