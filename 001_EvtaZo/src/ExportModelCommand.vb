@@ -93,8 +93,7 @@ Public Class ExportModelCommand
                         Return Result.Failed
                     End If
 
-                    Dim msg As String = "Starting Autodesk REX API"
-                    Dim t As Transaction = New Transaction(commandData.Application.ActiveUIDocument.Document, msg)
+                    Dim t As Transaction = New Transaction(commandData.Application.ActiveUIDocument.Document, "Starting Autodesk REX API")
                     t.Start()
 
                     'Open the options form after transaction has been started
@@ -193,8 +192,7 @@ Public Class ExportModelCommand
             ' The force display unit is stored only when units are available, and it is passed
             ' on to SetRevitLevels.
             If (Units IsNot Nothing) Then
-                Dim forceunit = Units.GetFormatOptions(UnitType.UT_Force)
-                AutoDeskModel.RevitProjectForceDut = forceunit.DisplayUnits
+                AutoDeskModel.RevitProjectForceDut = Units.GetFormatOptions(UnitType.UT_Force).DisplayUnits
             End If
             Dim projectTitle As String = commandData.Application.ActiveUIDocument.Document.Title
 

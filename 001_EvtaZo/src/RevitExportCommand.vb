@@ -71,9 +71,7 @@ Public Class RevitExportCommand
                     End If
 
 
-                    Dim T4 As String = "Starting Autodesk REX API"
-
-                    Dim m_transaction As Transaction = New Transaction(commandData.Application.ActiveUIDocument.Document, T4)
+                    Dim m_transaction As Transaction = New Transaction(commandData.Application.ActiveUIDocument.Document, "Starting Autodesk REX API")
 
                     m_transaction.Start()
 
@@ -166,12 +164,10 @@ Public Class RevitExportCommand
                 ' Initialize.
                 Dim p = pApplication.ActiveUIDocument.Document.GetUnits
                 If p IsNot Nothing Then
-                    Dim f = p.GetFormatOptions(UnitType.UT_Force)
-                    .RevitProjectForceDut = f.DisplayUnits
+                    .RevitProjectForceDut = p.GetFormatOptions(UnitType.UT_Force).DisplayUnits
                 End If
 
-                Dim n = DirectCast(commandData.Application.ActiveUIDocument.Document.Title, String)
-                .SetRevitLevels(NumberRevitProjectLevels, RevitProjectLevels, .RevitProjectForceDut, n)
+                .SetRevitLevels(NumberRevitProjectLevels, RevitProjectLevels, .RevitProjectForceDut, commandData.Application.ActiveUIDocument.Document.Title)
                 .SetRevitLines(NumberRevitProjectLines, RevitProjectLines)
                 .SetRevitWalls(NumberRevitProjectWalls, RevitProjectWalls)
                 .SetRevitGrids(NumberRevitProjectGrids, RevitProjectGrids)
