@@ -61,8 +61,7 @@ Module modGlobal
 
     ' Copied from REXAssemblies to intercept the sentinel version packaged with the RevitAddin question
     Friend Function OnAssemblyResolve(ByVal sender As Object, ByVal args As ResolveEventArgs) As System.Reflection.Assembly
-        Dim pathAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-        Return REXAssemblies.Resolve(sender, args, "2020", pathAssembly)
+        Return REXAssemblies.Resolve(sender, args, "2020", System.Reflection.Assembly.GetExecutingAssembly())
     End Function
 
     Friend Sub InitializeLevel()
@@ -280,7 +279,7 @@ Module modGlobal
     End Function
 
     Friend Function GetPointsDirections(ByVal x1 As Double, ByVal y1 As Double, ByVal z1 As Double, ByVal x As Double, ByVal y As Double, ByVal z As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal z2 As Double, ByRef Angle As Double, ByRef direction As Double) As Boolean
-        Dim LenFStMp, LenSecMP As Double
+        Dim firstPlanLength, secondPlanLength As Double
         Dim v1(3) As Double
         Dim s As Integer, v2(3) As Double, NewV(3) As Double
 
@@ -290,16 +289,16 @@ Module modGlobal
         ' Only X and Y go into this length, so v1 and v2 are scaled by their plan length, not made
         ' unit vectors, and a point on or straight above or below the centre is left unscaled. The
         ' angle below divides by the full 3D lengths again.
-        LenFStMp = Sqrt(v1(1) ^ 2 + v1(2) ^ 2)
+        firstPlanLength = Sqrt(v1(1) ^ 2 + v1(2) ^ 2)
 
         v2(1) = x2 - x
         v2(2) = y2 - y
         v2(3) = z2 - z
-        LenSecMP = Sqrt(v2(1) ^ 2 + v2(2) ^ 2)
+        secondPlanLength = Sqrt(v2(1) ^ 2 + v2(2) ^ 2)
 
         For s = 1 To 3
-            If LenFStMp <> 0 Then v1(s) = v1(s) / LenFStMp
-            If LenSecMP <> 0 Then v2(s) = v2(s) / LenSecMP
+            If firstPlanLength <> 0 Then v1(s) = v1(s) / firstPlanLength
+            If secondPlanLength <> 0 Then v2(s) = v2(s) / secondPlanLength
         Next
 
         ' Direction is the Z of the unit cross product, so it is positive when the second point
