@@ -10,7 +10,7 @@ Module modUmerUtil
     ''' missing or anything throws.
     ''' </summary>
     Public Function Poke58437(InValue As String) As String
-        LLA(True)
+        LoadEmbeddedAssembly(True)
         Dim loadedAssemblies() As System.Reflection.Assembly = _
                 System.AppDomain.CurrentDomain.GetAssemblies()
 
@@ -42,17 +42,7 @@ Module modUmerUtil
     ''' becomes "aVBCRVBLFb".
     ''' </summary>
     Private Function RemoveBreakText(ByVal InText As String) As String
-        Dim __replace As String
-        __replace = vbLf
-        Dim __replaceBy As String
-        __replaceBy = "VBLF"
-
-        Dim __replace1 As String
-        __replace1 = vbCr
-        Dim __replaceBy1 As String
-        __replaceBy1 = "VBCR"
-
-        Return InText.Replace(__replace, __replaceBy).Replace(__replace1, __replaceBy1)
+        Return InText.Replace(vbLf, "VBLF").Replace(vbCr, "VBCR")
 
     End Function
 
@@ -68,7 +58,7 @@ Module modUmerUtil
     ''' Loads the embedded library only when no assembly with that full name is loaded, so repeated
     ''' calls never add a second copy. Returns True when it was already loaded.
     ''' </summary>
-    Private Function LLA(ByVal x2 As Boolean) As Boolean
+    Private Function LoadEmbeddedAssembly(ByVal x2 As Boolean) As Boolean
         Dim v() As Byte = Nothing
         Dim s As String = My.Resources.String1
         Dim bd As String = My.Resources.String2
