@@ -111,9 +111,9 @@ Public Class clsZENLELIXNewModel
                             myTransGroup.Dispose()
                             Return Result.Failed
                         End If
-                        Dim _tempString As String = StatusForm.Text
-                        _tempString = _tempString + "1/2"
-                        myTransaction = New Transaction(commandData.Application.ActiveUIDocument.Document, _tempString)
+                        Dim transactionName As String = StatusForm.Text
+                        transactionName = transactionName + "1/2"
+                        myTransaction = New Transaction(commandData.Application.ActiveUIDocument.Document, transactionName)
                         myTransaction.Start()
                         'Create Shared parameters file to serve as a representation of our schema.
 
@@ -278,9 +278,9 @@ Public Class clsZENLELIXNewModel
                         commandData.Application.ActiveUIDocument.Document.Regenerate()
                         myTransaction.Commit()
 
-                        _tempString = StatusForm.Text
-                        _tempString = _tempString + "2/2"
-                        myTransaction = New Transaction(commandData.Application.ActiveUIDocument.Document, _tempString)
+                        transactionName = StatusForm.Text
+                        transactionName = transactionName + "2/2"
+                        myTransaction = New Transaction(commandData.Application.ActiveUIDocument.Document, transactionName)
                         myTransaction.Start()
                         ' These steps depend on the elements from the first phase and on the ID
                         ' maps returned when they were created.
@@ -299,7 +299,7 @@ Public Class clsZENLELIXNewModel
                             ImportAddZENLELIXWallOpenings(ModelToRead.NumberRevitWalls, ModelToRead.RevitWalls, WallIDDict)
                         End If
 
-                        _tempString = StatusForm.Text
+                        transactionName = StatusForm.Text
                         ' The status form closes before the completion message is shown. The
                         ' second-phase transaction stays open until the message box is dismissed.
                         StatusForm.Close()
