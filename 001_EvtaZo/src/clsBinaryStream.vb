@@ -46,7 +46,7 @@ Public Class cBinaryStream
         Public Sub New(ByVal filename As String)
             ' File.Open with only a mode requests read/write access with no sharing. The file must
             ' exist, be writable and not be open elsewhere.
-            m_Reader = New IO.BinaryReader(CType(IO.File.Open(filename, IO.FileMode.Open), IO.Stream))
+            m_Reader = New IO.BinaryReader(IO.File.Open(filename, IO.FileMode.Open))
         End Sub
         '
         Public Overrides Sub Close()
@@ -96,10 +96,9 @@ Public Class cBinaryStream
         '
         Public Overrides Function ReadIsEmptyElement() As Boolean
             'We know Boolean was written with Write(True | False)
-            Dim rtn As Boolean = m_Reader.ReadBoolean
             ' One marker byte: False marks an empty element and True a full one. The function
             ' returns True for an empty element.
-            Return rtn = False
+            Return m_Reader.ReadBoolean = False
         End Function
         '
         Public Overrides Sub Read(ByVal itag As String, ByRef value As Byte)
@@ -152,7 +151,7 @@ Public Class cBinaryStream
         '
         Public Sub New(ByVal filename As String)
             ' FileMode.Create truncates an existing file or creates a new one.
-            m_Writer = New IO.BinaryWriter(CType(IO.File.Open(filename, IO.FileMode.Create), IO.Stream))
+            m_Writer = New IO.BinaryWriter(IO.File.Open(filename, IO.FileMode.Create))
         End Sub
         '
         Protected Sub New(ByVal stream As IO.Stream)
@@ -267,7 +266,7 @@ Public Class cBinaryStreamWithTags
         End Sub
         '
         Public Sub New(ByVal filename As String)
-            m_Reader = New IO.BinaryReader(CType(IO.File.Open(filename, IO.FileMode.Open), IO.Stream))
+            m_Reader = New IO.BinaryReader(IO.File.Open(filename, IO.FileMode.Open))
         End Sub
         '
         Public Overrides Sub Close()
@@ -325,8 +324,7 @@ Public Class cBinaryStreamWithTags
             ' The empty tag matches the markers written by WriteEmptyElement and WriteFullElement.
             SkipUnrecognizedItems("")
             'We know Boolean was written with Write(True | False)
-            Dim rtn As Boolean = m_Reader.ReadBoolean
-            Return rtn = False
+            Return m_Reader.ReadBoolean = False
         End Function
         '
         Public Overrides Sub Read(ByVal itag As String, ByRef value As Byte)
@@ -417,7 +415,7 @@ Public Class cBinaryStreamWithTags
         End Sub
         '
         Public Sub New(ByVal filename As String)
-            m_Writer = New IO.BinaryWriter(CType(IO.File.Open(filename, IO.FileMode.Create), IO.Stream))
+            m_Writer = New IO.BinaryWriter(IO.File.Open(filename, IO.FileMode.Create))
         End Sub
         '
         Protected Sub New(ByVal stream As IO.Stream)
@@ -528,7 +526,7 @@ Public Class cFileStream
         Inherits cBinaryStream.cReader
         '
         Public Sub New(ByVal filename As String)
-            MyBase.New(CType(IO.File.Open(filename, IO.FileMode.Open), IO.Stream))
+            MyBase.New(IO.File.Open(filename, IO.FileMode.Open))
         End Sub
         '
     End Class
@@ -537,7 +535,7 @@ Public Class cFileStream
         Inherits cBinaryStream.cWriter
         '
         Public Sub New(ByVal filename As String)
-            MyBase.New(CType(IO.File.Open(filename, IO.FileMode.Create), IO.Stream))
+            MyBase.New(IO.File.Open(filename, IO.FileMode.Create))
         End Sub
         '
     End Class
@@ -553,7 +551,7 @@ Public Class cFileStreamWithTags
         Inherits cBinaryStreamWithTags.cReader
         '
         Public Sub New(ByVal filename As String)
-            MyBase.New(CType(IO.File.Open(filename, IO.FileMode.Open), IO.Stream))
+            MyBase.New(IO.File.Open(filename, IO.FileMode.Open))
         End Sub
         '
     End Class
@@ -562,7 +560,7 @@ Public Class cFileStreamWithTags
         Inherits cBinaryStreamWithTags.cWriter
         '
         Public Sub New(ByVal filename As String)
-            MyBase.New(CType(IO.File.Open(filename, IO.FileMode.Create), IO.Stream))
+            MyBase.New(IO.File.Open(filename, IO.FileMode.Create))
         End Sub
         '
     End Class
