@@ -165,11 +165,8 @@ Module modGlobal
     End Function
 
     Friend Function UCASEX(ByVal name As String) As String
-        Dim NewName As String
-
-        NewName = Trim(name)
         ' Invariant culture keeps upper-casing the same under any user locale.
-        UCASEX = NewName.ToUpper(CultureInfo.InvariantCulture)
+        UCASEX = Trim(name).ToUpper(CultureInfo.InvariantCulture)
 
     End Function
 
