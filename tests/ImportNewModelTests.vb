@@ -123,7 +123,7 @@ Public Class ImportNewModelTests
                 myTransaction.Commit()
                 myTransaction = New Transaction(doc, StatusForm.Text + "2/2")
                 myTransaction.Start()
-                If GridIDsCreated IsNot Nothing Then MaximimizeNewGrids3DExtents(GridIDsCreated)
+                If GridIDsCreated IsNot Nothing Then MaximizeNewGrids3DExtents(GridIDsCreated)
                 If ImportFrames Then AdjustNewBraceReleases(ModelToRead, revitIDDict)
                 If ImportFloors And ImportOpenings Then ImportAddZENLELIXFloorOpenings(ModelToRead.NumberRevitFloors, ModelToRead.RevitFloors, FloorIDDict)
                 If ImportWalls And ImportOpenings Then ImportAddZENLELIXWallOpenings(ModelToRead.NumberRevitWalls, ModelToRead.RevitWalls, WallIDDict)

@@ -286,7 +286,7 @@ Public Class clsZENLELIXNewModel
                         ' maps returned when they were created.
                         If GridIDsCreated IsNot Nothing Then
                             'Make the 3D spans correct extents. 
-                            MaximimizeNewGrids3DExtents(GridIDsCreated)
+                            MaximizeNewGrids3DExtents(GridIDsCreated)
                         End If
                         If ImportFrames = True Then
                             'Correct the releases for the beam/brace elements

@@ -461,7 +461,7 @@ Partial Module modImportNew
     ''' <summary>
     ''' Stretches the new grids through all levels.
     ''' </summary>
-    Friend Sub MaximimizeNewGrids3DExtents(ByVal ids As List(Of ElementId))
+    Friend Sub MaximizeNewGrids3DExtents(ByVal ids As List(Of ElementId))
         For Each id As ElementId In ids
             Try
                 Dim aGrid As Grid = TryCast(pApplication.ActiveUIDocument.Document.GetElement(id), Grid)
