@@ -55,9 +55,8 @@ Partial Friend Module modExport
                                                         ByVal strtype As StructuralType, _
                                                         ByRef rLine As rvtLines)
 
-        ' Every REX dimension is multiplied by this factor before export. For example, a b of 1.0
+        ' Every REX dimension is multiplied by OneMeterInFeet before export. For example, a b of 1.0
         ' becomes about 3.2808.
-        Const metersToFeet As Double = OneMeterInFeet
 
 
         Dim sectype As ESectionType = rexparameters.SectionType
@@ -71,12 +70,12 @@ Partial Friend Module modExport
         Select Case sectype
 
             Case ESectionType.Channel
-                rexparams.Add(dimensions.b * metersToFeet)
+                rexparams.Add(dimensions.b * OneMeterInFeet)
                 ' The member depth is taken as h plus two flange thicknesses before scaling. For
                 ' example, h = 1.0 and tf = 0.05 give 1.1.
-                rexparams.Add((dimensions.h + 2 * dimensions.tf) * metersToFeet)
-                rexparams.Add(dimensions.tf * metersToFeet)
-                rexparams.Add(dimensions.tw * metersToFeet)
+                rexparams.Add((dimensions.h + 2 * dimensions.tf) * OneMeterInFeet)
+                rexparams.Add(dimensions.tf * OneMeterInFeet)
+                rexparams.Add(dimensions.tw * OneMeterInFeet)
                 zenleLixParameters = SteelISectionParameters
                 If strtype = StructuralType.Column Then
                     zenleLixSectionName = "C-CHANNEL-COLUMN"
@@ -87,29 +86,29 @@ Partial Friend Module modExport
             Case ESectionType.DiameterCircular
                 ' The larger of b and d is used, so a shape that fills only one of them still
                 ' yields its diameter.
-                rexparams.Add(Math.Max(dimensions.b * metersToFeet, dimensions.d * metersToFeet))
+                rexparams.Add(Math.Max(dimensions.b * OneMeterInFeet, dimensions.d * OneMeterInFeet))
                 zenleLixParameters = RoundBarSectionParameters
                 zenleLixSectionName = "ROUND BAR"
 
             Case ESectionType.Circular
-                rexparams.Add(Math.Max(dimensions.b * metersToFeet, dimensions.d * metersToFeet))
+                rexparams.Add(Math.Max(dimensions.b * OneMeterInFeet, dimensions.d * OneMeterInFeet))
                 zenleLixParameters = SquareOrRoundSectionParameters
                 zenleLixSectionName = "CONCRETE-ROUND-COLUMN"
 
             Case ESectionType.BuiltUpBoxGirder, ESectionType.BuiltUpBoxGirder1C
-                rexparams.Add(dimensions.b * metersToFeet)
-                rexparams.Add((dimensions.h + 2 * dimensions.tf) * metersToFeet)
-                rexparams.Add(dimensions.tf * metersToFeet)
-                rexparams.Add(dimensions.tw * metersToFeet)
+                rexparams.Add(dimensions.b * OneMeterInFeet)
+                rexparams.Add((dimensions.h + 2 * dimensions.tf) * OneMeterInFeet)
+                rexparams.Add(dimensions.tf * OneMeterInFeet)
+                rexparams.Add(dimensions.tw * OneMeterInFeet)
                 zenleLixParameters = SteelISectionParameters
                 zenleLixSectionName = "BUILT-UP-BOX"
 
                 'http://rex.autodesk.com/Generic/REXSectionParams.html#isectionunsymmetrictype
             Case ESectionType.ISectionUnsymmetricType
-                rexparams.Add(dimensions.b * metersToFeet)
-                rexparams.Add((dimensions.h + 2 * dimensions.tf) * metersToFeet)
-                rexparams.Add(dimensions.tf * metersToFeet)
-                rexparams.Add(dimensions.tw * metersToFeet)
+                rexparams.Add(dimensions.b * OneMeterInFeet)
+                rexparams.Add((dimensions.h + 2 * dimensions.tf) * OneMeterInFeet)
+                rexparams.Add(dimensions.tf * OneMeterInFeet)
+                rexparams.Add(dimensions.tw * OneMeterInFeet)
                 zenleLixParameters = SteelISectionParameters
                 If strtype = StructuralType.Column Then
                     zenleLixSectionName = "W-WIDE FLANGE-COLUMN"
@@ -118,28 +117,28 @@ Partial Friend Module modExport
                 End If
 
             Case ESectionType.AsymmetricISection
-                rexparams.Add(dimensions.b1 * metersToFeet)
-                rexparams.Add(dimensions.b2 * metersToFeet)
+                rexparams.Add(dimensions.b1 * OneMeterInFeet)
+                rexparams.Add(dimensions.b2 * OneMeterInFeet)
                 ' The depth adds both flange thicknesses, which may differ. For example, h = 1.0,
                 ' tf1 = 0.05 and tf2 = 0.08 give 1.13.
-                rexparams.Add((dimensions.h + dimensions.tf1 + dimensions.tf2) * metersToFeet)
-                rexparams.Add(dimensions.tf1 * metersToFeet)
-                rexparams.Add(dimensions.tf2 * metersToFeet)
-                rexparams.Add(dimensions.tw * metersToFeet)
+                rexparams.Add((dimensions.h + dimensions.tf1 + dimensions.tf2) * OneMeterInFeet)
+                rexparams.Add(dimensions.tf1 * OneMeterInFeet)
+                rexparams.Add(dimensions.tf2 * OneMeterInFeet)
+                rexparams.Add(dimensions.tw * OneMeterInFeet)
 
             Case ESectionType.VoidedTee
-                rexparams.Add(dimensions.b * metersToFeet)
-                rexparams.Add(dimensions.h * metersToFeet)
+                rexparams.Add(dimensions.b * OneMeterInFeet)
+                rexparams.Add(dimensions.h * OneMeterInFeet)
                 ' The last two values are the extents left after removing the web and the flange.
                 ' For example, b = 2.0 and tw = 0.5 give 1.5.
-                rexparams.Add((dimensions.b - dimensions.tw) * metersToFeet)
-                rexparams.Add((dimensions.h - dimensions.tf) * metersToFeet)
+                rexparams.Add((dimensions.b - dimensions.tw) * OneMeterInFeet)
+                rexparams.Add((dimensions.h - dimensions.tf) * OneMeterInFeet)
                 zenleLixParameters = PrecastLShapedTeeOrInvertedTeeParameters
                 zenleLixSectionName = "PRECAST-L SHAPED BEAM"
 
             Case ESectionType.Rectangular
-                rexparams.Add(dimensions.b * metersToFeet)
-                rexparams.Add(dimensions.h * metersToFeet)
+                rexparams.Add(dimensions.b * OneMeterInFeet)
+                rexparams.Add(dimensions.h * OneMeterInFeet)
                 zenleLixParameters = RectangularSectionParameters
                 If strtype = StructuralType.Column Then
                     zenleLixSectionName = "CONCRETE-RECTANGULAR-COLUMN"
@@ -148,9 +147,9 @@ Partial Friend Module modExport
                 End If
 
             Case ESectionType.RectangularHSS
-                rexparams.Add(dimensions.b * metersToFeet)
-                rexparams.Add(dimensions.h * metersToFeet)
-                rexparams.Add(dimensions.t * metersToFeet)
+                rexparams.Add(dimensions.b * OneMeterInFeet)
+                rexparams.Add(dimensions.h * OneMeterInFeet)
+                rexparams.Add(dimensions.t * OneMeterInFeet)
                 zenleLixParameters = RectangularTubeSectionParameters
                 If strtype = StructuralType.Column Then
                     zenleLixSectionName = "HSS-HOLLOW STRUCTURAL SECTION-COLUMN"
@@ -161,18 +160,18 @@ Partial Friend Module modExport
             Case ESectionType.PrecastSingleTee
                 ' Five values are pushed, with tw appearing twice, to line up one to one with
                 ' RexPrecastSingleTeeParameters. Their order must follow that list.
-                rexparams.Add(dimensions.b * metersToFeet)
-                rexparams.Add((dimensions.h + dimensions.tf) * metersToFeet)
-                rexparams.Add(dimensions.tw * metersToFeet)
-                rexparams.Add(dimensions.tf * metersToFeet)
-                rexparams.Add(dimensions.tw * metersToFeet)
+                rexparams.Add(dimensions.b * OneMeterInFeet)
+                rexparams.Add((dimensions.h + dimensions.tf) * OneMeterInFeet)
+                rexparams.Add(dimensions.tw * OneMeterInFeet)
+                rexparams.Add(dimensions.tf * OneMeterInFeet)
+                rexparams.Add(dimensions.tw * OneMeterInFeet)
                 zenleLixParameters = RexPrecastSingleTeeParameters
                 zenleLixSectionName = "PRECAST-Single TEE"
 
             Case ESectionType.RoundHssTube
                 'default is round tube
-                rexparams.Add(dimensions.d * metersToFeet)
-                rexparams.Add(dimensions.t * metersToFeet)
+                rexparams.Add(dimensions.d * OneMeterInFeet)
+                rexparams.Add(dimensions.t * OneMeterInFeet)
                 zenleLixParameters = RoundTubeSectionParameters
                 If strtype = StructuralType.Column Then
                     zenleLixSectionName = "HSS-ROUND HOLLOW STRUCTURAL SECTION-COLUMN"
